@@ -134,6 +134,17 @@ Public Class MarriageLicenseTextCleaner
                         resAddress = tmpAdd
                     End If
 
+                ' ConvertMarriageLicenses sends the residence in parts. An empty part leaves what
+                ' a ResidenceAddress split gave.
+                Case "ResidenceStreet"
+                    If dirtyField.SingleValue <> "" Then resAddress = dirtyField.SingleValue
+                Case "ResidenceCity"
+                    If dirtyField.SingleValue <> "" Then resCity = dirtyField.SingleValue
+                Case "ResidenceState"
+                    If dirtyField.SingleValue <> "" Then resState = dirtyField.SingleValue
+                Case "ResidenceZip"
+                    If dirtyField.SingleValue <> "" Then resZip = dirtyField.SingleValue
+
                 Case "IssueDate"
                     Continue For
 
@@ -162,7 +173,7 @@ Public Class MarriageLicenseTextCleaner
             End Select
         Next
 
-        ' With no ResidenceAddress field, all four residence parts are empty strings.
+        ' With no ResidenceAddress field and no residence parts, all four are empty strings.
         cleanMarriageLicense.ResidenceStreet = resAddress
         cleanMarriageLicense.ResidenceCity = resCity
         cleanMarriageLicense.ResidenceState = resState

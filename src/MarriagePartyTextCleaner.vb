@@ -109,6 +109,33 @@ Public Class MarriagePartyTextCleaner
                 Case "Type"
                     Dim pType As Int32 = dirtyField.SingleValue
                     cleanMarriageParty.PartyType = pType
+                ' ConvertMarriageLicenses sends the names in parts and these fields, under their
+                ' own names.
+                Case "FirstName"
+                    cleanMarriageParty.FirstName = dirtyField.SingleValue
+                Case "MiddleName"
+                    cleanMarriageParty.MiddleName = dirtyField.SingleValue
+                Case "LastName"
+                    cleanMarriageParty.LastName = dirtyField.SingleValue
+                Case "PreviousLastName"
+                    cleanMarriageParty.PrevLastName = dirtyField.SingleValue
+                Case "AltFirstName"
+                    cleanMarriageParty.AltFirstName = dirtyField.SingleValue
+                Case "AltMiddleName"
+                    cleanMarriageParty.AltMiddleName = dirtyField.SingleValue
+                Case "AltLastName"
+                    cleanMarriageParty.AltLastName = dirtyField.SingleValue
+                Case "Zip"
+                    cleanMarriageParty.Zip = dirtyField.SingleValue
+                Case "BirthPlace"
+                    cleanMarriageParty.BirthPlace = dirtyField.SingleValue
+                Case "PreviousMarriageLocation"
+                    cleanMarriageParty.PreviousMarriageLocation = dirtyField.SingleValue
+                Case "FelonyLocation"
+                    cleanMarriageParty.FelonlyLocation = dirtyField.SingleValue
+                Case "HasFelonyConviction"
+                    ' Yes/No text such as "True", "Y" or "1" sets the flag, anything else clears it.
+                    cleanMarriageParty.HasFelonyConviction = Array.IndexOf(New String() {"TRUE", "T", "Y", "YES", "1", "-1"}, UCase(Trim(dirtyField.SingleValue))) >= 0
             End Select
         Next
         Return cleanMarriageParty
