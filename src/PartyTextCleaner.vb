@@ -44,6 +44,7 @@ Public Class PartyTextCleaner
             ' Captures both the original and the cut name under the Parties section, with DocID 0
             ' and the type "Truncation".
             Dim conLog As New ConversionStorage.Domain.ConversionLog With {.DocID = 0, .ConversionSection = section, .DocNumber = docNumber, .Exception = exception, .Comment = comment, .InnerException = innerException, .Type = "Truncation", .NewValue = newVal, .OriginalValue = oldVal}
+            ConversionStorage.DataController.ConversionLogProvider.StoreConversionLog(conLog)
             cleanParty.PartyName = truncatedParty
         End If
 
