@@ -1,0 +1,267 @@
+' The entities the routines store through DataController, with the members they set. Each is
+' one row of its destination table (see Database\Destination.sql).
+Namespace Global.ConversionStorage.Domain
+
+    ' One enum under the three names the routines use (ItemTypes and EventLogItemType are
+    ' project-level aliases of it).
+    Public Enum ItemType
+        Documents = 2
+        Document = Documents
+    End Enum
+
+    Public Enum PartyTypes
+        None = 0
+        Grantor = 1
+        Grantee = 2
+    End Enum
+
+    Public Enum ParentType
+        Father = 1
+        Mother = 2
+    End Enum
+
+    Public Class Document
+        Public Property DocNum As String
+        Public Property DocDate As Date?
+        ' A Date, or the date text some routines hand over ("" for none).
+        Public Property RecDateTime As Object
+        Public Property DeptID As Integer
+        Public Property Consideration As Decimal
+        Public Property Notes As String
+        Public Property CreatorID As Integer
+        Public Property DateCreated As Date?
+        Public Property DateModified As Date?
+        Public Property DateReturned As Date?
+        Public Property DateValidated As Date?
+        Public Property Pages As Integer
+        Public Property CustID As Integer
+        Public Property UCCDesc As String
+        Public Property ReturnTo As String
+        Public Property ReturnAddress1 As String
+        Public Property ReturnAddress2 As String
+        Public Property ReturnCity As String
+        Public Property ReturnState As String
+        Public Property ReturnZip As String
+        Public Property FileNumber As String
+        Public Property OldDocNumber As String
+        Public Property Paid As Decimal
+        Public Property eVendorID As Integer
+        Public Property ReceivedFrom As String
+        Public Property TitleNumber As String
+        Public Property ReleasedBy As String
+        Public Property ReceiptID As Integer
+    End Class
+
+    Public Class DocumentInstrument
+        Public Property DocumentId As Integer
+        Public Property InstrumentId As Integer
+        Public Property Book As String
+        Public Property Page As String
+    End Class
+
+    Public Class Instrument
+        Public Property Name As String
+        Public Property Code As String
+        Public Property BookTypeID As Integer
+        Public Property Party1 As String
+        Public Property Party2 As String
+    End Class
+
+    Public Class Receipt
+        Public Property ReceiptNumber As String
+        Public Property ReceiptDateTime As Date
+        Public Property Memo As String
+        Public Property CustomeriD As Integer
+        Public Property CustomerName As String
+        Public Property Amount As Decimal
+        Public Property Void As Boolean
+        Public Property CreateDateTime As Date?
+    End Class
+
+    Public Class ReceiptItem
+        Public Property ReceiptID As Integer
+        Public Property DocID As Integer
+        Public Property InstrumentID As Integer
+        Public Property ChargeTotal As Decimal
+    End Class
+
+    Public Class Transaction
+        Public Property ReceiptID As Integer
+        Public Property ReceiptItemID As Integer
+        Public Property DocID As Integer
+        Public Property AccountID As Integer
+        Public Property Amount As Decimal
+        Public Property PaymentType As String
+    End Class
+
+    Public Class EventLog
+        Public Property Title As String
+        Public Property Details As String
+        Public Property ItemType As Integer
+        Public Property EventDateTime As Date
+        Public Property UserID As Integer
+        Public Property ItemID As Integer
+        Public Property WorkStation As String
+    End Class
+
+    Public Class ConversionLog
+        Public Property DocID As Integer?
+        Public Property DocNumber As String
+        Public Property OriginalValue As String
+        Public Property NewValue As String
+        Public Property Exception As String
+        Public Property InnerException As String
+        Public Property Comment As String
+        Public Property ConversionSection As String
+        Public Property Type As String
+    End Class
+
+    Public Class Party
+        Public Property DocumentID As Integer
+        Public Property PartyName As String
+        Public Property PartyType As Integer
+        Public Property SortOrder As Integer
+    End Class
+
+    Public Class PartyAddress
+        Public Property PartyID As Integer
+        Public Property Address1 As String
+        Public Property Address2 As String
+        Public Property City As String
+        Public Property State As String
+        Public Property Zip As String
+    End Class
+
+    Public Class Legal
+        Public Property DocID As Integer
+        Public Property SubdivisionID As Integer
+        Public Property CityID As Integer
+        Public Property Block As String
+        Public Property Lot As String
+        Public Property Sec As String
+        Public Property Twp As String
+        Public Property Rge As String
+        Public Property Legal As String
+        Public Property Notes As String
+        Public Property Custom1 As String
+        Public Property Custom2 As String
+        Public Property Custom3 As String
+        Public Property SurveyName As String
+        Public Property AbstractNumber As Integer
+        Public Property Page As Integer
+        Public Property LegalCompare As Long
+        Public Property LegalSort As Integer
+    End Class
+
+    Public Class RelatedDocument
+        Public Property DocID As Integer
+        Public Property RelatedDocID As Integer
+        Public Property RelatedDocNumber As String
+        Public Property RelatedBook As String
+        Public Property RelatedPage As String
+    End Class
+
+    Public Class Collateral
+        Public Property DocID As Integer
+        Public Property Yr As String
+        Public Property Make As String
+        Public Property Notes As String
+        Public Property VIN As String
+    End Class
+
+    Public Class Image
+        Public Property DocID As Integer
+        Public Property RelativePath As String
+        Public Property FileName As String
+        Public Property PageNumber As Integer
+        Public Property ImageTypeID As Integer
+    End Class
+
+    Public Class MarriageLicense
+        Public Property DocID As Integer
+        Public Property ReceiptID As Integer
+        Public Property LicenseNumber As String
+        Public Property IssuedBy As Integer
+        Public Property IssueDate As Date
+        ' A Date, or the date text some routines hand over ("" for none).
+        Public Property ApplicationDate As Object
+        Public Property IssuedByCounty As String
+        Public Property CeremonyCounty As String
+        Public Property CeremonyType As String
+        Public Property RecordedDocID As Integer
+        Public Property AreApplicantsRelated As Boolean
+        Public Property HowRelated As String
+        Public Property IssuedByTitle As String
+        Public Property MarriageLocation As String
+        Public Property CeremonyCity As String
+        Public Property CeremonyState As Integer
+        Public Property RecordeByTitle As String
+        Public Property MarriageDate As Date?
+        Public Property ResidenceStreet As String
+        Public Property ResidenceCity As String
+        Public Property ResidenceState As Integer
+        Public Property ResidenceZip As String
+        Public Property RecordedDate As Date?
+    End Class
+
+    Public Class MarriageParty
+        Public Property LicenseID As Integer
+        Public Property Type As Integer
+        Public Property LastName As String
+        Public Property FirstName As String
+        Public Property MiddleName As String
+        Public Property Suffix As String
+        Public Property MarrigeCount As Integer
+        Public Property CourtType As Integer
+        Public Property College As Integer
+        Public Property ProofTypeID As Integer
+        Public Property Education As Integer
+        Public Property ApproximateEndDate As String
+        Public Property ResidenceCounty As String
+        Public Property BirthPlace As String
+        Public Property DOB As Date?
+        Public Property POB As Integer
+        Public Property RaceID As Integer
+        Public Property DateEnded As Date?
+        Public Property EndReasonID As Integer
+        Public Property MaidenName As String
+        Public Property MaritalStatus As String
+        Public Property ProofDescription As String
+        Public Property MaritalStatusID As Integer
+        Public Property SSN As String
+        Public Property PreviousMarriageLocation As String
+        Public Property FatherBirthLocation As String
+        Public Property FatherName As String
+        Public Property FatherPOB As Integer
+        Public Property MotherBirthLocation As String
+        Public Property MotherName As String
+        Public Property MotherPOB As Integer
+        Public Property Street As String
+        Public Property City As String
+        Public Property State As Integer
+        Public Property Zip As String
+        Public Property AltCity As String
+        Public Property AltCounty As String
+        Public Property BirthName As String
+        Public Property AltFirstName As String
+        Public Property AltMiddleName As String
+        Public Property AltLastName As String
+        Public Property FelonyLocation As String
+        Public Property HasFelonyConviction As Boolean
+    End Class
+
+    Public Class MarriagePartyParent
+        Public Property PartyID As Integer
+        Public Property Type As Integer
+        Public Property FullName As String
+        Public Property FirstName As String
+        Public Property MiddleName As String
+        Public Property LastName As String
+        Public Property MaidenName As String
+        Public Property City As String
+        Public Property State As Integer
+        Public Property POB As Integer
+        Public Property Location As String
+    End Class
+
+End Namespace
