@@ -5,6 +5,10 @@ Imports ConversionStorage.Domain
 
 Partial Module modMain
 
+    Friend mWarning As Boolean
+    ' The run's log file; frmMain opens and closes it around a run.
+    Friend mLogWriter As System.IO.StreamWriter
+
     ''' <summary>
     ''' Appends each legal-remark row from RECMSTP.csv to the notes of its document. Only documents
     ''' recorded after the entered cutoff date are changed. Rows are ordered by reception number, so
