@@ -51,7 +51,7 @@ Namespace Global.ConversionStorage
                             columns.Add(column)
                             Dim value As Object = prop.GetValue(item, Nothing)
                             If prop.PropertyType Is GetType(Object) AndAlso TypeOf value Is String Then
-                                value = If(CStr(value) = String.Empty, Nothing, CDate(value))
+                                value = If(CStr(value) = String.Empty, Nothing, CObj(CDate(value)))
                             End If
                             cmd.Parameters.AddWithValue("@" & column, If(value, DBNull.Value))
                         Next
