@@ -79,7 +79,7 @@ Class Database
         End If
         Using cmd = con.CreateCommand()
             cmd.CommandText = String.Join(" ", toks)
-            For Each t In toks.Where(Function(x) x.StartsWith("@")).Distinct()
+            For Each t In stmt.Where(Function(x) x.StartsWith("@") AndAlso Not x.StartsWith("@@")).Distinct()
                 If pars Is Nothing OrElse Not pars.ContainsKey(t) Then Throw New Exception("Must declare the scalar variable """ & t & """.")
                 If pars(t) Is Reflection.Missing.Value Then Throw New Exception("The parameterized query expects the parameter '" & t & "', which was not supplied.")
                 cmd.Parameters.AddWithValue(t, pars(t))
@@ -90,7 +90,7 @@ Class Database
                     For i = 0 To r.FieldCount - 1
                         res.Names.Add(r.GetName(i))
                         Dim decl = r.GetDataTypeName(i)
-                        res.Decls.Add(If({"INTEGER", "REAL", "TEXT", "BLOB"}.Contains(decl), Nothing, decl))
+                        res.Decls.Add(If({"REAL", "TEXT", "BLOB"}.Contains(decl), Nothing, decl))
                     Next
                     While r.Read()
                         Dim row(r.FieldCount - 1) As Object

@@ -67,7 +67,7 @@ Module Dialect
                 s = "||"
             ElseIf (u = "LEN" OrElse u = "ISNULL") AndAlso nx = "(" Then
                 s = If(u = "LEN", "length", "ifnull")
-            ElseIf u = "IDENT_CURRENT" AndAlso nx = "(" AndAlso i + 3 < t.Count AndAlso t(i + 2).StartsWith("'") Then
+            ElseIf u = "IDENT_CURRENT" AndAlso nx = "(" AndAlso i + 3 < t.Count AndAlso t(i + 3) = ")" Then
                 s = "(SELECT seq FROM sqlite_sequence WHERE name = " & t(i + 2) & " COLLATE NOCASE)"
                 i += 3
             ElseIf (u = "GETDATE" OrElse u = "SCOPE_IDENTITY") AndAlso nx = "(" AndAlso i + 2 < t.Count AndAlso t(i + 2) = ")" Then

@@ -354,10 +354,10 @@ Class Session
                 k.Kind = If(parts.Length > 1 AndAlso parts(1) = "max", "Y"c, "X"c)
             Case "image" : k.Kind = "Y"c
             Case Else
-                ' No declared type (an expression): the values decide.
+                ' No declared type (an expression; INTEGER is also an identity column's): the values decide.
                 Dim vals = rows.Select(Function(r) r(c)).Where(Function(v) Not TypeOf v Is DBNull).ToList()
                 If vals.Count = 0 Then
-                    k.Kind = "S"c
+                    k.Kind = If(parts(0) = "integer", "I"c, "S"c)
                 ElseIf vals.All(Function(v) TypeOf v Is Long) Then
                     k.Kind = "I"c
                 ElseIf vals.All(Function(v) TypeOf v Is Long OrElse TypeOf v Is Double) Then
