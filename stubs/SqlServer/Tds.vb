@@ -12,6 +12,7 @@ Class Session
     Private packetSize As Integer = 4096
     Private loginDb As String = "master"
     Private db As Database
+    Private ReadOnly prepared As New Dictionary(Of Integer, String())
     Private ReadOnly inbox As New Concurrent.BlockingCollection(Of Tuple(Of Byte, Byte, Byte()))
 
     Sub New(c As TcpClient)
@@ -151,17 +152,20 @@ Class Session
         Done(&HFD, 0, 0, 0)
     End Sub
 
-    ' RPC: sp_executesql (by id 10 or by name) with the statement, its declarations and values.
+    ' RPC: sp_executesql (SqlClient, FreeTDS), and sp_prepare, sp_execute, sp_prepexec and
+    ' sp_unprepare (FreeTDS after SQLPrepare), by id or by name.
     Private Sub Rpc(m As Byte())
-        Dim p = BitConverter.ToInt32(m, 0), proc As String
+        Dim procs = {"sp_executesql", "sp_prepare", "sp_execute", "sp_prepexec", "", "sp_unprepare"}
+        Dim p = BitConverter.ToInt32(m, 0), id As Integer
         Dim nameLen = BitConverter.ToUInt16(m, p)
-        p += 2
         If nameLen = &HFFFF Then
-            proc = If(BitConverter.ToUInt16(m, p) = 10, "sp_executesql", "procedure id " & BitConverter.ToUInt16(m, p))
-            p += 2
+            id = BitConverter.ToUInt16(m, p + 2)
+            p += 4
         Else
-            proc = Encoding.Unicode.GetString(m, p, nameLen * 2)
-            p += nameLen * 2
+            Dim name = Encoding.Unicode.GetString(m, p + 2, nameLen * 2)
+            id = Array.FindIndex(procs, Function(x) x.Equals(name, StringComparison.OrdinalIgnoreCase)) + 10
+            If id = 9 Then Throw New Exception("Could not find stored procedure '" & name & "'.")
+            p += 2 + nameLen * 2
         End If
         p += 2
         Dim names As New List(Of String), vals As New List(Of Object)
@@ -173,17 +177,37 @@ Class Session
             ' SqlClient marks a parameter whose value is Nothing as "default": SQL Server then says it was not supplied.
             If byDefault Then vals(vals.Count - 1) = Reflection.Missing.Value
         End While
-        If Not proc.Equals("sp_executesql", StringComparison.OrdinalIgnoreCase) OrElse vals.Count = 0 Then
-            Throw New Exception("Could not find stored procedure '" & proc & "'.")
-        End If
-        Dim declared = Regex.Matches(If(vals.Count > 1, CStr(vals(1)), ""), "@[\w@#$]+")
+        Dim stmt = "", decl = "", first = vals.Count, handle = 0
+        Select Case id
+            Case 10
+                stmt = CStr(vals(0))
+                If vals.Count > 1 Then decl = CStr(vals(1))
+                first = 2
+            Case 11, 13
+                handle = prepared.Count + 1
+                While prepared.ContainsKey(handle)
+                    handle += 1
+                End While
+                prepared(handle) = {CStr(vals(1) & ""), CStr(vals(2))}
+                decl = prepared(handle)(0)
+                If id = 13 Then stmt = prepared(handle)(1) : first = 3
+            Case 12
+                decl = prepared(CInt(vals(0)))(0)
+                stmt = prepared(CInt(vals(0)))(1)
+                first = 1
+            Case 15
+                prepared.Remove(CInt(vals(0)))
+            Case Else
+                Throw New Exception("Could not find stored procedure id " & id & ".")
+        End Select
+        Dim declared = Regex.Matches(decl, "@[\w@#$]+")
         Dim pars As New Dictionary(Of String, Object)(StringComparer.OrdinalIgnoreCase)
-        For i = 2 To vals.Count - 1
+        For i = first To vals.Count - 1
             Dim n = names(i)
-            If n = "" AndAlso i - 2 < declared.Count Then n = declared(i - 2).Value
+            If n = "" AndAlso i - first < declared.Count Then n = declared(i - first).Value
             pars(n) = vals(i)
         Next
-        Execute(CStr(vals(0)), pars, True)
+        Execute(stmt, pars, True, handle)
     End Sub
 
     ' One value of an RPC parameter as SQLite keeps it: Long, Double, String, Byte() or DBNull;
@@ -285,7 +309,7 @@ Class Session
     End Function
 
     ' Runs a batch or an sp_executesql statement: one DONE (DONEINPROC in a procedure) per statement.
-    Private Sub Execute(sql As String, pars As Dictionary(Of String, Object), inProc As Boolean)
+    Private Sub Execute(sql As String, pars As Dictionary(Of String, Object), inProc As Boolean, Optional handle As Integer = 0)
         Dim doneTok = If(inProc, &HFF, &HFD), failed = False
         Dim stmts = db.Prepare(sql)
         For i = 0 To stmts.Count - 1
@@ -321,6 +345,8 @@ Class Session
         If stmts.Count = 0 AndAlso Not inProc Then Done(&HFD, 0, 0, 0)
         If inProc Then
             out.B(&H79) : out.I32(0)
+            ' The handle of a prepared statement goes back as the output parameter (RETURNVALUE).
+            If handle > 0 Then out.B(&HAC) : out.U16(0) : out.B(0) : out.B(1) : out.I32(0) : out.U16(0) : out.B(&H26) : out.B(4) : out.B(4) : out.I32(handle)
             Done(&HFE, If(failed, 2, 0), 0, 0)
         End If
     End Sub
