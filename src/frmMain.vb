@@ -12,6 +12,7 @@ Public Class frmMain
                 cboRoutines.Items.Add(m.Name)
             End If
         Next
+        cboRoutines.SelectedIndex = 0
     End Sub
 
     ''' <summary>
@@ -21,7 +22,8 @@ Public Class frmMain
     Private Sub btnStart_Click(ByVal sender As Object, ByVal e As EventArgs) Handles btnStart.Click
         Dim routine = GetType(modMain).GetMethod(cboRoutines.Text)
         If routine Is Nothing Then Exit Sub
-        Dim strDest As String = "Data Source=" & txtDestServer.Text & ";Initial Catalog=" & txtDestDatabase.Text & ";Integrated Security=SSPI;"
+        ' The Windows login where there is one; elsewhere (Mono) a SQL login, as no Windows login can be had.
+        Dim strDest As String = "Data Source=" & txtDestServer.Text & ";Initial Catalog=" & txtDestDatabase.Text & ";Integrated Security=" & (Environment.OSVersion.Platform = PlatformID.Win32NT) & ";"
         Dim conDest As New SqlClient.SqlConnection(strDest)
         Dim conSrc As Object
         If routine.GetParameters()(0).ParameterType Is GetType(Odbc.OdbcConnection) Then
