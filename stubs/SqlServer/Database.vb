@@ -12,7 +12,7 @@ Class Database
     Implements IDisposable
 
     Public ReadOnly Name As String
-    Private ReadOnly folder As String
+    Private ReadOnly folder As String, dbFile As String
     Private ReadOnly con As SqliteConnection
     Private current As SqliteCommand
     Private ReadOnly loaded As New Dictionary(Of String, String)(StringComparer.OrdinalIgnoreCase)
@@ -22,16 +22,17 @@ Class Database
     Private Sub New(name As String, folder As String, source As String)
         Me.Name = name
         Me.folder = folder
-        con = New SqliteConnection(New SqliteConnectionStringBuilder With {.DataSource = source, .Pooling = folder Is Nothing}.ToString())
+        dbFile = source
+        con = New SqliteConnection(New SqliteConnectionStringBuilder With {.DataSource = source, .Pooling = False}.ToString())
         con.Open()
-        If folder Is Nothing Then Exec("PRAGMA journal_mode=WAL")
     End Sub
 
     Shared Function Open(name As String) As Database
         Dim dir = FolderOf(name)
         If dir IsNot Nothing Then Return New Database(name, dir, ":memory:")
+        If name.Contains("/") OrElse name.Contains("\") Then Throw New Exception("Cannot open database """ & name & """ requested by the login: no such folder (a name reaches the server with at most 128 characters).")
         Dim file = name
-        For Each c In Path.GetInvalidFileNameChars().Concat({"\"c, ":"c})
+        For Each c In Path.GetInvalidFileNameChars()
             file = file.Replace(c, "_"c)
         Next
         file &= ".db"
@@ -71,6 +72,8 @@ Class Database
 
     Function Run(stmt As List(Of String), pars As Dictionary(Of String, Object)) As Result
         Dim toks = Rewrite(stmt, folder IsNot Nothing), res As New Result
+        ' A database file deleted while connections stay open (pooled by the client) starts anew.
+        If folder Is Nothing AndAlso Not IO.File.Exists(dbFile) Then con.Close() : con.Open()
         If folder IsNot Nothing Then
             For Each t In toks.Where(Function(x) x.StartsWith("["))
                 Dim file = FindFile(t.Substring(1, t.Length - 2))
