@@ -1,6 +1,7 @@
 ' Stand-in for SQL Server, used only where no SQL Server runs: one client connection, speaking the
 ' part of TDS 7.4 that Mono's SqlClient and FreeTDS's ODBC driver use (PRELOGIN without
-' encryption, LOGIN7, SQL batches, sp_executesql, attention, result sets, row counts, errors).
+' encryption, LOGIN7, SQL batches, sp_executesql and FreeTDS's sp_prepare family, attention,
+' result sets, row counts, errors).
 Imports System.Net.Sockets
 Imports System.Numerics
 
