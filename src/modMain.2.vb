@@ -123,7 +123,7 @@ Partial Module modMain
 
                         If IsNumeric(Trim(range1)) AndAlso IsNumeric(Trim(range2)) Then
                             For block1 As Integer = start To stop_Renamed
-                                Sql = "INSERT INTO SubdivisionUnits (SubdivisionID, Block, Lot, Notes) VALUES (" & SubID & ", '" & SqlSafe(block1.ToString) & "', '" & SqlSafe(r1) & "', '" & SqlSafe(t) & "')"
+                                Sql = "INSERT INTO SubdivisionUnits (SubdivisionID, Block, Lot, Notes) VALUES (" & SubID & ", '" & SqlSafe(block1.ToString) & "', '" & SqlSafe(Trim(r1)) & "', '" & SqlSafe(t) & "')"
                                 cmdDest.CommandText = Sql
                                 cmdDest.ExecuteNonQuery()
                             Next
