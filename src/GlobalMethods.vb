@@ -4,10 +4,6 @@
 ''' </summary>
 Public Module GlobalMethods
 
-    ' The document ConvertLWMarriageAmendments names in its exception log entries.
-    Public CurrentDocID As Integer
-    Public CurrentDocNum As String = String.Empty
-
     ''' <summary>
     ''' Shows the message in the status line. A phase message (isPhase) also goes to the log.
     ''' </summary>

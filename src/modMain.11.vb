@@ -1006,7 +1006,7 @@ Partial Module modMain
             Try
                 DataController.MarriageParty.StoreMarriageParties(brideSet)
             Catch ex As Exception
-                WriteConversionLog(GlobalMethods.CurrentDocID, GlobalMethods.CurrentDocNum, "", "", "", "Exception occurred writing bride record", "Marriage Licenses", "Conversion", "")
+                WriteConversionLog(ApdocId, strValue, "", "", "", "", "Exception occurred writing bride record", "Marriage Licenses", "Conversion")
             End Try
 
             ' insertID becomes the PartyID of the father and mother written just below. It must be
@@ -1589,7 +1589,7 @@ Partial Module modMain
             Try
                 DataController.MarriageParty.StoreMarriageParties(bodySet)
             Catch ex As Exception
-                WriteConversionLog(GlobalMethods.CurrentDocID, GlobalMethods.CurrentDocNum, "", "", "", "Exception occurred writing groom record", "Marriage Licenses", "Conversion", "")
+                WriteConversionLog(ApdocId, strValue, "", "", "", "", "Exception occurred writing groom record", "Marriage Licenses", "Conversion")
             End Try
 
             ' This overwrites insertID with the second party's identity. The parents written below
