@@ -508,8 +508,8 @@ Partial Module modMain
                     End If
                     DataController.EventLogProvider.StoreEventLogs(listEvents)
 
-                    ' Check for Instrument
-                    Dim intInstID As Integer = GlobalMethods.GetInstID(conDest, strInstName)
+                    ' Check for Instrument, by the name as it is stored (cut to 50 below)
+                    Dim intInstID As Integer = GlobalMethods.GetInstID(conDest, Left(strInstName, 50))
                     If intInstID = 0 Then
                         ' We need to add this instrument in
                         If strInstName.Length > 50 Then
