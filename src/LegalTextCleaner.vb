@@ -4,9 +4,9 @@ Public Class LegalTextCleaner
     ''' Maps the legal fields by name. TRS holds a section/township/range legal and Plats a platted
     ''' one, each as "label: value" parts like the export's "B:123 P:45": "S: 12 T: 3N R: 45W" or
     ''' "Lot: 5 Block: 2 Sub: ORIGINAL TOWN". A TRS without labels may be "12-3N-45W" or
-    ''' "12 3N 45W". A TRS or Plats value with any part not recognised is added whole to the notes
-    ''' on its own line, so no legal text is lost. Section, township, range, lot and block are cut
-    ''' to their Legals columns after the loop, and each cut is logged.
+    ''' "12 3N 45W" (numbers, N/S and E/W). A TRS or Plats value with any part not recognised is
+    ''' added whole to the notes on its own line, so no legal text is lost. Section, township,
+    ''' range, lot and block are cut to their Legals columns after the loop, and each cut is logged.
     ''' </summary>
     Public Shared Function Clean(ByVal dirtyFields As List(Of DirtyFieldData)) As CleanedUpLegal
         Dim cleanLegal As New CleanedUpLegal
@@ -26,7 +26,7 @@ Public Class LegalTextCleaner
                     Dim parts = Text.RegularExpressions.Regex.Matches(value, "\b([A-Za-z]+)\s*:\s*(.*?)\s*(?=\b[A-Za-z]+\s*:|$)")
                     Dim plain() As String = value.Split(New Char() {"-"c, " "c}, StringSplitOptions.RemoveEmptyEntries)
                     Dim allKnown As Boolean = parts.Count > 0
-                    If parts.Count = 0 AndAlso dirtyField.FieldName = "TRS" AndAlso plain.Length = 3 Then
+                    If parts.Count = 0 AndAlso dirtyField.FieldName = "TRS" AndAlso Text.RegularExpressions.Regex.IsMatch(value, "^\d+[- ]+\d+[NS]?[- ]+\d+[EW]?$", Text.RegularExpressions.RegexOptions.IgnoreCase) Then
                         cleanLegal.Sec = plain(0)
                         cleanLegal.Twp = plain(1)
                         cleanLegal.Rge = plain(2)
