@@ -27,7 +27,7 @@ Public Module TestEnvironment
         info.RedirectStandardOutput = True
         server = Process.Start(info)
         server.StandardOutput.ReadLine()
-        AddHandler AppDomain.CurrentDomain.ProcessExit, Sub() server.Kill()
+        AddHandler AppDomain.CurrentDomain.DomainUnload, Sub() server.Kill()
     End Sub
 
     ''' <summary>A new empty database on the stand-in, its name returned.</summary>
