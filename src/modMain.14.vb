@@ -477,7 +477,7 @@ Partial Module modMain
 
         UpdateStatus("Loading Titles for Lien Doc fix...", True)
         'get titles table
-        strSelect = "SELECT DISTINCT TTL_TITLE_NBR, TTL_DMGE_CODE FROM TTLRTITLE.csv'"
+        strSelect = "SELECT DISTINCT TTL_TITLE_NBR, TTL_DMGE_CODE FROM TTLRTITLE.csv"
         SplitCmd.CommandText = strSelect
         SplitAdapter.SelectCommand = SplitCmd
         SplitAdapter.Fill(SplitTable)
