@@ -5,8 +5,8 @@ Imports ConversionStorage
 Partial Module modMain
 
     ''' <summary>
-    ''' ConvertImagesDorvevoOriginal takes this as the page count for every document it converts,
-    ''' whatever GetDocPageCount returns.
+    ''' The pages split for the current document; ConvertImagesDorvevoOriginal takes this as its page
+    ''' count, whatever GetDocPageCount returns.
     ''' </summary>
     Friend iActualPageCount As Integer
 
@@ -192,11 +192,11 @@ Partial Module modMain
                         strTiffPath = strImagePath & strRelPath
 
                         UpdateStatus("Converting images for doc " & strFileName, False)
+                        strTiffName = strFileName & "-" & strPgNum & ".tif"
                         ' No separator is added, so each ImageID entry must join directly onto
                         ' txtSrcImages.
                         If File.Exists(strImage & strFilePath) Then
                             If Not Directory.Exists(strTiffPath) Then Directory.CreateDirectory(strTiffPath)
-                            strTiffName = strFileName & "-" & strPgNum & ".tif"
 
                             ' Copy overwrites an existing target and logs only if that throws;
                             ' Copy-skip and Move throw when the target exists, which is logged as
@@ -451,6 +451,7 @@ Partial Module modMain
                 End If
 
                 Dim intPgCount As Integer = GetDocPageCount(conDest, lngDocID)
+                iActualPageCount = Directory.GetFiles(strTempTiffPath, strFileName & "-*.tif").Length
                 Dim intPgNum As Integer
                 Dim intImageType As Integer = 1
                 ' Both branches set the count to iActualPageCount, so the stored count only

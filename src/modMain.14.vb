@@ -359,13 +359,13 @@ Partial Module modMain
                 strPath = strDeptName & "\" & Format(daDate, "yyyy\\MMM\\dd")
                 strDest = strImageFolder & strPath
                 UpdateStatus("Converting images for doc " & strDocNumber, False)
+                ' For example, document "12345" page 3 becomes "12345-0003.tif".
+                strFileDestName = strDocNumber & "-" & pageStr & ".tif"
                 If File.Exists(strLocation) Then
 
                     If Not Directory.Exists(strDest) Then
                         Directory.CreateDirectory(strDest)
                     End If
-                    ' For example, document "12345" page 3 becomes "12345-0003.tif".
-                    strFileDestName = strDocNumber & "-" & pageStr & ".tif"
                     If frmMain.radCopy.Checked = True Then
                         If IO.File.Exists(strDest & "\" & strFileDestName) Then
                             Try
