@@ -91,6 +91,8 @@ Partial Module modMain
                     iSortOrder = 0
                 End If
                 iSortOrder = iSortOrder + 1
+                'Save the last document number and ID
+                strLastFileNo = internalID
 
                 If iDocID > 0 Then
                     p = New ConversionStorage.Domain.Party
@@ -141,9 +143,6 @@ Partial Module modMain
                     ConversionStorage.DataController.ConversionLogProvider.StoreConversionLog(log)
                 End If
             End If
-
-            'Save the last document number and ID
-            strLastFileNo = internalID
         Loop
         rsSrc.Close()
 
@@ -153,6 +152,7 @@ Partial Module modMain
         daDest.Fill(dt)
 
         rsSrc = cmdSrc.ExecuteReader()
+        strLastFileNo = String.Empty
 
         Do While rsSrc.Read()
 
@@ -196,6 +196,8 @@ Partial Module modMain
                     iSortOrder = 0
                 End If
                 iSortOrder = iSortOrder + 1
+                'Save the last document number and ID
+                strLastFileNo = internalID
 
                 If iDocID > 0 Then
                     p = New ConversionStorage.Domain.Party
@@ -246,9 +248,6 @@ Partial Module modMain
                     ConversionStorage.DataController.ConversionLogProvider.StoreConversionLog(log)
                 End If
             End If
-
-            'Save the last document number and ID
-            strLastFileNo = internalID
         Loop
         rsSrc.Close()
 
