@@ -359,13 +359,13 @@ Partial Module modMain
                 strPath = strDeptName & "\" & Format(daDate, "yyyy\\MMM\\dd")
                 strDest = strImageFolder & strPath
                 UpdateStatus("Converting images for doc " & strDocNumber, False)
+                ' For example, document "12345" page 3 becomes "12345-0003.tif".
+                strFileDestName = strDocNumber & "-" & pageStr & ".tif"
                 If File.Exists(strLocation) Then
 
                     If Not Directory.Exists(strDest) Then
                         Directory.CreateDirectory(strDest)
                     End If
-                    ' For example, document "12345" page 3 becomes "12345-0003.tif".
-                    strFileDestName = strDocNumber & "-" & pageStr & ".tif"
                     If frmMain.radCopy.Checked = True Then
                         If IO.File.Exists(strDest & "\" & strFileDestName) Then
                             Try
@@ -477,7 +477,7 @@ Partial Module modMain
 
         UpdateStatus("Loading Titles for Lien Doc fix...", True)
         'get titles table
-        strSelect = "SELECT DISTINCT TTL_TITLE_NBR, TTL_DMGE_CODE FROM TTLRTITLE.csv'"
+        strSelect = "SELECT DISTINCT TTL_TITLE_NBR, TTL_DMGE_CODE FROM TTLRTITLE.csv"
         SplitCmd.CommandText = strSelect
         SplitAdapter.SelectCommand = SplitCmd
         SplitAdapter.Fill(SplitTable)
