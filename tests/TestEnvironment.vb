@@ -22,7 +22,7 @@ Public Module TestEnvironment
         listener.Start()
         Port = CType(listener.LocalEndpoint, Net.IPEndPoint).Port
         listener.Stop()
-        Dim info As New ProcessStartInfo("dotnet", """" & Path.Combine(repo, "stubs", "SqlServer", "bin", "Debug", "net10.0", "SqlServer.dll") & """ --data """ & Path.Combine(Root, "data") & """ --port " & Port)
+        Dim info As New ProcessStartInfo("dotnet", """" & Path.Combine(repo, "stubs", "SqlServer", "bin", "Debug", "net10.0", "SqlServer.dll") & """ --data """ & Path.Combine(Root, "data") & """ --port " & Port & " --parent " & Process.GetCurrentProcess().Id)
         info.UseShellExecute = False
         info.RedirectStandardOutput = True
         server = Process.Start(info)

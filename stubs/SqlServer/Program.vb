@@ -1,7 +1,8 @@
 ' Stand-in for SQL Server and for the Microsoft Text Driver, used only where no SQL Server runs.
 ' A small TDS server on 127.0.0.1 that keeps each database in a SQLite file of its data folder
 ' and serves a folder of .csv/.txt files, named as the database, as read-only tables.
-' Start: dotnet SqlServer.dll --data <folder> [--port 1433]; it prints one line when it listens.
+' Start: dotnet SqlServer.dll --data <folder> [--port 1433] [--parent <pid>]; it prints one line
+' when it listens, and with --parent it ends when that process has ended.
 Imports System.Net
 Imports System.Net.Sockets
 Imports System.Threading
@@ -14,6 +15,15 @@ Module Program
         For i = 0 To args.Length - 2
             If args(i) = "--data" Then DataFolder = args(i + 1)
             If args(i) = "--port" Then port = CInt(args(i + 1))
+            If args(i) = "--parent" Then
+                Dim parent = Process.GetProcessById(CInt(args(i + 1)))
+                Dim watch As New Thread(Sub()
+                                            parent.WaitForExit()
+                                            Environment.Exit(0)
+                                        End Sub)
+                watch.IsBackground = True
+                watch.Start()
+            End If
         Next
         If DataFolder Is Nothing Then
             Console.Error.WriteLine("usage: SqlServer --data <folder> [--port 1433]")
