@@ -4,20 +4,6 @@
 ''' </summary>
 Public Class OleDbSourceTests
 
-    ' A source database holding the given tables and rows.
-    Private Shared Function Source(ByVal ParamArray sql() As String) As String
-        Dim db = NewDatabase("Src")
-        For Each s In sql
-            Exec(db, s)
-        Next
-        Return db
-    End Function
-
-    ' Each row's values joined by "|".
-    Private Shared Function Values(ByVal db As String, ByVal sql As String) As List(Of String)
-        Return Rows(db, sql).Cast(Of DataRow)().Select(Function(r) String.Join("|", r.ItemArray.Select(Function(v) (v & "").ToString()))).ToList()
-    End Function
-
     Private Const SubdivP As String = "CREATE TABLE SUBDIVP (SubCode nvarchar(10), Category nvarchar(5), Value nvarchar(200), SubdivisionName nvarchar(100))"
     Private Const Items As String = "CREATE TABLE tblTransactionItem (TransactionItemId int, InstrumentNumber nvarchar(20), DocLink nvarchar(20), RecordDate datetime)"
     Private Const DocLegal As String = "CREATE TABLE tblDocLegal (TransactionItemId int, xxInstrumentNumber nvarchar(20), xxCity nvarchar(50), Subdivision nvarchar(100), Block nvarchar(20), Lot nvarchar(50), PropertySection nvarchar(20), Township nvarchar(20), Range nvarchar(20), LegalDescription nvarchar(max), SubdivisionComment nvarchar(max))"

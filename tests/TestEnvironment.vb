@@ -37,6 +37,15 @@ Public Module TestEnvironment
         Return prefix & counter
     End Function
 
+    ''' <summary>A new source database holding the given tables and rows.</summary>
+    Public Function Source(ByVal ParamArray sql() As String) As String
+        Dim db = NewDatabase("Src")
+        For Each s In sql
+            Exec(db, s)
+        Next
+        Return db
+    End Function
+
     ''' <summary>A new destination database made from the schema script, with the lookup rows
     ''' given as SQL.</summary>
     Public Function NewDestination(ByVal ParamArray seed() As String) As String
@@ -70,6 +79,11 @@ Public Module TestEnvironment
             da.Fill(dt)
         End Using
         Return dt.Rows
+    End Function
+
+    ''' <summary>Each row's values joined by "|".</summary>
+    Public Function Values(ByVal db As String, ByVal sql As String) As List(Of String)
+        Return Rows(db, sql).Cast(Of DataRow)().Select(Function(r) String.Join("|", r.ItemArray.Select(Function(v) (v & "").ToString()))).ToList()
     End Function
 
     Public Function Scalar(ByVal db As String, ByVal sql As String) As Object

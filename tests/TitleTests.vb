@@ -7,20 +7,6 @@ Imports System.Security.Cryptography
 ''' </summary>
 Public Class TitleTests
 
-    ' A source database holding the given tables and rows.
-    Private Shared Function Source(ByVal ParamArray sql() As String) As String
-        Dim db = NewDatabase("Src")
-        For Each s In sql
-            Exec(db, s)
-        Next
-        Return db
-    End Function
-
-    ' Each row's values joined by "|".
-    Private Shared Function Values(ByVal db As String, ByVal sql As String) As List(Of String)
-        Return Rows(db, sql).Cast(Of DataRow)().Select(Function(r) String.Join("|", r.ItemArray.Select(Function(v) (v & "").ToString()))).ToList()
-    End Function
-
     ' Runs the routine from the window and checks that it ran to its end.
     Private Shared Function Run(ByVal routine As String, ByVal dest As String, Optional ByVal textFolder As String = "", Optional ByVal srcData As String = "") As List(Of String)
         Dim log = RunRoutine(routine, dest, textFolder:=textFolder, srcData:=If(srcData = "", NewDatabase("Src"), srcData))
