@@ -107,14 +107,15 @@ Public Class MarriageLicenseTextCleaner
                     Dim tmpAdd As String = resAddress
 
                     ' Only a value whose last 4 characters are numeric gets a zip and state taken
-                    ' off. Otherwise the whole value goes to the city and street split.
+                    ' off. Otherwise the whole value goes to the city and street split. A value
+                    ' with no space, such as a bare "62701", is all zip.
                     If IsNumeric(Right(tmpAdd, 4)) Then
-                        resZip = tmpAdd.Substring(tmpAdd.LastIndexOf(" "), tmpAdd.Length - tmpAdd.LastIndexOf(" "))
+                        resZip = tmpAdd.Substring(tmpAdd.LastIndexOf(" ") + 1)
                         tmpAdd = Trim(tmpAdd.Substring(0, tmpAdd.Length - resZip.Length))
                         resZip = Trim(resZip)
 
                         If tmpAdd.Contains(" ") Then
-                            resState = tmpAdd.Substring(tmpAdd.LastIndexOf(" "), tmpAdd.Length - tmpAdd.LastIndexOf(" "))
+                            resState = tmpAdd.Substring(tmpAdd.LastIndexOf(" ") + 1)
                             tmpAdd = Trim(tmpAdd.Substring(0, tmpAdd.LastIndexOf(" ")))
                         End If
                     End If

@@ -44,9 +44,9 @@ Public Class MarriagePartyTextCleaner
                     End If
                     cleanMarriageParty.SSN = ssn
                 Case "MarriageCount"
-                    ' The text is converted to a number implicitly, so an empty or non-numeric
-                    ' value throws here.
-                    Dim count As Int32 = dirtyField.SingleValue
+                    ' Val reads the leading number, as the callers do; empty or non-numeric text
+                    ' gives 0.
+                    Dim count As Int32 = Val(dirtyField.SingleValue)
                     cleanMarriageParty.MarriageCount = count
                 Case "DateEnded"
                     Dim theDate As String = dirtyField.SingleValue
@@ -71,10 +71,10 @@ Public Class MarriagePartyTextCleaner
                     Dim endReason As String = dirtyField.SingleValue
                     cleanMarriageParty.PreviousEndReason = endReason
                 Case "Education"
-                    Dim ed As Integer = dirtyField.SingleValue
+                    Dim ed As Integer = Val(dirtyField.SingleValue)
                     cleanMarriageParty.Education = ed
                 Case "College"
-                    Dim ed As Integer = dirtyField.SingleValue
+                    Dim ed As Integer = Val(dirtyField.SingleValue)
                     cleanMarriageParty.College = ed
                 Case "FullName"
                     Dim fullName As String = dirtyField.SingleValue
@@ -107,7 +107,7 @@ Public Class MarriagePartyTextCleaner
                 Case "BirthName"
                     cleanMarriageParty.BirthName = dirtyField.SingleValue
                 Case "Type"
-                    Dim pType As Int32 = dirtyField.SingleValue
+                    Dim pType As Int32 = Val(dirtyField.SingleValue)
                     cleanMarriageParty.PartyType = pType
                 ' ConvertMarriageLicenses sends the names in parts and these fields, under their
                 ' own names.
