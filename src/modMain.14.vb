@@ -623,6 +623,7 @@ Partial Module modMain
 
         Loop
         ImportReader.Close()
+        cnImport.Close()
 
         BCmd.Dispose()
         SplitCmd.Dispose()
