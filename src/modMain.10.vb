@@ -1512,14 +1512,14 @@ Partial Module modMain
             Dim WitOneState As String = String.Empty
             Dim WitOneStateID As Integer = 0
 
-            ' The name is split only when it contains a comma. Name then keeps the whole text,
+            ' Name keeps the whole text. The name is split only when it contains a comma:
             ' LastName the part before the comma, and FirstName the first word after it. "DOE,
             ' JANE Q" gives Name "DOE, JANE Q", last "DOE" and first "JANE"; the middle part
-            ' is not stored.
+            ' is not stored. "JANE DOE" gives Name "JANE DOE" and no first or last name.
             If Not IsDBNull(drSrc("MWIT1NAME")) Then
                 WitOneName = Trim(drSrc("MWIT1NAME"))
+                strWit1Name = WitOneName
                 If WitOneName.Contains(",") Then
-                    strWit1Name = WitOneName
                     WitOneLastName = WitOneName.Substring(0, WitOneName.IndexOf(","))
                     WitOneName = Trim(Right(WitOneName, WitOneName.Length - (WitOneName.IndexOf(",") + 1)))
                     If WitOneName.Contains(" ") Then
@@ -1565,8 +1565,8 @@ Partial Module modMain
             ' Same splitting and write rules as the first witness.
             If Not IsDBNull(drSrc("MWIT2NAME")) Then
                 WitTwoName = Trim(drSrc("MWIT2NAME"))
+                strWit2Full = WitTwoName
                 If WitTwoName.Contains(",") Then
-                    strWit2Full = WitTwoName
                     WitTwoLastName = WitTwoName.Substring(0, WitTwoName.IndexOf(","))
                     WitTwoName = Trim(Right(WitTwoName, WitTwoName.Length - (WitTwoName.IndexOf(",") + 1)))
                     If WitTwoName.Contains(" ") Then
@@ -1609,8 +1609,8 @@ Partial Module modMain
 
             If Not IsDBNull(drSrc("MPSNPRFNME")) Then
                 strSpecialProxyName = Trim(drSrc("MPSNPRFNME"))
+                strSpecialProxyFull = strSpecialProxyName
                 If strSpecialProxyName.Contains(",") Then
-                    strSpecialProxyFull = strSpecialProxyName
                     strSpecialProxyLastName = strSpecialProxyName.Substring(0, strSpecialProxyName.IndexOf(","))
                     strSpecialProxyName = Trim(Right(strSpecialProxyName, strSpecialProxyName.Length - (strSpecialProxyName.IndexOf(",") + 1)))
                     If strSpecialProxyName.Contains(" ") Then
@@ -1628,9 +1628,8 @@ Partial Module modMain
                 intSpecialProxyState = GlobalMethods.GetStateID(conDest, strSpecialProxyState)
             End If
             If Not IsDBNull(drSrc("MPSNPRZIP")) Then strZipSpec = Trim(drSrc("MPSNPRZIP"))
-            ' The proxy is written only when its name contained a comma, because only then is
-            ' strSpecialProxyFull filled. Title, street, city, state and zip are read either
-            ' way but go unused without a name.
+            ' The proxy is written only when it has a name, split as a witness's is. Title,
+            ' street, city, state and zip are read either way but go unused without a name.
             If Not String.IsNullOrEmpty(strSpecialProxyFull) Then
                 strSQL = "INSERT INTO MarriageWitnesses ([Name], [City], [State], [FirstName], [LastName], [Title], [Zip], [Street], [Type], [LicenseID]) VALUES (@Name, @City, @State, @FirstName, @LastName, @Title, @Zip, @Street, 4, @LicenseID)"
                 cmd.CommandText = strSQL

@@ -1771,12 +1771,13 @@ Partial Module modMain
             witState1 = String.Empty
             witState1Id = 0
 
-            ' A witness name is split only on a comma. "DOE, JANE M" gives LastName "DOE",
-            ' FirstName "JANE" and Name "DOE, JANE M", and the middle part is dropped.
+            ' Name keeps the whole witness name, which is split only on a comma. "DOE, JANE M"
+            ' gives LastName "DOE", FirstName "JANE" and Name "DOE, JANE M", and the middle part
+            ' is dropped. "JANE DOE" gives Name "JANE DOE" and no first or last name.
             If Not IsDBNull(odrSource("AWIT1NAME")) Then
                 witName1 = Trim(CStr(odrSource("AWIT1NAME")))
+                witFullName1 = witName1
                 If (witName1.Contains(",")) Then
-                    witFullName1 = witName1
                     witLName1 = witName1.Substring(0, witName1.IndexOf(","))
 
                     witName1 = Trim(Right(witName1, witName1.Length - (witName1.IndexOf(",") + 1)))
@@ -1833,8 +1834,8 @@ Partial Module modMain
 
             If Not IsDBNull(odrSource("AWIT2NAME")) Then
                 witName2 = Trim(CStr(odrSource("AWIT2NAME")))
+                witFullName2 = witName2
                 If (witName2.Contains(",")) Then
-                    witFullName2 = witName2
                     witLName2 = witName2.Substring(0, witName2.IndexOf(","))
 
                     witName2 = Trim(Right(witName2, witName2.Length - (witName2.IndexOf(",") + 1)))
@@ -1889,8 +1890,8 @@ Partial Module modMain
             ' kept.
             If Not IsDBNull(odrSource("APSNPRFNME")) Then
                 witBName = Trim(CStr(odrSource("APSNPRFNME")))
+                witBFullName = witBName
                 If (witBName.Contains(",")) Then
-                    witBFullName = witBName
                     witBLastName = witBName.Substring(0, witBName.IndexOf(","))
 
                     witBName = Trim(Right(witBName, witBName.Length - (witBName.IndexOf(",") + 1)))
@@ -1925,8 +1926,7 @@ Partial Module modMain
                 witBZip = Trim(CStr(odrSource("APSNPRZIP")))
             End If
 
-            ' This record is written only when the name contained a comma, since that is the only
-            ' time witBFullName is filled.
+            ' This record is written only when there is a name.
             If Not String.IsNullOrEmpty(witBFullName) Then
                 strSqlWIT = "INSERT INTO MarriageWitnesses ([Name], [City], [State], [FirstName], [LastName], [Title], [Zip], [Street], [Type], [LicenseID]) VALUES (@Name, @City, @State, @FirstName, @LastName, @Title, @Zip, @Street, @Type, @LicenseID)"
                 cmdDestination.CommandText = strSqlWIT

@@ -19,7 +19,7 @@ Public Class MarriageTests
     Private Const Parties As String = "SELECT LicenseID, Type, LastName, FirstName, MiddleName, Suffix, SSN, Street, City, State, POB, ResidenceCounty, DOB, RaceID, " &
         "DateEnded, ApproximateEndDate, EndReasonID, MarrigeCount, Education, College, MaidenName FROM MarriageParties ORDER BY PartyID"
     Private Const Parents As String = "SELECT PartyID, Type, FullName, FirstName, MiddleName, LastName, MaidenName, City, State, POB FROM MarriagePartyParents ORDER BY PartyID, Type"
-    Private Const Witnesses As String = "SELECT LicenseID, Type, Name, FirstName, LastName, City, State, Title, Street, Zip FROM MarriageWitnesses ORDER BY LicenseID, Type"
+    Private Const Witnesses As String = "SELECT LicenseID, Type, Name, FirstName, LastName, City, State, Title, Street, Zip FROM MarriageWitnesses ORDER BY LicenseID, Type, Name"
 
     ' A text source folder holding the file: a row of the couple for each change given.
     Private Shared Function Source(ByVal file As String, ByVal ParamArray changes() As String) As String
@@ -143,16 +143,17 @@ Public Class MarriageTests
         Assert.Equal({"||", "1990-01-02||1998-2000"}, Values(dest, "SELECT DOB, DateEnded, ApproximateEndDate FROM MarriageParties WHERE Type = 2 ORDER BY PartyID"))
     End Sub
 
-    <Fact>
-    Public Sub NamesAreSplitOnlyAtACommaAndUnknownLookupsGiveZero()
+    <Theory, InlineData("ConvertLWMarriageLicenses", "MARRIAGEP.csv"), InlineData("ConvertLWMarriageAmendments", "MARAMENDP.csv")>
+    Public Sub NamesAreSplitOnlyAtACommaAndUnknownLookupsGiveZero(ByVal routine As String, ByVal file As String)
         Dim dest = Destination()
-        Run("ConvertLWMarriageAmendments", dest, Source("MARAMENDP.csv",
-            "BRNAME=JANE DOE|BRSSN=12345|BRMRNUM=2 PRIOR|BRMREND=ANNULLED|BRRACE=PURPLE|BRST=Wyoming|BRBRTHPLC=|BRFNAME=DOE JOHN|BRMMDNAME=|WIT1NAME=AL BROWN|WIT2NAME=DOE,|WIT2CTY=CODY|PSNPRFNME=ED GRAY"))
+        Run(routine, dest, Source(file,
+            "BRNAME=JANE DOE|BRSSN=12345|BRMRNUM=2 PRIOR|BRMREND=ANNULLED|BRRACE=PURPLE|BRST=Wyoming|BRBRTHPLC=|BRFNAME=DOE JOHN|BRMMDNAME=|WIT1NAME=AL BROWN|WIT2NAME=CY WEST|WIT2CTY=CODY|PSNPRFNME=ED GRAY",
+            "RECPNUM=2|WIT1NAME=DOE,|WIT2NAME=DOE,|PSNPRFNME="))
         Assert.Equal("1|2|||||12345|12 #4 N ELM ST|LARAMIE|1|0|ALBANY|1990-01-02|0|2012-01-01||0|2|12|4|ROE", Values(dest, Parties)(0))
-        Assert.Equal({"1|JANE DOE", "2|JANE DOE"}, Values(dest, "SELECT DocumentID, PartyName FROM Parties WHERE PartyType = 2 ORDER BY PartyID"))
+        Assert.Equal({"1|JANE DOE", "2|JANE DOE"}, Values(dest, "SELECT DocumentID, PartyName FROM Parties WHERE PartyType = 2 AND DocumentID < 3 ORDER BY PartyID"))
         Assert.Equal({"1|1|DOE JOHN SR||||", "1|2|||||"}, Values(dest, "SELECT PartyID, Type, FullName, FirstName, MiddleName, LastName, MaidenName FROM MarriagePartyParents WHERE PartyID = 1 ORDER BY Type"))
-        ' A witness without a comma is stored without names; "DOE," and a proxy without a comma are not stored.
-        Assert.Equal({"1|1||||CASPER|1|||"}, Values(dest, Witnesses))
+        ' A witness or the proxy without a comma keeps the whole name, unsplit; a witness "DOE," is not stored.
+        Assert.Equal({"1|1|AL BROWN|||CASPER|1|||", "1|1|CY WEST|||CODY|0|||", "1|4|ED GRAY|||RAWLINS|1|MR|1 MAIN|82301"}, Values(dest, Witnesses))
     End Sub
 
     <Fact>
