@@ -503,10 +503,13 @@ Partial Module modMain
             l.ResidenceZip = c.ResidenceZip
             l.RecordedDate = c.RecordedDate
             lstLicenses.Add(l)
+            ' A license that cannot be stored is logged and the rest of the record (parties,
+            ' parents, witnesses, proxy) skipped, as all of it hangs on the license's ID.
             Try
                 DataController.MarriageLicense.StoreLicenses(lstLicenses)
             Catch ex As Exception
-
+                GlobalMethods.WriteConversionLog(intCurrentDocumentID, strDocNumber, "", "", ex.Message, "", "Exception occurred writing marriage license record", "Marriage Licenses", "Conversion")
+                Continue Do
             End Try
 
             '*** Find out ID of license just entered
@@ -865,6 +868,9 @@ Partial Module modMain
                 Dim strNotes As String = "Exception occurred writing bride record"
                 Dim strLocation As String = "Marriage Licenses"
                 Dim strEventTitle As String = String.Empty
+                ' Logged, and the rest of the record skipped: the parents hang on this party's ID.
+                GlobalMethods.WriteConversionLog(intCurrentDocumentID, strDocNumber, "", "", ex.Message, "", strNotes, strLocation, "Conversion")
+                Continue Do
             End Try
 
             '*** Find the bride's party id
@@ -1356,6 +1362,9 @@ Partial Module modMain
                 Dim strNotes As String = "Exception occurred writing groom record"
                 Dim strLocation As String = "Marriage Licenses"
                 Dim strEventTitle As String = String.Empty
+                ' Logged, and the rest of the record skipped: the parents hang on this party's ID.
+                GlobalMethods.WriteConversionLog(intCurrentDocumentID, strDocNumber, "", "", ex.Message, "", strNotes, strLocation, "Conversion")
+                Continue Do
             End Try
 
             Dim intGroomsMarriagePartyID As Integer

@@ -576,11 +576,13 @@ Partial Module modMain
             marrLicense.RecordedDate = cleanedLicense.RecordedDate
 
             licenseList.Add(marrLicense)
-            ' A failure storing the licence is swallowed and the record carries on. The identity
-            ' read below is taken either way.
+            ' A failure storing the licence is logged and the rest of the record skipped, as its
+            ' parties, parents and witnesses all hang on the identity read below.
             Try
                 DataController.MarriageLicense.StoreLicenses(licenseList)
             Catch ex As Exception
+                WriteConversionLog(ApdocId, strValue, "", "", ex.Message, "", "Exception occurred writing marriage license record", "Marriage Licenses", "Conversion")
+                Continue Do
             End Try
 
             ' updateid is the licence identity that every party and witness row of this record
@@ -1001,12 +1003,13 @@ Partial Module modMain
 
             brideSet.Add(brideParty)
 
-            ' A failure storing this party is logged and the record carries on. The parents are
-            ' still written against the identity read next.
+            ' A failure storing this party is logged and the rest of the record skipped, as the
+            ' parents would be written against the identity read next.
             Try
                 DataController.MarriageParty.StoreMarriageParties(brideSet)
             Catch ex As Exception
                 WriteConversionLog(ApdocId, strValue, "", "", "", "", "Exception occurred writing bride record", "Marriage Licenses", "Conversion")
+                Continue Do
             End Try
 
             ' insertID becomes the PartyID of the father and mother written just below. It must be
@@ -1584,12 +1587,13 @@ Partial Module modMain
             groomParty.HasFelonyConviction = cleanedMarriage.HasFelonyConviction
             bodySet.Add(groomParty)
 
-            ' This second party has the same rule: a store failure is logged, and its parents and
-            ' the witnesses still follow.
+            ' This second party has the same rule: a store failure is logged and the rest of the
+            ' record skipped.
             Try
                 DataController.MarriageParty.StoreMarriageParties(bodySet)
             Catch ex As Exception
                 WriteConversionLog(ApdocId, strValue, "", "", "", "", "Exception occurred writing groom record", "Marriage Licenses", "Conversion")
+                Continue Do
             End Try
 
             ' This overwrites insertID with the second party's identity. The parents written below

@@ -20,6 +20,7 @@ Public Class MarriageTests
         "DateEnded, ApproximateEndDate, EndReasonID, MarrigeCount, Education, College, MaidenName FROM MarriageParties ORDER BY PartyID"
     Private Const Parents As String = "SELECT PartyID, Type, FullName, FirstName, MiddleName, LastName, MaidenName, City, State, POB FROM MarriagePartyParents ORDER BY PartyID, Type"
     Private Const Witnesses As String = "SELECT LicenseID, Type, Name, FirstName, LastName, City, State, Title, Street, Zip FROM MarriageWitnesses ORDER BY LicenseID, Type, Name"
+    Private Const Logs As String = "SELECT DocID, DocNumber, Comment, ConversionSection, Type FROM ConversionLog WHERE Type <> 'End section'"
 
     ' A text source folder holding the file: a row of the couple for each change given.
     Private Shared Function Source(ByVal file As String, ByVal ParamArray changes() As String) As String
@@ -156,15 +157,21 @@ Public Class MarriageTests
         Assert.Equal({"1|1|AL BROWN|||CASPER|1|||", "1|1|CY WEST|||CODY|0|||", "1|4|ED GRAY|||RAWLINS|1|MR|1 MAIN|82301"}, Values(dest, Witnesses))
     End Sub
 
-    <Fact>
-    Public Sub AmendedPartyThatCannotBeStoredIsLoggedAgainstItsDocumentAndTheRunGoesOn()
+    ' The destination refuses a second license number or party last name. Record 2 repeats
+    ' license number 1, record 3 the bride DOE and record 4 the groom SMITH: each failure is
+    ' logged against the record's application document, and nothing that hangs on the failed row
+    ' (parties, parents, witnesses) is stored under another record's ID.
+    <Theory, InlineData("ConvertLWMarriageLicenses", "MARRIAGEP.csv"), InlineData("ConvertLWMarriageAmendments", "MARAMENDP.csv")>
+    Public Sub LicenseOrPartyThatCannotBeStoredIsLoggedAndTheRestOfItsRecordSkipped(ByVal routine As String, ByVal file As String)
         Dim dest = Destination()
-        Exec(dest, "DROP TABLE MarriageParties")
-        Run("ConvertLWMarriageAmendments", dest, Source("MARAMENDP.csv", "RECPNUM=77"))
-        Assert.Equal({"1|00000077|Exception occurred writing bride record|Marriage Licenses|Conversion", "1|00000077|Exception occurred writing groom record|Marriage Licenses|Conversion",
-                      "0||Finished amended marriage licenses|Conversion|End section"}, Values(dest, "SELECT DocID, DocNumber, Comment, ConversionSection, Type FROM ConversionLog"))
-        Assert.Equal(4, Values(dest, "SELECT * FROM MarriagePartyParents").Length)
-        Assert.Equal(2, Values(dest, "SELECT * FROM MarriageWitnesses WHERE LicenseID = 1").Length)
+        Exec(dest, "CREATE UNIQUE INDEX LicenseNumbers ON MarriageLicenses (LicenseNumber)")
+        Exec(dest, "CREATE UNIQUE INDEX PartyNames ON MarriageParties (LastName)")
+        Run(routine, dest, Source(file, "RECPNUM=1", "RECPNUM=1|BRNAME=ROSE, ANN|GRNAME=LAKE, TOM", "RECPNUM=3", "RECPNUM=4|BRNAME=WEST, AMY"))
+        Assert.Equal({"3|00000001|Exception occurred writing marriage license record|Marriage Licenses|Conversion", "5|00000003|Exception occurred writing bride record|Marriage Licenses|Conversion",
+                      "7|00000004|Exception occurred writing groom record|Marriage Licenses|Conversion"}, Values(dest, Logs))
+        Assert.Equal({"1|DOE", "1|SMITH", "3|WEST"}, Values(dest, "SELECT LicenseID, LastName FROM MarriageParties ORDER BY PartyID"))
+        Assert.Equal({"1", "1", "2", "2", "3", "3"}, Values(dest, "SELECT PartyID FROM MarriagePartyParents ORDER BY PartyID"))
+        Assert.Equal({"1", "1"}, Values(dest, "SELECT LicenseID FROM MarriageWitnesses"))
     End Sub
 
 End Class
