@@ -313,9 +313,8 @@ Partial Module modMain
             license.RecordedDate = clsLic.RecordedDate
             licenses.Add(license)
 
-            ' Only the licence write is guarded. A failure here does not stop the loop, and the
-            ' parties and parents for this row are still attempted. The ConversionLog built in the
-            ' Catch is filled with the cleaned licence number and the exception message.
+            ' A failure here is logged, with the cleaned licence number and the exception message,
+            ' and the rest of this row skipped: its parties and parents hang on the licence ID.
             Try
                 ConversionStorage.DataController.MarriageLicense.StoreLicenses(licenses)
             Catch ex As Exception
@@ -336,6 +335,8 @@ Partial Module modMain
                 errorEntry.Type = "Exception"
                 errorEntry.NewValue = String.Empty
                 errorEntry.OriginalValue = String.Empty
+                ConversionStorage.DataController.ConversionLogProvider.StoreConversionLog(errorEntry)
+                Continue While
             End Try
 
             'GET THE LIC ID NUMBER BACK FOR THE PARTY RECORDS
@@ -343,8 +344,7 @@ Partial Module modMain
             ' IDENT_CURRENT returns the last identity value made for MarriageLicenses by any
             ' session. It is the new licence's ID only while nothing else inserts into that table
             ' between StoreLicenses and this query, so keep the query directly after the store.
-            ' Both party records take lngLicID. If StoreLicenses threw, this is whatever identity
-            ' the table last produced, and the bride and groom still attach to it.
+            ' Both party records take lngLicID.
             cmdDest.CommandText = sSQL
             ' Appending "" turns a DBNull result into "", and Val("") gives 0, so a NULL identity
             ' becomes licence ID 0. A result such as 1234 arrives as the text "1234" and converts
@@ -844,14 +844,16 @@ Partial Module modMain
                 errorEntry.Type = "Exception"
                 errorEntry.NewValue = String.Empty
                 errorEntry.OriginalValue = String.Empty
+                ConversionStorage.DataController.ConversionLogProvider.StoreConversionLog(errorEntry)
+                Continue While
             End Try
 
             'GET THE PARTY ID FOR THE BRIDE BACK FOR THE parents records
             sSQL = "SELECT IDENT_CURRENT ('MarriageParties')"
             cmdDest.CommandText = sSQL
             ' The same IDENT_CURRENT rule applies here. This is the bride's party ID only if no
-            ' other MarriageParties insert happens in between. If the bride store threw, the
-            ' bride's parents attach to the last party the table produced.
+            ' other MarriageParties insert happens in between. If the bride store threw, the row
+            ' was skipped above.
             Dim br_PartyID As Integer = Val(cmdDest.ExecuteScalar() & "")
 
             'Write bride father record.
@@ -951,6 +953,7 @@ Partial Module modMain
                     errorEntry.Type = "Exception"
                     errorEntry.NewValue = String.Empty
                     errorEntry.OriginalValue = String.Empty
+                    ConversionStorage.DataController.ConversionLogProvider.StoreConversionLog(errorEntry)
                 End Try
                 ' This leaves cmdDest with no parameters, so the next identity query and the
                 ' mother insert start from an empty collection.
@@ -1032,6 +1035,7 @@ Partial Module modMain
                     errorEntry.Type = "Exception"
                     errorEntry.NewValue = String.Empty
                     errorEntry.OriginalValue = String.Empty
+                    ConversionStorage.DataController.ConversionLogProvider.StoreConversionLog(errorEntry)
                 End Try
                 cmdDest.Parameters.Clear()
 
@@ -1517,6 +1521,8 @@ Partial Module modMain
                 errorEntry.Type = "Exception"
                 errorEntry.NewValue = String.Empty
                 errorEntry.OriginalValue = String.Empty
+                ConversionStorage.DataController.ConversionLogProvider.StoreConversionLog(errorEntry)
+                Continue While
             End Try
 
             ' The groom's party ID is read the same way as the bride's. It must come after the
@@ -1601,6 +1607,7 @@ Partial Module modMain
                     errorEntry.Type = "Exception"
                     errorEntry.NewValue = String.Empty
                     errorEntry.OriginalValue = String.Empty
+                    ConversionStorage.DataController.ConversionLogProvider.StoreConversionLog(errorEntry)
                 End Try
                 cmdDest.Parameters.Clear()
 
@@ -1681,6 +1688,7 @@ Partial Module modMain
                     errorEntry.Type = "Exception"
                     errorEntry.NewValue = String.Empty
                     errorEntry.OriginalValue = String.Empty
+                    ConversionStorage.DataController.ConversionLogProvider.StoreConversionLog(errorEntry)
                 End Try
                 cmdDest.Parameters.Clear()
 

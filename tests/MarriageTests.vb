@@ -45,6 +45,15 @@ Public Class MarriageTests
                               "INSERT INTO MarriageEndReasons (Reason) VALUES ('DEATH'), ('DIVORCE')")
     End Function
 
+    ' The OLE DB source's tables: the transaction items and the licenses, with each column below
+    ' for the groom (A) and the bride (B).
+    Private Shared Function LicenseSource() As String
+        Dim cols = "Residence,ResidenceCity,ResidenceState,ResidenceZip,ResidenceCounty,BirthCty,BirthState,BirthDate,Race,PrevMarriageCount,PrevMarriageEndDate,PrevMarriageEndReason," &
+                   "FirstName,MiddleName,LastName,Suffix,MaidenName,Felony,DadName,DadBirthState,DadResidence,MomName,MomBirthState,MomResidence"
+        Return TestEnvironment.Source("CREATE TABLE tblTransactionItem (TransactionItemId int, InstrumentNumber nvarchar(20), MarriageDate datetime, RecordDate datetime, DirectName nvarchar(50), IndirectName nvarchar(50), Text03 nvarchar(50), Text04 nvarchar(50))",
+                                      "CREATE TABLE tblMarriageLicense (MarriageLicenseID int, EffectiveDate datetime, IssueDate datetime, A" & cols.Replace(",", " nvarchar(50), A") & " nvarchar(50), B" & cols.Replace(",", " nvarchar(50), B") & " nvarchar(50))")
+    End Function
+
     ' The rows of a query, columns joined by "|" (dates as yyyy-MM-dd, NULL as "").
     Private Shared Function Values(ByVal db As String, ByVal sql As String) As String()
         Return Rows(db, sql).Cast(Of DataRow).Select(Function(r) String.Join("|", r.ItemArray.Select(Function(v) If(TypeOf v Is Date, CDate(v).ToString("yyyy-MM-dd"), v.ToString())))).ToArray()
@@ -98,12 +107,8 @@ Public Class MarriageTests
     Public Sub MarriageLicensesStoresEachLicenseRecordedBeforeTheCutoffWithNamedParties()
         ' Source: licence 501 recorded in 2013 (and a second 501 row with no bride last name),
         ' licence 502 recorded in 2014.
-        Dim src = NewDatabase("Src")
-        Exec(src, "CREATE TABLE tblTransactionItem (TransactionItemId int, InstrumentNumber nvarchar(20), MarriageDate datetime, RecordDate datetime, DirectName nvarchar(50), IndirectName nvarchar(50), Text03 nvarchar(50), Text04 nvarchar(50))")
+        Dim src = LicenseSource()
         Exec(src, "INSERT INTO tblTransactionItem VALUES (501, '2013-000123', '2013-06-15', '2013-06-20', 'SMITH BOB', 'DOE JANE', 'Drivers License', 'Birth Certificate'), (502, '2014-000007', '2014-01-04', '2014-01-06', 'X', 'Y', NULL, NULL)")
-        Dim cols = "Residence,ResidenceCity,ResidenceState,ResidenceZip,ResidenceCounty,BirthCty,BirthState,BirthDate,Race,PrevMarriageCount,PrevMarriageEndDate,PrevMarriageEndReason," &
-                   "FirstName,MiddleName,LastName,Suffix,MaidenName,Felony,DadName,DadBirthState,DadResidence,MomName,MomBirthState,MomResidence"
-        Exec(src, "CREATE TABLE tblMarriageLicense (MarriageLicenseID int, EffectiveDate datetime, IssueDate datetime, A" & cols.Replace(",", " nvarchar(50), A") & " nvarchar(50), B" & cols.Replace(",", " nvarchar(50), B") & " nvarchar(50))")
         Exec(src, "INSERT INTO tblMarriageLicense (MarriageLicenseID, EffectiveDate, AResidence, AResidenceCity, AResidenceState, AResidenceZip, AResidenceCounty, ABirthCty, ABirthState, ABirthDate, " &
                   "APrevMarriageCount, APrevMarriageEndDate, AFirstName, AMiddleName, ALastName, ASuffix, AFelony, ADadName, ADadBirthState, ADadResidence, AMomName, AMomBirthState, " &
                   "BResidence, BResidenceCity, BResidenceState, BResidenceZip, BResidenceCounty, BBirthCty, BBirthState, BBirthDate, BFirstName, BLastName, BMaidenName, BFelony, BDadName, BDadResidence, BMomName, BMomBirthState) VALUES " &
@@ -172,6 +177,25 @@ Public Class MarriageTests
         Assert.Equal({"1|DOE", "1|SMITH", "3|WEST"}, Values(dest, "SELECT LicenseID, LastName FROM MarriageParties ORDER BY PartyID"))
         Assert.Equal({"1", "1", "2", "2", "3", "3"}, Values(dest, "SELECT PartyID FROM MarriagePartyParents ORDER BY PartyID"))
         Assert.Equal({"1", "1"}, Values(dest, "SELECT LicenseID FROM MarriageWitnesses"))
+    End Sub
+
+    ' The same refusals in the OLE DB routine (licenses 601-604), and a bride's father whose name
+    ' is already stored: each is logged with the license number, the father's record goes on.
+    <Fact>
+    Public Sub MarriageLicenseOrPartyThatCannotBeStoredIsLoggedAndTheRestOfItsRecordSkipped()
+        Dim src = LicenseSource()
+        Exec(src, "INSERT INTO tblTransactionItem (TransactionItemId, InstrumentNumber, RecordDate) VALUES (601, '2013-000001', '2013-06-20'), (602, '2013-000001', '2013-06-20'), (603, '2013-000003', '2013-06-20'), (604, '2013-000004', '2013-06-20')")
+        Exec(src, "INSERT INTO tblMarriageLicense (MarriageLicenseID, ALastName, BLastName, BDadName, ADadName) VALUES (601, 'SMITH', 'DOE', 'JOHN DOE', 'ROBERT SMITH'), " &
+                  "(602, 'LAKE', 'ROSE', NULL, NULL), (603, 'ONE', 'DOE', NULL, NULL), (604, 'SMITH', 'WEST', 'JOHN DOE', NULL)")
+        Dim dest = Destination()
+        Exec(dest, "CREATE UNIQUE INDEX LicenseNumbers ON MarriageLicenses (LicenseNumber)")
+        Exec(dest, "CREATE UNIQUE INDEX PartyNames ON MarriageParties (LastName)")
+        Exec(dest, "CREATE UNIQUE INDEX ParentNames ON MarriagePartyParents (FullName)")
+        Run("ConvertMarriageLicenses", dest, srcData:=src)
+        Assert.Equal({"0|2013-000001|Exception occurred writing marriage license record|Marriage Licenses|Exception", "0|2013-000003|Exception occurred writing bride record|Marriage Licenses|Exception",
+                      "0|2013-000004|Exception occurred writing bride father record|Marriage Licenses|Exception", "0|2013-000004|Exception occurred writing groom record|Marriage Licenses|Exception"}, Values(dest, Logs))
+        Assert.Equal({"1|DOE", "1|SMITH", "3|WEST"}, Values(dest, "SELECT LicenseID, LastName FROM MarriageParties ORDER BY PartyID"))
+        Assert.Equal({"1|JOHN DOE", "2|ROBERT SMITH"}, Values(dest, "SELECT PartyID, FullName FROM MarriagePartyParents ORDER BY PartyID"))
     End Sub
 
 End Class
