@@ -503,10 +503,13 @@ Partial Module modMain
             l.ResidenceZip = c.ResidenceZip
             l.RecordedDate = c.RecordedDate
             lstLicenses.Add(l)
+            ' A license that cannot be stored is logged and the rest of the record (parties,
+            ' parents, witnesses, proxy) skipped, as all of it hangs on the license's ID.
             Try
                 DataController.MarriageLicense.StoreLicenses(lstLicenses)
             Catch ex As Exception
-
+                GlobalMethods.WriteConversionLog(intCurrentDocumentID, strDocNumber, "", "", ex.Message, "", "Exception occurred writing marriage license record", "Marriage Licenses", "Conversion")
+                Continue Do
             End Try
 
             '*** Find out ID of license just entered
@@ -865,6 +868,9 @@ Partial Module modMain
                 Dim strNotes As String = "Exception occurred writing bride record"
                 Dim strLocation As String = "Marriage Licenses"
                 Dim strEventTitle As String = String.Empty
+                ' Logged, and the rest of the record skipped: the parents hang on this party's ID.
+                GlobalMethods.WriteConversionLog(intCurrentDocumentID, strDocNumber, "", "", ex.Message, "", strNotes, strLocation, "Conversion")
+                Continue Do
             End Try
 
             '*** Find the bride's party id
@@ -1356,6 +1362,9 @@ Partial Module modMain
                 Dim strNotes As String = "Exception occurred writing groom record"
                 Dim strLocation As String = "Marriage Licenses"
                 Dim strEventTitle As String = String.Empty
+                ' Logged, and the rest of the record skipped: the parents hang on this party's ID.
+                GlobalMethods.WriteConversionLog(intCurrentDocumentID, strDocNumber, "", "", ex.Message, "", strNotes, strLocation, "Conversion")
+                Continue Do
             End Try
 
             Dim intGroomsMarriagePartyID As Integer
@@ -1512,14 +1521,14 @@ Partial Module modMain
             Dim WitOneState As String = String.Empty
             Dim WitOneStateID As Integer = 0
 
-            ' The name is split only when it contains a comma. Name then keeps the whole text,
+            ' Name keeps the whole text. The name is split only when it contains a comma:
             ' LastName the part before the comma, and FirstName the first word after it. "DOE,
             ' JANE Q" gives Name "DOE, JANE Q", last "DOE" and first "JANE"; the middle part
-            ' is not stored.
+            ' is not stored. "JANE DOE" gives Name "JANE DOE" and no first or last name.
             If Not IsDBNull(drSrc("MWIT1NAME")) Then
                 WitOneName = Trim(drSrc("MWIT1NAME"))
+                strWit1Name = WitOneName
                 If WitOneName.Contains(",") Then
-                    strWit1Name = WitOneName
                     WitOneLastName = WitOneName.Substring(0, WitOneName.IndexOf(","))
                     WitOneName = Trim(Right(WitOneName, WitOneName.Length - (WitOneName.IndexOf(",") + 1)))
                     If WitOneName.Contains(" ") Then
@@ -1565,8 +1574,8 @@ Partial Module modMain
             ' Same splitting and write rules as the first witness.
             If Not IsDBNull(drSrc("MWIT2NAME")) Then
                 WitTwoName = Trim(drSrc("MWIT2NAME"))
+                strWit2Full = WitTwoName
                 If WitTwoName.Contains(",") Then
-                    strWit2Full = WitTwoName
                     WitTwoLastName = WitTwoName.Substring(0, WitTwoName.IndexOf(","))
                     WitTwoName = Trim(Right(WitTwoName, WitTwoName.Length - (WitTwoName.IndexOf(",") + 1)))
                     If WitTwoName.Contains(" ") Then
@@ -1609,8 +1618,8 @@ Partial Module modMain
 
             If Not IsDBNull(drSrc("MPSNPRFNME")) Then
                 strSpecialProxyName = Trim(drSrc("MPSNPRFNME"))
+                strSpecialProxyFull = strSpecialProxyName
                 If strSpecialProxyName.Contains(",") Then
-                    strSpecialProxyFull = strSpecialProxyName
                     strSpecialProxyLastName = strSpecialProxyName.Substring(0, strSpecialProxyName.IndexOf(","))
                     strSpecialProxyName = Trim(Right(strSpecialProxyName, strSpecialProxyName.Length - (strSpecialProxyName.IndexOf(",") + 1)))
                     If strSpecialProxyName.Contains(" ") Then
@@ -1628,9 +1637,8 @@ Partial Module modMain
                 intSpecialProxyState = GlobalMethods.GetStateID(conDest, strSpecialProxyState)
             End If
             If Not IsDBNull(drSrc("MPSNPRZIP")) Then strZipSpec = Trim(drSrc("MPSNPRZIP"))
-            ' The proxy is written only when its name contained a comma, because only then is
-            ' strSpecialProxyFull filled. Title, street, city, state and zip are read either
-            ' way but go unused without a name.
+            ' The proxy is written only when it has a name, split as a witness's is. Title,
+            ' street, city, state and zip are read either way but go unused without a name.
             If Not String.IsNullOrEmpty(strSpecialProxyFull) Then
                 strSQL = "INSERT INTO MarriageWitnesses ([Name], [City], [State], [FirstName], [LastName], [Title], [Zip], [Street], [Type], [LicenseID]) VALUES (@Name, @City, @State, @FirstName, @LastName, @Title, @Zip, @Street, 4, @LicenseID)"
                 cmd.CommandText = strSQL

@@ -19,7 +19,8 @@ Public Class MarriageTests
     Private Const Parties As String = "SELECT LicenseID, Type, LastName, FirstName, MiddleName, Suffix, SSN, Street, City, State, POB, ResidenceCounty, DOB, RaceID, " &
         "DateEnded, ApproximateEndDate, EndReasonID, MarrigeCount, Education, College, MaidenName FROM MarriageParties ORDER BY PartyID"
     Private Const Parents As String = "SELECT PartyID, Type, FullName, FirstName, MiddleName, LastName, MaidenName, City, State, POB FROM MarriagePartyParents ORDER BY PartyID, Type"
-    Private Const Witnesses As String = "SELECT LicenseID, Type, Name, FirstName, LastName, City, State, Title, Street, Zip FROM MarriageWitnesses ORDER BY LicenseID, Type"
+    Private Const Witnesses As String = "SELECT LicenseID, Type, Name, FirstName, LastName, City, State, Title, Street, Zip FROM MarriageWitnesses ORDER BY LicenseID, Type, Name"
+    Private Const Logs As String = "SELECT DocID, DocNumber, Comment, ConversionSection, Type FROM ConversionLog WHERE Type <> 'End section'"
 
     ' A text source folder holding the file: a row of the couple for each change given.
     Private Shared Function Source(ByVal file As String, ByVal ParamArray changes() As String) As String
@@ -42,6 +43,15 @@ Public Class MarriageTests
                               "INSERT INTO States (Name, Abbreviation) VALUES ('Wyoming', 'WY'), ('Colorado', 'CO'), ('Nebraska', 'NE')",
                               "INSERT INTO Races (Name) VALUES ('BLACK'), ('WHITE')",
                               "INSERT INTO MarriageEndReasons (Reason) VALUES ('DEATH'), ('DIVORCE')")
+    End Function
+
+    ' The OLE DB source's tables: the transaction items and the licenses, with each column below
+    ' for the groom (A) and the bride (B).
+    Private Shared Function LicenseSource() As String
+        Dim cols = "Residence,ResidenceCity,ResidenceState,ResidenceZip,ResidenceCounty,BirthCty,BirthState,BirthDate,Race,PrevMarriageCount,PrevMarriageEndDate,PrevMarriageEndReason," &
+                   "FirstName,MiddleName,LastName,Suffix,MaidenName,Felony,DadName,DadBirthState,DadResidence,MomName,MomBirthState,MomResidence"
+        Return TestEnvironment.Source("CREATE TABLE tblTransactionItem (TransactionItemId int, InstrumentNumber nvarchar(20), MarriageDate datetime, RecordDate datetime, DirectName nvarchar(50), IndirectName nvarchar(50), Text03 nvarchar(50), Text04 nvarchar(50))",
+                                      "CREATE TABLE tblMarriageLicense (MarriageLicenseID int, EffectiveDate datetime, IssueDate datetime, A" & cols.Replace(",", " nvarchar(50), A") & " nvarchar(50), B" & cols.Replace(",", " nvarchar(50), B") & " nvarchar(50))")
     End Function
 
     ' The rows of a query, columns joined by "|" (dates as yyyy-MM-dd, NULL as "").
@@ -97,12 +107,8 @@ Public Class MarriageTests
     Public Sub MarriageLicensesStoresEachLicenseRecordedBeforeTheCutoffWithNamedParties()
         ' Source: licence 501 recorded in 2013 (and a second 501 row with no bride last name),
         ' licence 502 recorded in 2014.
-        Dim src = NewDatabase("Src")
-        Exec(src, "CREATE TABLE tblTransactionItem (TransactionItemId int, InstrumentNumber nvarchar(20), MarriageDate datetime, RecordDate datetime, DirectName nvarchar(50), IndirectName nvarchar(50), Text03 nvarchar(50), Text04 nvarchar(50))")
+        Dim src = LicenseSource()
         Exec(src, "INSERT INTO tblTransactionItem VALUES (501, '2013-000123', '2013-06-15', '2013-06-20', 'SMITH BOB', 'DOE JANE', 'Drivers License', 'Birth Certificate'), (502, '2014-000007', '2014-01-04', '2014-01-06', 'X', 'Y', NULL, NULL)")
-        Dim cols = "Residence,ResidenceCity,ResidenceState,ResidenceZip,ResidenceCounty,BirthCty,BirthState,BirthDate,Race,PrevMarriageCount,PrevMarriageEndDate,PrevMarriageEndReason," &
-                   "FirstName,MiddleName,LastName,Suffix,MaidenName,Felony,DadName,DadBirthState,DadResidence,MomName,MomBirthState,MomResidence"
-        Exec(src, "CREATE TABLE tblMarriageLicense (MarriageLicenseID int, EffectiveDate datetime, IssueDate datetime, A" & cols.Replace(",", " nvarchar(50), A") & " nvarchar(50), B" & cols.Replace(",", " nvarchar(50), B") & " nvarchar(50))")
         Exec(src, "INSERT INTO tblMarriageLicense (MarriageLicenseID, EffectiveDate, AResidence, AResidenceCity, AResidenceState, AResidenceZip, AResidenceCounty, ABirthCty, ABirthState, ABirthDate, " &
                   "APrevMarriageCount, APrevMarriageEndDate, AFirstName, AMiddleName, ALastName, ASuffix, AFelony, ADadName, ADadBirthState, ADadResidence, AMomName, AMomBirthState, " &
                   "BResidence, BResidenceCity, BResidenceState, BResidenceZip, BResidenceCounty, BBirthCty, BBirthState, BBirthDate, BFirstName, BLastName, BMaidenName, BFelony, BDadName, BDadResidence, BMomName, BMomBirthState) VALUES " &
@@ -143,27 +149,53 @@ Public Class MarriageTests
         Assert.Equal({"||", "1990-01-02||1998-2000"}, Values(dest, "SELECT DOB, DateEnded, ApproximateEndDate FROM MarriageParties WHERE Type = 2 ORDER BY PartyID"))
     End Sub
 
-    <Fact>
-    Public Sub NamesAreSplitOnlyAtACommaAndUnknownLookupsGiveZero()
+    <Theory, InlineData("ConvertLWMarriageLicenses", "MARRIAGEP.csv"), InlineData("ConvertLWMarriageAmendments", "MARAMENDP.csv")>
+    Public Sub NamesAreSplitOnlyAtACommaAndUnknownLookupsGiveZero(ByVal routine As String, ByVal file As String)
         Dim dest = Destination()
-        Run("ConvertLWMarriageAmendments", dest, Source("MARAMENDP.csv",
-            "BRNAME=JANE DOE|BRSSN=12345|BRMRNUM=2 PRIOR|BRMREND=ANNULLED|BRRACE=PURPLE|BRST=Wyoming|BRBRTHPLC=|BRFNAME=DOE JOHN|BRMMDNAME=|WIT1NAME=AL BROWN|WIT2NAME=DOE,|WIT2CTY=CODY|PSNPRFNME=ED GRAY"))
+        Run(routine, dest, Source(file,
+            "BRNAME=JANE DOE|BRSSN=12345|BRMRNUM=2 PRIOR|BRMREND=ANNULLED|BRRACE=PURPLE|BRST=Wyoming|BRBRTHPLC=|BRFNAME=DOE JOHN|BRMMDNAME=|WIT1NAME=AL BROWN|WIT2NAME=CY WEST|WIT2CTY=CODY|PSNPRFNME=ED GRAY",
+            "RECPNUM=2|WIT1NAME=DOE,|WIT2NAME=DOE,|PSNPRFNME="))
         Assert.Equal("1|2|||||12345|12 #4 N ELM ST|LARAMIE|1|0|ALBANY|1990-01-02|0|2012-01-01||0|2|12|4|ROE", Values(dest, Parties)(0))
-        Assert.Equal({"1|JANE DOE", "2|JANE DOE"}, Values(dest, "SELECT DocumentID, PartyName FROM Parties WHERE PartyType = 2 ORDER BY PartyID"))
+        Assert.Equal({"1|JANE DOE", "2|JANE DOE"}, Values(dest, "SELECT DocumentID, PartyName FROM Parties WHERE PartyType = 2 AND DocumentID < 3 ORDER BY PartyID"))
         Assert.Equal({"1|1|DOE JOHN SR||||", "1|2|||||"}, Values(dest, "SELECT PartyID, Type, FullName, FirstName, MiddleName, LastName, MaidenName FROM MarriagePartyParents WHERE PartyID = 1 ORDER BY Type"))
-        ' A witness without a comma is stored without names; "DOE," and a proxy without a comma are not stored.
-        Assert.Equal({"1|1||||CASPER|1|||"}, Values(dest, Witnesses))
+        ' A witness or the proxy without a comma keeps the whole name, unsplit; a witness "DOE," is not stored.
+        Assert.Equal({"1|1|AL BROWN|||CASPER|1|||", "1|1|CY WEST|||CODY|0|||", "1|4|ED GRAY|||RAWLINS|1|MR|1 MAIN|82301"}, Values(dest, Witnesses))
     End Sub
 
-    <Fact>
-    Public Sub AmendedPartyThatCannotBeStoredIsLoggedAgainstItsDocumentAndTheRunGoesOn()
+    ' The destination refuses a second license number or party last name. Record 2 repeats
+    ' license number 1, record 3 the bride DOE and record 4 the groom SMITH: each failure is
+    ' logged against the record's application document, and nothing that hangs on the failed row
+    ' (parties, parents, witnesses) is stored under another record's ID.
+    <Theory, InlineData("ConvertLWMarriageLicenses", "MARRIAGEP.csv"), InlineData("ConvertLWMarriageAmendments", "MARAMENDP.csv")>
+    Public Sub LicenseOrPartyThatCannotBeStoredIsLoggedAndTheRestOfItsRecordSkipped(ByVal routine As String, ByVal file As String)
         Dim dest = Destination()
-        Exec(dest, "DROP TABLE MarriageParties")
-        Run("ConvertLWMarriageAmendments", dest, Source("MARAMENDP.csv", "RECPNUM=77"))
-        Assert.Equal({"1|00000077|Exception occurred writing bride record|Marriage Licenses|Conversion", "1|00000077|Exception occurred writing groom record|Marriage Licenses|Conversion",
-                      "0||Finished amended marriage licenses|Conversion|End section"}, Values(dest, "SELECT DocID, DocNumber, Comment, ConversionSection, Type FROM ConversionLog"))
-        Assert.Equal(4, Values(dest, "SELECT * FROM MarriagePartyParents").Length)
-        Assert.Equal(2, Values(dest, "SELECT * FROM MarriageWitnesses WHERE LicenseID = 1").Length)
+        Exec(dest, "CREATE UNIQUE INDEX LicenseNumbers ON MarriageLicenses (LicenseNumber)")
+        Exec(dest, "CREATE UNIQUE INDEX PartyNames ON MarriageParties (LastName)")
+        Run(routine, dest, Source(file, "RECPNUM=1", "RECPNUM=1|BRNAME=ROSE, ANN|GRNAME=LAKE, TOM", "RECPNUM=3", "RECPNUM=4|BRNAME=WEST, AMY"))
+        Assert.Equal({"3|00000001|Exception occurred writing marriage license record|Marriage Licenses|Conversion", "5|00000003|Exception occurred writing bride record|Marriage Licenses|Conversion",
+                      "7|00000004|Exception occurred writing groom record|Marriage Licenses|Conversion"}, Values(dest, Logs))
+        Assert.Equal({"1|DOE", "1|SMITH", "3|WEST"}, Values(dest, "SELECT LicenseID, LastName FROM MarriageParties ORDER BY PartyID"))
+        Assert.Equal({"1", "1", "2", "2", "3", "3"}, Values(dest, "SELECT PartyID FROM MarriagePartyParents ORDER BY PartyID"))
+        Assert.Equal({"1", "1"}, Values(dest, "SELECT LicenseID FROM MarriageWitnesses"))
+    End Sub
+
+    ' The same refusals in the OLE DB routine (licenses 601-604), and a bride's father whose name
+    ' is already stored: each is logged with the license number, the father's record goes on.
+    <Fact>
+    Public Sub MarriageLicenseOrPartyThatCannotBeStoredIsLoggedAndTheRestOfItsRecordSkipped()
+        Dim src = LicenseSource()
+        Exec(src, "INSERT INTO tblTransactionItem (TransactionItemId, InstrumentNumber, RecordDate) VALUES (601, '2013-000001', '2013-06-20'), (602, '2013-000001', '2013-06-20'), (603, '2013-000003', '2013-06-20'), (604, '2013-000004', '2013-06-20')")
+        Exec(src, "INSERT INTO tblMarriageLicense (MarriageLicenseID, ALastName, BLastName, BDadName, ADadName) VALUES (601, 'SMITH', 'DOE', 'JOHN DOE', 'ROBERT SMITH'), " &
+                  "(602, 'LAKE', 'ROSE', NULL, NULL), (603, 'ONE', 'DOE', NULL, NULL), (604, 'SMITH', 'WEST', 'JOHN DOE', NULL)")
+        Dim dest = Destination()
+        Exec(dest, "CREATE UNIQUE INDEX LicenseNumbers ON MarriageLicenses (LicenseNumber)")
+        Exec(dest, "CREATE UNIQUE INDEX PartyNames ON MarriageParties (LastName)")
+        Exec(dest, "CREATE UNIQUE INDEX ParentNames ON MarriagePartyParents (FullName)")
+        Run("ConvertMarriageLicenses", dest, srcData:=src)
+        Assert.Equal({"0|2013-000001|Exception occurred writing marriage license record|Marriage Licenses|Exception", "0|2013-000003|Exception occurred writing bride record|Marriage Licenses|Exception",
+                      "0|2013-000004|Exception occurred writing bride father record|Marriage Licenses|Exception", "0|2013-000004|Exception occurred writing groom record|Marriage Licenses|Exception"}, Values(dest, Logs))
+        Assert.Equal({"1|DOE", "1|SMITH", "3|WEST"}, Values(dest, "SELECT LicenseID, LastName FROM MarriageParties ORDER BY PartyID"))
+        Assert.Equal({"1|JOHN DOE", "2|ROBERT SMITH"}, Values(dest, "SELECT PartyID, FullName FROM MarriagePartyParents ORDER BY PartyID"))
     End Sub
 
 End Class
