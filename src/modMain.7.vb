@@ -11,7 +11,7 @@ Partial Module modMain
     ''' Reads every row of the table named on the form and stores one document per new DOC number.
     ''' For each, it stores the key back to the source row, history entries, the instrument link and
     ''' any fees. Store failures for documents, receipt items and transactions go to the conversion
-    ''' log and the run goes on.
+    ''' log and the run goes on; what hangs on a failed document's or receipt item's ID is skipped.
     ''' </summary>
     Public Sub ConvertERDocs(ByVal conSrc As OdbcConnection, ByVal conDest As SqlConnection)
         Dim cmdSrc As New OdbcCommand
@@ -421,8 +421,8 @@ Partial Module modMain
                     ' both the receipt and document IDs.
                     doc.ReceiptID = 0
                     listDocuments.Add(doc)
-                    ' A failure is logged with DocID 0 and the loop does not stop. The key,
-                    ' history, instrument and fee steps below still run for this row.
+                    ' A failure is logged with DocID 0 and the rest of this document is skipped:
+                    ' no key, history, instrument or fee rows are written for it.
                     Try
                         DataController.Documents.StoreDocument(doc)
                     Catch ex As Exception
@@ -445,13 +445,14 @@ Partial Module modMain
                             .OriginalValue = String.Empty
                         }
                         DataController.ConversionLogProvider.StoreConversionLog(convlog)
+                        prevDocNum = curDocNum
+                        Continue While
                     End Try
 
                     strSrcSql = "SELECT IDENT_CURRENT('Documents')"
                     cmdDest.CommandText = strSrcSql
                     ' This ID is written to ConversionKey, both history entries,
-                    ' DocumentInstrument and the fee rows. It is read even when StoreDocument
-                    ' above failed.
+                    ' DocumentInstrument and the fee rows.
                     Dim intDocID As Integer = CInt(cmdDest.ExecuteScalar)
 
                     ' Links the new document ID back to the source InternalId. InternalId is
@@ -573,8 +574,8 @@ Partial Module modMain
                         newReceiptItem.ChargeTotal = curServiceFees
                         Dim ri As Domain.ReceiptItem = newReceiptItem
                         listReceiptItems.Add(ri)
-                        ' A failure is logged with this document's ID and the transactions below
-                        ' are still written.
+                        ' A failure is logged with this document's ID and the transactions below,
+                        ' which hang on the item's ID, are skipped.
                         Try
                             DataController.receiptitem.StoreReceiptItems(listReceiptItems)
                         Catch ex As Exception
@@ -596,10 +597,11 @@ Partial Module modMain
                                 .NewValue = String.Empty,
                                 .OriginalValue = String.Empty}
                             DataController.ConversionLogProvider.StoreConversionLog(convlog)
+                            prevDocNum = curDocNum
+                            Continue While
                         End Try
                         ' Same precondition as the Receipts identity: this is the item just stored
-                        ' only while no other session inserts into ReceiptItems. It is read even
-                        ' when StoreReceiptItems failed.
+                        ' only while no other session inserts into ReceiptItems.
                         strSrcSql = "SELECT IDENT_CURRENT('ReceiptItems')"
                         cmdDest.CommandText = strSrcSql
                         Dim intReceiptItemID As Integer = CInt(cmdDest.ExecuteScalar)

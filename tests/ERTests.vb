@@ -81,11 +81,32 @@ Public Class ERTests
     End Sub
 
     <Fact>
+    Public Sub ERDocsStoreFailureIsLoggedAndWhatHangsOnItsIdIsSkipped()
+        ' Fees of 100 or more break a rule of the receipt items table.
+        Dim db = Dest("DROP TABLE ReceiptItems",
+                      "CREATE TABLE ReceiptItems (ReceiptItemID int IDENTITY(1,1) PRIMARY KEY, ReceiptID int, DocID int, InstrumentID int, ChargeTotal money CHECK (ChargeTotal < 100))")
+        ' 2004-0002's created date (year 204) cannot be stored; its second row is not a new document.
+        RunDocs(db, "DOC1,2004-0001,,4/2/2004,,,,,,WD,WARRANTY DEED,,,,1,25.00,,B:1 P:1" & vbLf &
+                    "DOC2,2004-0002,,4/3/2004,,,,,,WD,WARRANTY DEED,,,,1,,4/3/0204,B:2 P:2" & vbLf &
+                    "DOC2,2004-0002,,,,,,,,,,,,,,,," & vbLf &
+                    "DOC3,2004-0003,,4/4/2004,,,,,,WD,WARRANTY DEED,,,,1,150.00,,B:3 P:3" & vbLf)
+        Assert.Equal({"1|2004-0001", "2|2004-0003"}, Values(db, "SELECT DocID, DocNumber FROM Documents ORDER BY DocID"))
+        Assert.Equal({"1|DOC1", "2|DOC3"}, Values(db, "SELECT DocID, DocumentID FROM ConversionKey ORDER BY DocID"))
+        Assert.Equal({"1", "1", "2", "2"}, Values(db, "SELECT ItemID FROM EventLog ORDER BY ItemID"))
+        Assert.Equal({"1|1|1", "2|3|3"}, Values(db, "SELECT DocID, Book, Page FROM DocInstruments ORDER BY DocID"))
+        Assert.Equal({"0|2004-0002|Documents|Exception", "2|2004-0003|Documents|Exception"}, Values(db, "SELECT DocID, DocNumber, ConversionSection, Type FROM ConversionLog ORDER BY DocID"))
+        ' 2004-0003's item was not stored, so it gets no transactions (not ones on 2004-0001's item).
+        Assert.Equal({"1|1|1", "1|1|1"}, Values(db, "SELECT ReceiptItemID, DocID, ReceiptID FROM Transactions"))
+    End Sub
+
+    <Fact>
     Public Sub ERMapDataStoresADocumentPerMap()
         Dim db = Dest()
         Exec(db, "INSERT INTO Instruments (Name, Code) VALUES ('PLAT MAP', 'PM')")
         Dim src = NewFolder("RioMapData.txt", "InternalId,MapId,RecDate,DocDesc,#Pages,BookPage,DecBookPage,DecRecep,MapType,MapName,DrawerPlatBook" & vbLf &
-                                              "MAP1,M-100,6/1/1999 10:00:00 AM,PLAT MAP,3,Page: 45,Book: 7,5512,SUBDIVISION,ORIGINAL TOWN,D3" & vbLf)
+                                              "MAP1,M-100,6/1/1999 10:00:00 AM,PLAT MAP,3,Page: 45,Book: 7,5512,SUBDIVISION,ORIGINAL TOWN,D3" & vbLf &
+                                              "MAP2,M-200,UNKNOWN,PLAT MAP,1,Page: 46,Book: 7,,,," & vbLf &
+                                              "MAP3,,,,1,Page: 47,Book: 7,,,," & vbLf)
         Dim log = RunRoutine("ConvertERMapData", db, textFolder:=src)
         Assert.Contains("ConvertERMapData finished", log)
         Dim d = Rows(db, "SELECT * FROM Documents")
