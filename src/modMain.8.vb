@@ -42,10 +42,11 @@ Partial Module modMain
 
         Do While srcData.Read
 
-            Dim oldDocID As String = srcData("internalId")
-            Dim strMapID As String = srcData("MapId")
-            Dim recDate As String = srcData("RecDate")
-            Dim docDesc As String = srcData("DocDesc")
+            ' Appending "" turns DBNull into an empty string.
+            Dim oldDocID As String = srcData("internalId") & ""
+            Dim strMapID As String = srcData("MapId") & ""
+            Dim recDate As String = srcData("RecDate") & ""
+            Dim docDesc As String = srcData("DocDesc") & ""
             Dim pages As Integer = 0
 
             ' Val reads the leading number, so "12 pgs" gives 12 and text with no leading digits
@@ -184,8 +185,8 @@ Partial Module modMain
             docNote.ReleasedBy = String.Empty
             docNote.ReceiptID = 0
 
-            ' A failed store is logged with DocID 0, and the loop goes on to the following steps
-            ' for this row.
+            ' A failed store is logged with DocID 0, and the rest of this row is skipped: no key,
+            ' event logs or instrument are written for it.
             Try
                 DataController.Documents.StoreDocument(docNote)
             Catch ex As Exception
@@ -209,7 +210,7 @@ Partial Module modMain
                         .OriginalValue = OrigValue}
 
                 DataController.ConversionLogProvider.StoreConversionLog(conversionLog)
-
+                Continue Do
 
             End Try
 

@@ -117,6 +117,14 @@ Public Class ERTests
         Assert.Equal(2L, CLng(Scalar(db, "SELECT COUNT(*) FROM EventLog WHERE ItemID = 1 AND ItemType = 2")))
         Dim di = Rows(db, "SELECT * FROM DocInstruments")
         Assert.Equal({1, 2, "7", "45"}, {di(0)("DocID"), di(0)("InstrumentID"), di(0)("Book"), di(0)("Page")})
+        ' A record date that is no date: the map is logged and nothing is stored for it. Empty map
+        ' id, record date and description are stored empty.
+        Assert.Equal({"1|M-100", "2|"}, Values(db, "SELECT DocID, DocNumber FROM Documents ORDER BY DocID"))
+        Assert.Equal({"2"}, Values(db, "SELECT DocID FROM Documents WHERE RecDateTime IS NULL"))
+        Assert.Equal({"1|MAP1", "2|MAP3"}, Values(db, "SELECT DocID, DocumentID FROM ConversionKey ORDER BY DocID"))
+        Assert.Equal({"1", "1", "2", "2"}, Values(db, "SELECT ItemID FROM EventLog ORDER BY ItemID"))
+        Assert.Equal({"1|2|45", "2|0|47"}, Values(db, "SELECT DocID, InstrumentID, Page FROM DocInstruments ORDER BY DocID"))
+        Assert.Equal({"0|M-200|Documents|Exception"}, Values(db, "SELECT DocID, DocNumber, ConversionSection, Type FROM ConversionLog"))
     End Sub
 
     <Fact>
