@@ -104,8 +104,7 @@ Partial Module modMain
             End If
 
             ' strNotes is still empty at this point, so Dec Recep goes in without a newline. Each
-            ' later block adds a newline once notes exist, even when its own part is empty. With
-            ' only Dec Recep present, the notes end in three newlines.
+            ' later part present goes on a new line once notes exist; an empty part adds nothing.
             If Not String.IsNullOrEmpty(strNotes) Then
                 strNotes = strNotes & Environment.NewLine
                 If Not String.IsNullOrEmpty(strDecRec) Then
@@ -117,7 +116,7 @@ Partial Module modMain
                 End If
             End If
 
-            If Not String.IsNullOrEmpty(strNotes) Then
+            If Not String.IsNullOrEmpty(strNotes) AndAlso Not String.IsNullOrEmpty(strMapType) Then
                 strNotes = strNotes & Environment.NewLine
                 If Not String.IsNullOrEmpty(strMapType) Then
                     strNotes = strNotes & strMapType
@@ -128,7 +127,7 @@ Partial Module modMain
                 End If
             End If
 
-            If Not String.IsNullOrEmpty(strNotes) Then
+            If Not String.IsNullOrEmpty(strNotes) AndAlso Not String.IsNullOrEmpty(strMapName) Then
                 strNotes = strNotes & Environment.NewLine
                 If Not String.IsNullOrEmpty(strMapName) Then
                     strNotes = strNotes & strMapName
@@ -139,7 +138,7 @@ Partial Module modMain
                 End If
             End If
 
-            If Not String.IsNullOrEmpty(strNotes) Then
+            If Not String.IsNullOrEmpty(strNotes) AndAlso Not String.IsNullOrEmpty(strPlatBook) Then
                 strNotes = strNotes & Environment.NewLine
                 If Not String.IsNullOrEmpty(strPlatBook) Then
                     strNotes = strNotes & strPlatBook
