@@ -42,10 +42,11 @@ Partial Module modMain
 
         Do While srcData.Read
 
-            Dim oldDocID As String = srcData("internalId")
-            Dim strMapID As String = srcData("MapId")
-            Dim recDate As String = srcData("RecDate")
-            Dim docDesc As String = srcData("DocDesc")
+            ' Appending "" turns DBNull into an empty string.
+            Dim oldDocID As String = srcData("internalId") & ""
+            Dim strMapID As String = srcData("MapId") & ""
+            Dim recDate As String = srcData("RecDate") & ""
+            Dim docDesc As String = srcData("DocDesc") & ""
             Dim pages As Integer = 0
 
             ' Val reads the leading number, so "12 pgs" gives 12 and text with no leading digits
@@ -103,8 +104,7 @@ Partial Module modMain
             End If
 
             ' strNotes is still empty at this point, so Dec Recep goes in without a newline. Each
-            ' later block adds a newline once notes exist, even when its own part is empty. With
-            ' only Dec Recep present, the notes end in three newlines.
+            ' later part present goes on a new line once notes exist; an empty part adds nothing.
             If Not String.IsNullOrEmpty(strNotes) Then
                 strNotes = strNotes & Environment.NewLine
                 If Not String.IsNullOrEmpty(strDecRec) Then
@@ -116,7 +116,7 @@ Partial Module modMain
                 End If
             End If
 
-            If Not String.IsNullOrEmpty(strNotes) Then
+            If Not String.IsNullOrEmpty(strNotes) AndAlso Not String.IsNullOrEmpty(strMapType) Then
                 strNotes = strNotes & Environment.NewLine
                 If Not String.IsNullOrEmpty(strMapType) Then
                     strNotes = strNotes & strMapType
@@ -127,7 +127,7 @@ Partial Module modMain
                 End If
             End If
 
-            If Not String.IsNullOrEmpty(strNotes) Then
+            If Not String.IsNullOrEmpty(strNotes) AndAlso Not String.IsNullOrEmpty(strMapName) Then
                 strNotes = strNotes & Environment.NewLine
                 If Not String.IsNullOrEmpty(strMapName) Then
                     strNotes = strNotes & strMapName
@@ -138,7 +138,7 @@ Partial Module modMain
                 End If
             End If
 
-            If Not String.IsNullOrEmpty(strNotes) Then
+            If Not String.IsNullOrEmpty(strNotes) AndAlso Not String.IsNullOrEmpty(strPlatBook) Then
                 strNotes = strNotes & Environment.NewLine
                 If Not String.IsNullOrEmpty(strPlatBook) Then
                     strNotes = strNotes & strPlatBook
@@ -184,8 +184,8 @@ Partial Module modMain
             docNote.ReleasedBy = String.Empty
             docNote.ReceiptID = 0
 
-            ' A failed store is logged with DocID 0, and the loop goes on to the following steps
-            ' for this row.
+            ' A failed store is logged with DocID 0, and the rest of this row is skipped: no key,
+            ' event logs or instrument are written for it.
             Try
                 DataController.Documents.StoreDocument(docNote)
             Catch ex As Exception
@@ -209,7 +209,7 @@ Partial Module modMain
                         .OriginalValue = OrigValue}
 
                 DataController.ConversionLogProvider.StoreConversionLog(conversionLog)
-
+                Continue Do
 
             End Try
 
