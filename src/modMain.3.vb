@@ -617,7 +617,7 @@ Partial Module modMain
                 mydoc.OldDocNumber = String.Empty
                 mydoc.Paid = 0.0
                 mydoc.eVendorID = 0
-                mydoc.ReceivedFrom = String.Empty
+                mydoc.ReceivedFrom = strReceivedFrom
                 mydoc.TitleNumber = String.Empty
                 mydoc.ReleasedBy = String.Empty
                 mydoc.ReceiptID = 0

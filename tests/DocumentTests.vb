@@ -45,6 +45,7 @@ Public Class DocumentTests
         Assert.Equal("Converted,1,2|Created,1,2|Converted,2,2|Created,2,2", Text(db, "SELECT Title, ItemID, ItemType FROM EventLog"))
         ' Book and page from RECM_BOOK_PAGE (last four digits the page), else from the image row.
         Assert.Equal("1,1,123,45|2,1,77,12", Text(db, "SELECT * FROM DocInstruments"))
+        Assert.Equal("TITLE CO|", Text(db, "SELECT ReceivedFrom FROM Documents ORDER BY DocID"))
     End Sub
 
     <Fact>
