@@ -315,12 +315,13 @@ Partial Module modMain
                        If(ex.InnerException Is Nothing, String.Empty, ex.InnerException.ToString), _
                        "Exception occurred writing receipt record", ConversionSections.Documents.ToString, _
                        "Exception")
+                        Continue While
                     End Try
 
 
                     ' Order matters: the receipt is stored before its ID is looked up, and every
-                    ' later record reuses that ID. If the store failed, only the log shows it, and
-                    ' the steps below still run.
+                    ' later record reuses that ID. If the store failed, it is logged and the rest
+                    ' of this row is skipped, so nothing is linked to another receipt.
                     intReceiptID = GetNewRecordID(conDest, "Receipts")
 
                     strQuery = "UPDATE Documents" & _
@@ -363,6 +364,7 @@ Partial Module modMain
                             .OriginalValue = String.Empty
                         End With
                         ConversionStorage.DataController.ConversionLogProvider.StoreConversionLog(itemLog)
+                        Continue While
                     End Try
 
                     'TRANSACTIONS
@@ -632,6 +634,7 @@ Partial Module modMain
                        If(ex.InnerException Is Nothing, String.Empty, ex.InnerException.ToString), _
                        "Exception occurred writing receipt record", ConversionSections.Documents.ToString, _
                        "Exception")
+                        Continue While
                     End Try
 
 
@@ -676,6 +679,7 @@ Partial Module modMain
                             .OriginalValue = String.Empty
                         End With
                         ConversionStorage.DataController.ConversionLogProvider.StoreConversionLog(itemLog)
+                        Continue While
                     End Try
 
                     'TRANSACTIONS

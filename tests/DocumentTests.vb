@@ -110,6 +110,27 @@ Public Class DocumentTests
                      Text(db, "SELECT DocID, AccountID, Amount, PaymentType FROM Transactions"))
     End Sub
 
+    ' A receipt number that is already stored (the destination takes each number once): the
+    ' receipt is logged and its document gets no receipt, item or transactions of another's.
+    <Fact>
+    Public Sub Receipts_ReceiptThatCannotBeStoredIsLoggedAndLinksNothing()
+        Dim db = Dest({"2001", 2, "3/1/2021", Nothing}, {"2002", 2, "3/1/2021", Nothing})
+        Exec(db, "CREATE UNIQUE INDEX ReceiptNumbers ON Receipts (ReceiptNumber)")
+        RunRoutine("ConvertUCCReceipts", db, textFolder:=NewFolder("UCCRCT.csv", Csv("UCRINS,UCRCPT,UCRDTF,UCRTPD", "2001,4512,20210316,15.5", "2002,4512,20210317,7")), cutoff:="1/1/2000")
+        Assert.Equal("1|", Text(db, "SELECT ReceiptID FROM Documents ORDER BY DocID"))
+        Assert.Equal("1,1,1,1,15.5000", Text(db, "SELECT * FROM ReceiptItems"))
+        Assert.Equal("1,1,1|1,1,1", Text(db, "SELECT ReceiptID, ReceiptItemID, DocID FROM Transactions"))
+        Assert.Equal("2,2002,Exception occurred writing receipt record,Documents", Text(db, "SELECT DocID, DocNumber, Comment, ConversionSection FROM ConversionLog WHERE Type = 'Exception'"))
+        db = Dest({"1001", 1, "3/1/2021", Nothing}, {"1002", 1, "3/1/2021", Nothing})
+        Exec(db, "CREATE UNIQUE INDEX ReceiptNumbers ON Receipts (ReceiptNumber)")
+        RunRoutine("ConvertReceipts", db, textFolder:=NewFolder("RECFEEP.csv", Csv("RFEE_RECEPTION_NUMBER,RFEE_RECEIPT_NUMBER,RFEE_RECORDED_DATE,RFEE_RECORDED_TIME,RFEE_VOID_SWITCH,RFEE_FEES",
+                                                                                 "1001,987,3162021,93015,N,40", "1002,987,3172021,93015,N,12")), cutoff:="1/1/2000")
+        Assert.Equal("1|", Text(db, "SELECT ReceiptID FROM Documents ORDER BY DocID"))
+        Assert.Equal("1,1,1,1,40.0000", Text(db, "SELECT * FROM ReceiptItems"))
+        Assert.Equal("1,1,1|1,1,1", Text(db, "SELECT ReceiptID, ReceiptItemID, DocID FROM Transactions"))
+        Assert.Equal("2,1002,Exception occurred writing receipt record,Documents", Text(db, "SELECT DocID, DocNumber, Comment, ConversionSection FROM ConversionLog WHERE Type = 'Exception'"))
+    End Sub
+
     <Fact>
     Public Sub UpdateBookPage_SplitsBookAndPageOfEachDocument()
         ' The last four characters are the page; 8 characters or more are left out.
