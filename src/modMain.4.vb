@@ -189,9 +189,10 @@ Partial Module modMain
                             ' write record to database
                             Parties.StoreParty(newParty)
                         Catch ex As Exception
-                            ' The failure is logged and the loop moves on. The party id below is
-                            ' still read.
+                            ' The failure is logged and the loop moves on to the next row, so the
+                            ' address is not keyed to the party stored before.
                             WriteConversionLog(intNewDocId, strDocNumber, String.Empty, String.Empty, ex.Message, If(ex.InnerException Is Nothing, String.Empty, ex.InnerException.ToString), "Exception occurred writing grantor record", ConversionSections.Parties.ToString, "Exception")
+                            Continue Do
                         End Try
 
                         ' IDENT_CURRENT returns the last identity issued for Parties by any
@@ -359,6 +360,7 @@ Partial Module modMain
                             Parties.StoreParty(grantee)
                         Catch ex As Exception
                             WriteConversionLog(intNewDocId, strDocNumber, String.Empty, String.Empty, ex.Message, If(ex.InnerException Is Nothing, String.Empty, ex.InnerException.ToString), "Exception occurred writing grantee record", ConversionSections.Parties.ToString, "Exception")
+                            Continue Do
                         End Try
 
                         strSQL = "SELECT IDENT_CURRENT('Parties')"

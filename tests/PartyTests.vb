@@ -185,4 +185,16 @@ Public Class PartyTests
         Stored(db, "1|A|1|1;2|B|1|1", "1|1001|||Exception occurred writing grantor address|Parties|Exception;2|1002|||Exception occurred writing grantor address|Parties|Exception")
     End Sub
 
+    ' A second party of the same sequence on a document, which the destination refuses: it is
+    ' logged, and its address is not given to the party stored before it.
+    <Fact>
+    Public Sub PartyThatCannotBeStoredIsLoggedAndGetsNoAddress()
+        Dim db = Dest({"1001|1|2012-03-01"})
+        Exec(db, "CREATE UNIQUE INDEX PartySequence ON Parties (DocumentID, PartyType, SortOrder)")
+        Dim src = NewFolder("UCCSCP.csv", Csv(SCP, "1001,A,1,1 MAIN,,,0,0", "1001,B,1,2 MAIN,,,0,0"), "UCCDBT.csv", Csv(DBT, "1001,C,1,3 MAIN,,,0,0", "1001,D,1,4 MAIN,,,0,0"))
+        Run("ConvertUCCParties", db, src, cutoff:="1/1/2010")
+        Stored(db, "1|A|1|1;1|C|2|1", "1|1001|||Exception occurred writing grantor record|Parties|Exception;1|1001|||Exception occurred writing grantee record|Parties|Exception")
+        Assert.Equal("1|1 MAIN;2|3 MAIN", Text(db, "SELECT PartyID, Address1 FROM PartyAddresses ORDER BY PartyID"))
+    End Sub
+
 End Class
