@@ -383,9 +383,11 @@ Partial Module modMain
             'Get related doc ID
             lngNewDocID = GetKeyId(conDest, strDocNumber)
 
-            strRelatedAssigns = Trim(drSrc.Item("RECM_ASSIGN_BOOK_PAGE"))
-            strRelatedRelease = Trim(drSrc.Item("RECM_RELEASE_BOOK_PAGE"))
-            strRelatedCorrect = Trim(drSrc.Item("RECM_CORRECT_BOOK_PAGE"))
+            ' Appending "" turns an empty (null) column into an empty string, which is no
+            ' reference, as "0" is.
+            strRelatedAssigns = Trim(drSrc.Item("RECM_ASSIGN_BOOK_PAGE") & "")
+            strRelatedRelease = Trim(drSrc.Item("RECM_RELEASE_BOOK_PAGE") & "")
+            strRelatedCorrect = Trim(drSrc.Item("RECM_CORRECT_BOOK_PAGE") & "")
 
             ' A "0" after trimming means no reference, so that section is skipped.
             If strRelatedAssigns = "0" Then

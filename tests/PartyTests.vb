@@ -98,9 +98,10 @@ Public Class PartyTests
     <Fact>
     Public Sub RelatedDocsLinksAssignReleaseAndCorrectBookPages()
         Dim db = RelatedDest()
-        Dim src = NewFolder("RECMSTP.csv", Csv(RECM, "6001,A,11110001,12340056,20000007,0", "6002,B,11110002,0,0,30000123"))
+        Dim src = NewFolder("RECMSTP.csv", Csv(RECM, "6001,A,11110001,12340056,20000007,", "6002,B,11110002,0,,30000123"))
         Run("ConvertRelatedDocs", db, src)
-        ' Book 1234 page 56 is document 9; the others are kept as book and page.
+        ' Book 1234 page 56 is document 9; the others are kept as book and page. An empty column
+        ' is no reference.
         Assert.Equal("1|9||;1|0|2000|7;2|0|3000|123", Related(db))
     End Sub
 
