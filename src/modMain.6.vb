@@ -107,11 +107,11 @@ Partial Module modMain
                         rd.RelatedDocID = lngNewRelatedID
                         rd.RelatedDocNumber = strRelatedDocNumber
 
-                        ' A failed store is skipped and the loop goes on to the next row.
+                        ' A failed store is logged and the loop goes on to the next row.
                         Try
                             ConversionStorage.DataController.relatedDocs.StoreRelatedDoc(rd)
                         Catch ex As Exception
-
+                            WriteConversionLog(lngOBKeyID, strOBNumber, String.Empty, String.Empty, ex.Message, If(ex.InnerException Is Nothing, "", ex.InnerException.ToString()), "Exception occurred writing related doc record", ConversionSections.Related.ToString(), "Exception")
                         End Try
 
                     End If

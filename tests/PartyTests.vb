@@ -106,6 +106,14 @@ Public Class PartyTests
     End Sub
 
     <Fact>
+    Public Sub UCCRelatedDocThatCannotBeStoredIsLogged()
+        Dim db = Dest({}, "3001|1", "3002|2")
+        Exec(db, "DROP TABLE RelatedDocs")
+        Run("ConvertUCCRelatedDocs", db, NewFolder("UCCMST.csv", Csv("UCMNBR,UCMINS,UCMDTF", "77,3001,20120101", "77,3002,20120102")))
+        Assert.Equal("1|3002|Exception occurred writing related doc record|Related|Exception", Text(db, "SELECT DocID, DocNumber, Comment, ConversionSection, Type FROM ConversionLog WHERE Type <> 'End section'"))
+    End Sub
+
+    <Fact>
     Public Sub FromFileOpensItsFileAndEnds()
         Dim db = Dest({})
         Run("ConvertFromFile", db, NewFolder("JalleMex1996-2011.txt", Csv("A,B", "1,2")))
