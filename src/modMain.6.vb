@@ -276,11 +276,11 @@ Partial Module modMain
                         objCollateral = c
 
                         GlobalMethods.UpdateStatus("Converting collateral for doc " & strDescription, False)
-                        ' A failed store is skipped silently.
+                        ' A failed store is logged and the next title row is taken.
                         Try
                             ConversionStorage.DataController.Collaterals.StoreCollateral(objCollateral)
                         Catch ex As Exception
-
+                            WriteConversionLog(intDocID, String.Empty, String.Empty, String.Empty, ex.Message, If(ex.InnerException Is Nothing, "", ex.InnerException.ToString()), "Exception occurred writing collateral record", ConversionSections.Documents.ToString(), "Exception")
                         End Try
 
                     Next

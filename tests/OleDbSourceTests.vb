@@ -77,6 +77,15 @@ Public Class OleDbSourceTests
         Assert.Equal({"7|1999|FORD|Model: F150|1FTVIN"}, Values(dest, "SELECT DocID, Yr, Make, Notes, VIN FROM Collateral"))
     End Sub
 
+    <Fact>
+    Public Sub CollateralThatCannotBeStoredIsLogged()
+        Dim src = Source(Titles, "INSERT INTO Documents VALUES (7, 'U100', 2, 'AB-1', NULL, '')", "INSERT INTO DocInstruments VALUES (7, 1)",
+                         "INSERT INTO Titles VALUES ('AB-1', '1999', 'FORD', NULL, 'V1')")
+        Dim dest = NewDestination("INSERT INTO Departments (DeptName) VALUES ('RECORDER'), ('UCC')", "DROP TABLE Collateral")
+        RunRoutine("ConvertCollateral", dest, srcData:=src)
+        Assert.Equal({"7|Exception occurred writing collateral record|Documents|Exception"}, Values(dest, "SELECT DocID, Comment, ConversionSection, Type FROM ConversionLog WHERE Type <> 'End section'"))
+    End Sub
+
     ' The start number resumes after that document; only UCC documents of instrument code 1 or
     ' 15 whose title number has a dash (or gets one) are looked up.
     <Fact>
