@@ -67,9 +67,12 @@ Partial Module modMain
             For Each line In lines
 
                 t = String.Empty
+                r = String.Empty
+                r1 = String.Empty
+                r2 = String.Empty
 
                 ' Each 4-character field is consumed only when at least 4 characters remain, so a
-                ' short entry leaves the earlier values of r, r1 and r2 in place.
+                ' short entry leaves the fields it lacks empty.
                 If line.Length >= 4 Then
                     r = line.Substring(0, 4)
                     line = line.Substring(r.Length, line.Length - r.Length)
