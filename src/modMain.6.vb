@@ -79,6 +79,9 @@ Partial Module modMain
                 lngOBKeyID = GlobalMethods.GetKeyId(conDest, strOBNumber)
                 strCurrentOBNumber = strOBID
             Else
+                ' Cleared for each row, so a row without a UCMINS links nothing.
+                strRelatedDocNumber = String.Empty
+                lngNewRelatedID = 0
                 If Not IsDBNull(drSrc.Item("UCMINS")) Then
                     strRelatedDocNumber = Trim(drSrc.Item("UCMINS"))
                 End If
