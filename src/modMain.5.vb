@@ -18,6 +18,7 @@ Partial Module modMain
         Dim lngCityId As Integer
         Dim lngSubdivisionId As Integer
         Dim strNewValue As String
+        Dim lngLastTransForId As Integer
 
         cmdSource.Connection = conSrc
         cmdTemp.Connection = conSrc
@@ -120,9 +121,11 @@ Partial Module modMain
             lngTransForId = GetKeyId(conDest, strTemp)
             strInstrumentNumber = ""
             strTransactionCode = String.Empty
-            ' LegalSort restarts for every source row, not for every document. Two source rows of
-            ' the same document each number their records from 1.
-            intLegalSort = 0
+            ' LegalSort restarts for every document, not for every source row: a loop-body local
+            ' without an initializer keeps its value from the previous pass, so a second source
+            ' row of the same document numbers its records on from the first row's.
+            If lngTransForId <> lngLastTransForId Then intLegalSort = 0
+            lngLastTransForId = lngTransForId
 
             '-- get the city
             strField = "xxCity"
@@ -387,7 +390,7 @@ Partial Module modMain
             '-- check for Lot and Section arrays
             If Not IsNothing(arrLot) AndAlso arrLot.Length > 1 AndAlso Not IsNothing(arrSection) AndAlso arrSection.Length > 1 Then
                 '-- Blow up Lot field but too many unbound fields to work with so need some clean up
-                intLegalSort = 1
+                intLegalSort = intLegalSort + 1
 
                 ' In this branch the individual lot, block, twp, rge and section values are
                 ' written neither to the record nor to this log entry. Only the notes text reaches
