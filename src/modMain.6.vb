@@ -79,6 +79,9 @@ Partial Module modMain
                 lngOBKeyID = GlobalMethods.GetKeyId(conDest, strOBNumber)
                 strCurrentOBNumber = strOBID
             Else
+                ' Cleared for each row, so a row without a UCMINS links nothing.
+                strRelatedDocNumber = String.Empty
+                lngNewRelatedID = 0
                 If Not IsDBNull(drSrc.Item("UCMINS")) Then
                     strRelatedDocNumber = Trim(drSrc.Item("UCMINS"))
                 End If
@@ -107,11 +110,11 @@ Partial Module modMain
                         rd.RelatedDocID = lngNewRelatedID
                         rd.RelatedDocNumber = strRelatedDocNumber
 
-                        ' A failed store is skipped and the loop goes on to the next row.
+                        ' A failed store is logged and the loop goes on to the next row.
                         Try
                             ConversionStorage.DataController.relatedDocs.StoreRelatedDoc(rd)
                         Catch ex As Exception
-
+                            WriteConversionLog(lngOBKeyID, strOBNumber, String.Empty, String.Empty, ex.Message, If(ex.InnerException Is Nothing, "", ex.InnerException.ToString()), "Exception occurred writing related doc record", ConversionSections.Related.ToString(), "Exception")
                         End Try
 
                     End If
@@ -276,11 +279,11 @@ Partial Module modMain
                         objCollateral = c
 
                         GlobalMethods.UpdateStatus("Converting collateral for doc " & strDescription, False)
-                        ' A failed store is skipped silently.
+                        ' A failed store is logged and the next title row is taken.
                         Try
                             ConversionStorage.DataController.Collaterals.StoreCollateral(objCollateral)
                         Catch ex As Exception
-
+                            WriteConversionLog(intDocID, String.Empty, String.Empty, String.Empty, ex.Message, If(ex.InnerException Is Nothing, "", ex.InnerException.ToString()), "Exception occurred writing collateral record", ConversionSections.Documents.ToString(), "Exception")
                         End Try
 
                     Next
@@ -383,9 +386,11 @@ Partial Module modMain
             'Get related doc ID
             lngNewDocID = GetKeyId(conDest, strDocNumber)
 
-            strRelatedAssigns = Trim(drSrc.Item("RECM_ASSIGN_BOOK_PAGE"))
-            strRelatedRelease = Trim(drSrc.Item("RECM_RELEASE_BOOK_PAGE"))
-            strRelatedCorrect = Trim(drSrc.Item("RECM_CORRECT_BOOK_PAGE"))
+            ' Appending "" turns an empty (null) column into an empty string, which is no
+            ' reference, as "0" is.
+            strRelatedAssigns = Trim(drSrc.Item("RECM_ASSIGN_BOOK_PAGE") & "")
+            strRelatedRelease = Trim(drSrc.Item("RECM_RELEASE_BOOK_PAGE") & "")
+            strRelatedCorrect = Trim(drSrc.Item("RECM_CORRECT_BOOK_PAGE") & "")
 
             ' A "0" after trimming means no reference, so that section is skipped.
             If strRelatedAssigns = "0" Then

@@ -98,10 +98,19 @@ Public Class PartyTests
     <Fact>
     Public Sub RelatedDocsLinksAssignReleaseAndCorrectBookPages()
         Dim db = RelatedDest()
-        Dim src = NewFolder("RECMSTP.csv", Csv(RECM, "6001,A,11110001,12340056,20000007,0", "6002,B,11110002,0,0,30000123"))
+        Dim src = NewFolder("RECMSTP.csv", Csv(RECM, "6001,A,11110001,12340056,20000007,", "6002,B,11110002,0,,30000123"))
         Run("ConvertRelatedDocs", db, src)
-        ' Book 1234 page 56 is document 9; the others are kept as book and page.
+        ' Book 1234 page 56 is document 9; the others are kept as book and page. An empty column
+        ' is no reference.
         Assert.Equal("1|9||;1|0|2000|7;2|0|3000|123", Related(db))
+    End Sub
+
+    <Fact>
+    Public Sub UCCRelatedDocThatCannotBeStoredIsLogged()
+        Dim db = Dest({}, "3001|1", "3002|2")
+        Exec(db, "DROP TABLE RelatedDocs")
+        Run("ConvertUCCRelatedDocs", db, NewFolder("UCCMST.csv", Csv("UCMNBR,UCMINS,UCMDTF", "77,3001,20120101", "77,3002,20120102")))
+        Assert.Equal("1|3002|Exception occurred writing related doc record|Related|Exception", Text(db, "SELECT DocID, DocNumber, Comment, ConversionSection, Type FROM ConversionLog WHERE Type <> 'End section'"))
     End Sub
 
     <Fact>
@@ -183,6 +192,18 @@ Public Class PartyTests
         Dim src = NewFolder("UCCSCP.csv", Csv(SCP, "1001,A,1,1 MAIN,,,0,0", "1002,B,1,2 MAIN,,,0,0"), "UCCDBT.csv", Csv(DBT))
         Run("ConvertUCCParties", db, src, cutoff:="1/1/2010")
         Stored(db, "1|A|1|1;2|B|1|1", "1|1001|||Exception occurred writing grantor address|Parties|Exception;2|1002|||Exception occurred writing grantor address|Parties|Exception")
+    End Sub
+
+    ' A second party of the same sequence on a document, which the destination refuses: it is
+    ' logged, and its address is not given to the party stored before it.
+    <Fact>
+    Public Sub PartyThatCannotBeStoredIsLoggedAndGetsNoAddress()
+        Dim db = Dest({"1001|1|2012-03-01"})
+        Exec(db, "CREATE UNIQUE INDEX PartySequence ON Parties (DocumentID, PartyType, SortOrder)")
+        Dim src = NewFolder("UCCSCP.csv", Csv(SCP, "1001,A,1,1 MAIN,,,0,0", "1001,B,1,2 MAIN,,,0,0"), "UCCDBT.csv", Csv(DBT, "1001,C,1,3 MAIN,,,0,0", "1001,D,1,4 MAIN,,,0,0"))
+        Run("ConvertUCCParties", db, src, cutoff:="1/1/2010")
+        Stored(db, "1|A|1|1;1|C|2|1", "1|1001|||Exception occurred writing grantor record|Parties|Exception;1|1001|||Exception occurred writing grantee record|Parties|Exception")
+        Assert.Equal("1|1 MAIN;2|3 MAIN", Text(db, "SELECT PartyID, Address1 FROM PartyAddresses ORDER BY PartyID"))
     End Sub
 
 End Class
