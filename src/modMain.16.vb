@@ -89,10 +89,14 @@ Partial Module modMain
 
 		Dim sStartDoc = frmMain.txtStartDoc.Text
 
-		If Not String.IsNullOrEmpty(sStartDoc) Then sFilter = " WHERE TTL_TITLE_NBR > '" & sStartDoc & "'"
+		' Titles after the start title only; the comparison is on text.
+		If Not String.IsNullOrEmpty(sStartDoc) Then
+			sFilter = " WHERE TTL_TITLE_NBR > ?"
+			cmdSrc.Parameters.Add("TTL_TITLE_NBR", OdbcType.VarChar).Value = sStartDoc
+		End If
 
 		UpdateStatus("Loading Titles for Lien Doc fix...", True)
-		sQuery = "SELECT DISTINCT TTL_TITLE_NBR FROM TTLRTITLE.csv where ttl_title_nbr = '02-01318938'"
+		sQuery = "SELECT DISTINCT TTL_TITLE_NBR FROM TTLRTITLE.csv" & sFilter
 		cmdSrc.CommandText = sQuery
 		daSrc.SelectCommand = cmdSrc
 		daSrc.Fill(dtSrc)
@@ -156,10 +160,9 @@ Partial Module modMain
                         date2 = Nothing
                         sFilteredNCEffDate = String.Empty
                     Else
-                        date2 = FormatDateString(sFilteredNCEffDate)
-
-                        ' A Nullable without a value prints as an empty string, which IsDate
-                        ' rejects.
+                        ' Text that is no date (00000000) gives date2 no value; a Nullable without
+                        ' a value prints as an empty string, which IsDate rejects.
+                        If IsDate(FormatDateString(sFilteredNCEffDate)) Then date2 = FormatDateString(sFilteredNCEffDate) Else date2 = Nothing
                         If Not IsDate(date2.ToString) Then
                             date2 = Nothing
                             sFilteredNCEffDate = String.Empty
@@ -171,10 +174,16 @@ Partial Module modMain
                 Dim bEffDate As Boolean = If(String.IsNullOrEmpty(sFilteredNCEffDate), False, True)
                 sFilteredNCFilingDate = String.Empty
                 If Not IsDBNull(drLienNC.Item("TLN_FILED_DATE")) Then
-                    sFilteredNCFilingDate = Trim(drLienNC("TLN_FILED_DATE"))
-                    date1 = FormatDateString(sFilteredNCFilingDate)
-                    Dim tDate1 = DateValue(date1)
-                    sFilteredNCFilingDate = tDate1.ToShortDateString
+                    sFilteredNCFilingDate = FormatDateString(Trim(drLienNC("TLN_FILED_DATE")))
+                    ' A filed date of 0, or other text that is no date, leaves both empty.
+                    If IsDate(sFilteredNCFilingDate) Then
+                        date1 = sFilteredNCFilingDate
+                        Dim tDate1 = DateValue(date1)
+                        sFilteredNCFilingDate = tDate1.ToShortDateString
+                    Else
+                        date1 = Nothing
+                        sFilteredNCFilingDate = String.Empty
+                    End If
 
                 Else
                     date1 = Nothing
@@ -212,11 +221,14 @@ Partial Module modMain
 				End If
 
                 UpdateStatus("Updating lien document for title " & sTitleNumber2, False)
-                ' A missing match writes NULL rather than DocID 0. This runs before the UCC pass,
-                ' so liens whose Number matches a UCC instrument end with the DocID set there.
-                sQuery = "UPDATE TitleLiens SET DocID = " & If(iDocumentID <= 0, "NULL", iDocumentID) & " WHERE TitleID = " & lngNewinstrID
+                ' Only the lien whose Number is this file number is updated, with NULL rather than
+                ' DocID 0 for a missing match. This runs before the UCC pass, so liens whose Number
+                ' matches a UCC instrument end with the DocID set there.
+                sQuery = "UPDATE TitleLiens SET DocID = " & If(iDocumentID <= 0, "NULL", iDocumentID) & " WHERE TitleID = " & lngNewinstrID & " AND Number = @Number"
                 cmdDest.CommandText = sQuery
+                cmdDest.Parameters.AddWithValue("@Number", sFileNbr)
                 cmdDest.ExecuteNonQuery()
+                cmdDest.Parameters.Clear()
 			Next
 
 			'get the ucc filed liens and update title lien  docid

@@ -8,8 +8,8 @@ Imports System.Security.Cryptography
 Public Class TitleTests
 
     ' Runs the routine from the window and checks that it ran to its end.
-    Private Shared Function Run(ByVal routine As String, ByVal dest As String, Optional ByVal textFolder As String = "", Optional ByVal srcData As String = "") As List(Of String)
-        Dim log = RunRoutine(routine, dest, textFolder:=textFolder, srcData:=If(srcData = "", NewDatabase("Src"), srcData))
+    Private Shared Function Run(ByVal routine As String, ByVal dest As String, Optional ByVal textFolder As String = "", Optional ByVal srcData As String = "", Optional ByVal startDoc As String = "") As List(Of String)
+        Dim log = RunRoutine(routine, dest, textFolder:=textFolder, srcData:=If(srcData = "", NewDatabase("Src"), srcData), startDoc:=startDoc)
         Assert.True(log.Contains(routine & " finished"), String.Join(vbLf, log))
         Return log
     End Function
@@ -148,21 +148,26 @@ Public Class TitleTests
                      Values(dest, "SELECT DocID, OriginalValue, NewValue, Comment, Type FROM ConversionLog"))
     End Sub
 
-    ' Every lien of the hard-coded title takes the document of its TTLLIEN file number; then the
-    ' lien whose number is a UCC instrument of the title takes that instrument's document.
+    ' Each lien of a title takes the document of its own TTLLIEN file number (a filed or release
+    ' date that is no date is no obstacle); then the lien whose number is a UCC instrument of the
+    ' title takes that instrument's document. A start title leaves it and the titles before it.
     <Fact>
     Public Sub CorrectLienDocsRelinksTheTitlesLiens()
         Dim src = Source(Master, Secured, "CREATE TABLE TTLLIEN (TLN_TITLE_NBR nvarchar(20), TLN_LIEN_U_NBR nvarchar(20), TLN_VIN nvarchar(20), TLN_REL_DATE nvarchar(8), " &
                          "TLN_FILED_DATE nvarchar(8), TLN_LIEN_AMT decimal(12,2), TLN_REL_ID nvarchar(40))",
-                         "INSERT INTO TTLLIEN VALUES ('02-01318938', 'U777', 'VIN1', '0', '20140102', 1500, 'BANK')",
+                         "INSERT INTO TTLLIEN VALUES ('02-01318938', 'U777', 'VIN1', '0', '20140102', 1500, 'BANK'), ('02-01318938', 'U778', 'VIN2', '00000000', '0', 900, NULL), " &
+                         "('02-01318939', 'U888', 'VIN3', '20140501', '20140301', NULL, NULL)",
                          "INSERT INTO UCCMST VALUES ('201400123', '20140102', '5', '02-01318938', '', 1500, '1', '0', '', '', '')",
                          "INSERT INTO UCCSCP VALUES ('201400123', '1', 'FIRST BANK', '', '', '', '')")
         Dim dest = NewDestination(LienSeed, "INSERT INTO Titles (Number) VALUES ('02-1318938'), ('02-1318939')",
-                                  "INSERT INTO Documents (DocNumber, FileNumber, TitleNumber) VALUES ('X1', 'U777', '02-1318938'), ('201400123', NULL, NULL)",
-                                  "INSERT INTO DocInstruments (DocID, InstrumentID) VALUES (1, 93), (2, 100)",
-                                  "INSERT INTO TitleLiens (TitleID, Number, DocID) VALUES (1, '201400123', NULL), (1, 'OLD', 99), (2, 'U777', NULL)")
-        Run("CorrectLienDocs", dest, Titles("TTL_TITLE_NBR", "02-01318938", "02-01318939"), src)
-        Assert.Equal({"201400123|2", "OLD|1", "U777|"}, Values(dest, "SELECT Number, DocID FROM TitleLiens ORDER BY ID"))
+                                  "INSERT INTO Documents (DocNumber, FileNumber, TitleNumber) VALUES ('X1', 'U777', '02-1318938'), ('201400123', NULL, NULL), ('X2', 'U778', '02-1318938'), ('X3', 'U888', '02-1318939')",
+                                  "INSERT INTO DocInstruments (DocID, InstrumentID) VALUES (1, 93), (2, 100), (3, 93), (4, 102)",
+                                  "INSERT INTO TitleLiens (TitleID, Number, DocID) VALUES (1, '201400123', NULL), (1, 'OLD', 99), (1, 'U777', NULL), (1, 'U778', NULL), (2, 'U888', NULL)")
+        Dim text = Titles("TTL_TITLE_NBR", "02-01318938", "02-01318939")
+        Run("CorrectLienDocs", dest, text, src, startDoc:="02-01318938")
+        Assert.Equal({"201400123|", "OLD|99", "U777|", "U778|", "U888|4"}, Values(dest, "SELECT Number, DocID FROM TitleLiens ORDER BY ID"))
+        Run("CorrectLienDocs", dest, text, src)
+        Assert.Equal({"201400123|2", "OLD|99", "U777|1", "U778|3", "U888|4"}, Values(dest, "SELECT Number, DocID FROM TitleLiens ORDER BY ID"))
     End Sub
 
     ' Unfinished in the first commit: it opens its source and ends.
