@@ -113,6 +113,7 @@ Partial Module modMain
         cmdSrc.Dispose()
         cmdDest.Dispose()
         srcCommand.Dispose()
+        srcConn.Close()
 
     End Sub
 
@@ -237,6 +238,7 @@ Partial Module modMain
         cmdSrc.Dispose()
         cmdDest.Dispose()
         srcCommand.Dispose()
+        srcConn.Close()
     End Sub
 
     ''' <summary>
@@ -363,6 +365,7 @@ Partial Module modMain
         cmdDest.Dispose()
         cmdSrc.Dispose()
         srcCommand.Dispose()
+        srcConn.Close()
     End Sub
 
     ''' <summary>

@@ -294,6 +294,7 @@ Partial Module modMain
 		cmdSrc.Dispose()
 		cmdDest.Dispose()
 		cmdDestNC.Dispose()
+		connSrc.Close()
 	End Sub
 
 	Public Sub ConvertLiens(ByVal conSrc As OdbcConnection, ByVal conDest As SqlClient.SqlConnection)
@@ -315,6 +316,9 @@ Partial Module modMain
 
 		sQuery = ""
 
+		cmdSrc.Dispose()
+		cmdDest.Dispose()
+		connSrc.Close()
 	End Sub
 
 End Module
