@@ -472,12 +472,13 @@ Partial Module modMain
         Dim strStartTitle As String
         strStartTitle = frmMain.txtStartDoc.Text
         If Not String.IsNullOrEmpty(strStartTitle) Then
-            strWHERE = " WHERE TTL_TITLE_NBR > '" & strStartTitle & "'"
+            strWHERE = " WHERE TTL_TITLE_NBR > ?"
+            SplitCmd.Parameters.Add("TTL_TITLE_NBR", OdbcType.VarChar).Value = strStartTitle
         End If
 
         UpdateStatus("Loading Titles for Lien Doc fix...", True)
         'get titles table
-        strSelect = "SELECT DISTINCT TTL_TITLE_NBR, TTL_DMGE_CODE FROM TTLRTITLE.csv"
+        strSelect = "SELECT DISTINCT TTL_TITLE_NBR, TTL_DMGE_CODE FROM TTLRTITLE.csv" & strWHERE
         SplitCmd.CommandText = strSelect
         SplitAdapter.SelectCommand = SplitCmd
         SplitAdapter.Fill(SplitTable)
@@ -489,10 +490,12 @@ Partial Module modMain
             strTitleNum = SplitReader("TTL_TITLE_NBR")
             strBrandAlpha = String.Empty
             ' An 11-character title number drops its fourth character, so "ABC-1234567" becomes
-            ' "ABC1234567". Any other length leaves strBrandAlpha empty, and the UPDATE then
-            ' matches titles whose Number is empty.
+            ' "ABC1234567". A title number of any other length gives no key, and its row is passed
+            ' over.
             If strTitleNum.Length = 11 Then
                 strBrandAlpha = strTitleNum.Substring(0, 3) & strTitleNum.Substring(4, 7)
+            Else
+                Continue Do
             End If
             strBrand = String.Empty
 
@@ -551,6 +554,7 @@ Partial Module modMain
         SplitCmd.Dispose()
         BCmd.Dispose()
         BCmd2.Dispose()
+        cnImport.Close()
 
     End Sub
     ''' <summary>

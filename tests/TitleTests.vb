@@ -28,12 +28,12 @@ Public Class TitleTests
     End Function
 
     ' The damage letter goes to BrandAlpha with its code; the title "02-01318938" is found as
-    ' "02-1318938" (the fourth character dropped), any other length as an empty number.
+    ' "02-1318938" (the fourth character dropped); a number of any other length changes nothing.
     <Fact>
     Public Sub BrandCodesFromTheDamageLetter()
         Dim dest = NewDestination("INSERT INTO Titles (Number) VALUES ('02-1318938'), ('02-1318939'), ('02-1318940'), ('02-1318941'), ('')")
         Run("CorrectBrandCodes", dest, Titles("TTL_TITLE_NBR,TTL_DMGE_CODE", "02-01318938,D", "02-01318939,X", "02-01318940,N", "02-01318941,", "02-0131894,S"))
-        Assert.Equal({"02-1318938|D|51", "02-1318939|X|99", "02-1318940|N|0", "02-1318941||0", "|S|11"},
+        Assert.Equal({"02-1318938|D|51", "02-1318939|X|99", "02-1318940|N|0", "02-1318941||0", "||"},
                      Values(dest, "SELECT Number, BrandAlpha, BrandCode FROM Titles ORDER BY ID"))
     End Sub
 
