@@ -206,7 +206,7 @@ Partial Module modMain
                                     Try
                                         File.Copy(strImage & strFilePath, strTiffPath & "\" & strTiffName, True)
                                     Catch ex As Exception
-                                        frmMain.WriteLogEntry("Overwriting file " & strTiffName)
+                                        frmMain.WriteLogEntry(strTiffName & " could not be overwritten: " & ex.Message)
                                     End Try
                                 Else
                                     File.Copy(strImage & strFilePath, strTiffPath & "\" & strTiffName, True)
@@ -490,11 +490,12 @@ Partial Module modMain
                                     strFile = strFileName & "-0002.tif"
                                     intPgNum = 2
                                 End If
-                                ' A failed move is not logged, and the image record below is still
-                                ' stored with the target name.
+                                ' A failed move is logged, and the page gets no image record.
                                 Try
                                     File.Move(f.FullName, strTiffPath & "\" & strFile)
                                 Catch ex As Exception
+                                    WriteConversionLog(lngDocID, strFileName, f.FullName, strTiffPath & "\" & strFile, ex.Message, String.Empty, "Exception occurred moving image file", ConversionSections.Images.ToString, "Exception")
+                                    Exit For
                                 End Try
                             End If
 

@@ -371,7 +371,7 @@ Partial Module modMain
                             Try
                                 File.Copy(strLocation, strDest & "\" & strFileDestName, True)
                             Catch ex As Exception
-                                frmMain.WriteLogEntry("Overwriting file " & strFileDestName)
+                                frmMain.WriteLogEntry(strFileDestName & " could not be overwritten: " & ex.Message)
                             End Try
                         Else
                             File.Copy(strLocation, strDest & "\" & strFileDestName, True)
