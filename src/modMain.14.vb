@@ -174,7 +174,8 @@ Partial Module modMain
                             End If
                             ' Copy overwrites. Copy-skip leaves an existing destination file
                             ' alone, because File.Copy without overwrite throws and the error is
-                            ' swallowed. Move leaves the source in place if it fails.
+                            ' swallowed. A failed move leaves the source in place, is logged, and the
+                            ' page gets no image record.
                             If frmMain.radCopy.Checked = True Then
                                 If IO.File.Exists(strDest & "\" & strFileName) Then
                                     Try
@@ -193,6 +194,8 @@ Partial Module modMain
                                 Try
                                     File.Move(strFile.FullName, strDest & "\" & strFileName)
                                 Catch ex As Exception
+                                    WriteConversionLog(intDocID, strDocNumber, strFile.FullName, strDest & "\" & strFileName, ex.Message, String.Empty, "Exception occurred moving image file", ConversionSections.Images.ToString, "Exception")
+                                    Continue For
                                 End Try
                             End If
                         End If
@@ -205,7 +208,7 @@ Partial Module modMain
                         ' second record for the same page.
                         intImageKey = Val(BCmd.ExecuteScalar & "")
 
-                        ' The record is registered even if the file copy or move above failed.
+                        ' The record is registered even if a copy above failed.
                         If intImageKey = 0 Then
                             'only save the record for the first time
                             Dim NewImg = New Image
