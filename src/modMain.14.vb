@@ -174,7 +174,8 @@ Partial Module modMain
                             End If
                             ' Copy overwrites. Copy-skip leaves an existing destination file
                             ' alone, because File.Copy without overwrite throws and the error is
-                            ' swallowed. Move leaves the source in place if it fails.
+                            ' swallowed. A failed move leaves the source in place, is logged, and the
+                            ' page gets no image record.
                             If frmMain.radCopy.Checked = True Then
                                 If IO.File.Exists(strDest & "\" & strFileName) Then
                                     Try
@@ -193,6 +194,8 @@ Partial Module modMain
                                 Try
                                     File.Move(strFile.FullName, strDest & "\" & strFileName)
                                 Catch ex As Exception
+                                    WriteConversionLog(intDocID, strDocNumber, strFile.FullName, strDest & "\" & strFileName, ex.Message, String.Empty, "Exception occurred moving image file", ConversionSections.Images.ToString, "Exception")
+                                    Continue For
                                 End Try
                             End If
                         End If
@@ -205,7 +208,7 @@ Partial Module modMain
                         ' second record for the same page.
                         intImageKey = Val(BCmd.ExecuteScalar & "")
 
-                        ' The record is registered even if the file copy or move above failed.
+                        ' The record is registered even if a copy above failed.
                         If intImageKey = 0 Then
                             'only save the record for the first time
                             Dim NewImg = New Image
@@ -371,7 +374,7 @@ Partial Module modMain
                             Try
                                 File.Copy(strLocation, strDest & "\" & strFileDestName, True)
                             Catch ex As Exception
-                                frmMain.WriteLogEntry("Overwriting file " & strFileDestName)
+                                frmMain.WriteLogEntry(strFileDestName & " could not be overwritten: " & ex.Message)
                             End Try
                         Else
                             File.Copy(strLocation, strDest & "\" & strFileDestName, True)
@@ -472,12 +475,13 @@ Partial Module modMain
         Dim strStartTitle As String
         strStartTitle = frmMain.txtStartDoc.Text
         If Not String.IsNullOrEmpty(strStartTitle) Then
-            strWHERE = " WHERE TTL_TITLE_NBR > '" & strStartTitle & "'"
+            strWHERE = " WHERE TTL_TITLE_NBR > ?"
+            SplitCmd.Parameters.Add("TTL_TITLE_NBR", OdbcType.VarChar).Value = strStartTitle
         End If
 
         UpdateStatus("Loading Titles for Lien Doc fix...", True)
         'get titles table
-        strSelect = "SELECT DISTINCT TTL_TITLE_NBR, TTL_DMGE_CODE FROM TTLRTITLE.csv"
+        strSelect = "SELECT DISTINCT TTL_TITLE_NBR, TTL_DMGE_CODE FROM TTLRTITLE.csv" & strWHERE
         SplitCmd.CommandText = strSelect
         SplitAdapter.SelectCommand = SplitCmd
         SplitAdapter.Fill(SplitTable)
@@ -489,10 +493,12 @@ Partial Module modMain
             strTitleNum = SplitReader("TTL_TITLE_NBR")
             strBrandAlpha = String.Empty
             ' An 11-character title number drops its fourth character, so "ABC-1234567" becomes
-            ' "ABC1234567". Any other length leaves strBrandAlpha empty, and the UPDATE then
-            ' matches titles whose Number is empty.
+            ' "ABC1234567". A title number of any other length gives no key, and its row is passed
+            ' over.
             If strTitleNum.Length = 11 Then
                 strBrandAlpha = strTitleNum.Substring(0, 3) & strTitleNum.Substring(4, 7)
+            Else
+                Continue Do
             End If
             strBrand = String.Empty
 
@@ -551,6 +557,7 @@ Partial Module modMain
         SplitCmd.Dispose()
         BCmd.Dispose()
         BCmd2.Dispose()
+        cnImport.Close()
 
     End Sub
     ''' <summary>
