@@ -1,5 +1,5 @@
 ''' <summary>
-''' The document and receipt routines (modMain.vb, UpdateBookPage of modMain.2.vb, modMain.3.vb)
+''' The document and receipt routines (modMain.vb, UpdateBookPage of modMain.SubUnitsAndBookPages.vb, modMain.Documents.vb)
 ''' run from the main window on small text-file sources, and the rules they rest on.
 ''' </summary>
 Public Class DocumentTests

@@ -1,5 +1,5 @@
 ''' <summary>
-''' The ER export routines (modMain.7, modMain.8): documents, map documents, legals and related
+''' The ER export routines (modMain.ERDocuments, modMain.ERMapsLegalsAndRelatedDocs): documents, map documents, legals and related
 ''' documents from text files, run through the main window.
 ''' </summary>
 Public Class ERTests

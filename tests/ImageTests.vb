@@ -1,6 +1,6 @@
 Imports System.IO
 
-''' <summary>The image routines of modMain.13 and .14: TIFF pages copied, moved or split into the
+''' <summary>The image routines of modMain.Images and modMain.ImagesBrandCodesAndSSN: TIFF pages copied, moved or split into the
 ''' dated image tree under Options resource_path, and their Images rows.</summary>
 Public Class ImageTests
     Implements IDisposable
