@@ -659,7 +659,7 @@ Partial Module modMain
                 Dim converted As New EventLog
                 converted.Title = "Converted"
                 converted.Details = "Document " & docNumber & " was converted into Document Pro."
-                converted.ItemType = ItemTypes.Documents
+                converted.ItemType = ItemType.Documents
                 ' This field gets the time first and then the date, unlike the Created event,
                 ' which takes dteEvent as a Date.
                 converted.EventDateTime = Now.ToLongTimeString & " " & Now.ToShortDateString
@@ -674,7 +674,7 @@ Partial Module modMain
                 Dim Created As New EventLog
                 Created.Title = "Created"
                 Created.Details = "Document " & docNumber & " created."
-                Created.ItemType = ItemTypes.Documents
+                Created.ItemType = ItemType.Documents
                 Created.EventDateTime = dteEvent
                 Created.ItemID = lngNewID
                 Created.UserID = 1
@@ -689,7 +689,7 @@ Partial Module modMain
                     Dim Modified As New EventLog
                     Modified.Title = "Modified"
                     Modified.Details = "Document " & docNumber & " was modified."
-                    Modified.ItemType = ItemTypes.Documents
+                    Modified.ItemType = ItemType.Documents
                     Modified.EventDateTime = dteEvent
                     Modified.ItemID = lngNewID
                     Modified.UserID = 1

@@ -473,7 +473,7 @@ Partial Module modMain
                     Dim impEvent As New Domain.EventLog
                     impEvent.Title = "Converted"
                     impEvent.Details = "Document " & curDocNum & " was converted into Document Pro."
-                    impEvent.ItemType = 2
+                    impEvent.ItemType = ItemType.Documents
                     ' Round-tripping through current-culture text drops the milliseconds from the
                     ' conversion time.
                     impEvent.EventDateTime = CDate(Now.ToLongTimeString & " " & Now.ToShortDateString)
@@ -487,7 +487,7 @@ Partial Module modMain
                     impEvent = New Domain.EventLog
                     impEvent.Title = "Created"
                     impEvent.Details = "Document " & curDocNum & " created."
-                    impEvent.ItemType = 2
+                    impEvent.ItemType = ItemType.Documents
                     impEvent.EventDateTime = importedDate
                     impEvent.ItemID = intDocID
                     impEvent.UserID = 1
@@ -499,7 +499,7 @@ Partial Module modMain
                         impEvent = New Domain.EventLog
                         impEvent.Title = "Modified"
                         impEvent.Details = "Document " & curDocNum & " was modified."
-                        impEvent.ItemType = 2
+                        impEvent.ItemType = ItemType.Documents
                         impEvent.EventDateTime = importedDate
                         impEvent.ItemID = intDocID
                         impEvent.UserID = 1

@@ -240,7 +240,7 @@ Partial Module modMain
             With LogT
                 .Title = "Converted"
                 .Details = "Document " & strMapID & " was converted into Document Pro."
-                .ItemType = EventLogItemType.Documents
+                .ItemType = ItemType.Documents
                 ' The round trip through current-culture text drops fractions of a second from the
                 ' event time.
                 .EventDateTime = CDate(Now.ToLongTimeString & " " & Now.ToShortDateString)
@@ -257,7 +257,7 @@ Partial Module modMain
             With LogT
                 .Title = "Created"
                 .Details = "Document " & strMapID & " created."
-                .ItemType = EventLogItemType.Documents
+                .ItemType = ItemType.Documents
                 ' This uses the same timestamp as the document's DateCreated.
                 .EventDateTime = dtCreated
                 .ItemID = docID

@@ -232,7 +232,7 @@ Partial Module modMain
             evntInitiated = New Domain.EventLog
             evntInitiated.Title = "Converted"
             evntInitiated.Details = "Document " & strValue & " was converted into Document Pro."
-            evntInitiated.ItemType = ItemType.Document
+            evntInitiated.ItemType = ItemType.Documents
             ' The "Converted" event gets a string with time first and then date, in the machine's
             ' culture. The "Created" event below gets Now() directly.
             evntInitiated.EventDateTime = (Now.ToLongTimeString & " " & Now.ToShortDateString())
@@ -244,7 +244,7 @@ Partial Module modMain
             evntCreated = New Domain.EventLog
             evntCreated.Title = "Created"
             evntCreated.Details = "Document " & strValue & " created."
-            evntCreated.ItemType = ItemType.Document
+            evntCreated.ItemType = ItemType.Documents
             evntCreated.EventDateTime = Now()
             evntCreated.ItemID = ApdocId
             evntCreated.UserID = 1
@@ -286,7 +286,7 @@ Partial Module modMain
             evntInitiated = New Domain.EventLog
             evntInitiated.Title = "Converted"
             evntInitiated.Details = "Document " & strValue & "ML was converted into Document Pro."
-            evntInitiated.ItemType = ItemType.Document
+            evntInitiated.ItemType = ItemType.Documents
             evntInitiated.EventDateTime = (Now.ToLongTimeString & " " & Now.ToShortDateString())
             evntInitiated.UserID = 1
             evntInitiated.ItemID = MLdocId
@@ -296,7 +296,7 @@ Partial Module modMain
             evntCreated = New Domain.EventLog
             evntCreated.Title = "Created"
             evntCreated.Details = "Document " & strValue & "ML created."
-            evntCreated.ItemType = ItemType.Document
+            evntCreated.ItemType = ItemType.Documents
             evntCreated.EventDateTime = Now()
             evntCreated.ItemID = MLdocId
             evntCreated.UserID = 1

@@ -188,7 +188,7 @@ Partial Module modMain
             ' Each document gets two events. "Converted" takes its time as a "time date"
             ' string, while "Created" takes Now directly.
             el.Details = "Document " & strDocNumber & " was converted into Document Pro."
-            el.ItemType = 2
+            el.ItemType = ItemType.Documents
             el.EventDateTime = Now.ToLongTimeString & " " & Now.ToShortDateString
             el.UserID = 1
             el.ItemID = intCurrentDocumentID
@@ -198,7 +198,7 @@ Partial Module modMain
             el = New EventLog
             el.Title = "Created"
             el.Details = "Document " & strDocNumber & " created."
-            el.ItemType = 2
+            el.ItemType = ItemType.Documents
             el.EventDateTime = Now
             el.ItemID = intCurrentDocumentID
             el.UserID = 1
@@ -238,7 +238,7 @@ Partial Module modMain
             el = New EventLog
             el.Title = "Converted"
             el.Details = "Document " & strDocNumber & "ML was converted into Document Pro."
-            el.ItemType = 2
+            el.ItemType = ItemType.Documents
             el.EventDateTime = Now.ToLongTimeString & " " & Now.ToShortDateString
             el.UserID = 1
             el.ItemID = intMasterLicenseID
@@ -248,7 +248,7 @@ Partial Module modMain
             el = New EventLog
             el.Title = "Created"
             el.Details = "Document " & strDocNumber & "ML created."
-            el.ItemType = 2
+            el.ItemType = ItemType.Documents
             el.EventDateTime = Now
             el.ItemID = intMasterLicenseID
             el.UserID = 1

@@ -2,11 +2,9 @@
 ' one row of its destination table (see Database\Destination.sql).
 Namespace Global.ConversionStorage.Domain
 
-    ' One enum under the three names the routines use (ItemTypes and EventLogItemType are
-    ' project-level aliases of it).
+    ' The kind of item an EventLog entry is about.
     Public Enum ItemType
         Documents = 2
-        Document = Documents
     End Enum
 
     Public Enum PartyTypes
