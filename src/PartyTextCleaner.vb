@@ -12,38 +12,22 @@ Public Class PartyTextCleaner
                     docNumber = dirtyField.SingleValue
                     cleanParty.DocNumber = docNumber
                 Case "PartyName"
-                    Dim partyName As String = dirtyField.SingleValue
-                    cleanParty.PartyName = partyName
+                    cleanParty.PartyName = dirtyField.SingleValue
                 Case "PartyType"
-                    Dim partyType As Int32 = dirtyField.SingleValue
-                    cleanParty.PartyType = partyType
+                    cleanParty.PartyType = dirtyField.SingleValue
                 Case "SortOrder"
-                    Dim partySortOrder As Int32 = dirtyField.SingleValue
-                    cleanParty.SortOrder = partySortOrder
+                    cleanParty.SortOrder = dirtyField.SingleValue
             End Select
         Next
 
         ' Names longer than 70 characters are cut to their first 70, and shorter names pass
         ' through unchanged.
         If cleanParty.PartyName.Length > 70 Then
-            Dim partyTypeString As String = String.Empty
-
-            If cleanParty.PartyType = 1 Then
-                partyTypeString = "grantor"
-            ElseIf cleanParty.PartyType = 2 Then
-                partyTypeString = "grantee"
-            End If
-
             Dim oldVal As String = cleanParty.PartyName
             Dim truncatedParty As String = oldVal.Substring(0, 70)
-            Dim newVal As String = truncatedParty
-            Dim exception As String = String.Empty
-            Dim innerException As String = String.Empty
-            Dim comment As String = "Truncating party name"
-            Dim section As String = "Parties"
             ' Captures both the original and the cut name under the Parties section, with DocID 0
             ' and the type "Truncation".
-            Dim conLog As New ConversionStorage.Domain.ConversionLog With {.DocID = 0, .ConversionSection = section, .DocNumber = docNumber, .Exception = exception, .Comment = comment, .InnerException = innerException, .Type = "Truncation", .NewValue = newVal, .OriginalValue = oldVal}
+            Dim conLog As New ConversionStorage.Domain.ConversionLog With {.DocID = 0, .ConversionSection = "Parties", .DocNumber = docNumber, .Exception = String.Empty, .Comment = "Truncating party name", .InnerException = String.Empty, .Type = "Truncation", .NewValue = truncatedParty, .OriginalValue = oldVal}
             ConversionStorage.DataController.ConversionLogProvider.StoreConversionLog(conLog)
             cleanParty.PartyName = truncatedParty
         End If
