@@ -11,12 +11,10 @@ Public Class MarriageLicenseTextCleaner
         Dim resCity As String = String.Empty
         Dim resState As String = String.Empty
         Dim resZip As String = String.Empty
-        Dim licenseNumber As String = String.Empty
         For Each dirtyField In dirtyFields
             Select Case dirtyField.FieldName
                 Case "DocNumber"
-                    licenseNumber = dirtyField.SingleValue
-                    cleanMarriageLicense.LicenseNumber = licenseNumber
+                    cleanMarriageLicense.LicenseNumber = dirtyField.SingleValue
 
                 ' The license number comes only from DocNumber, and this field is skipped.
                 Case "LicenseNumber"
@@ -63,10 +61,9 @@ Public Class MarriageLicenseTextCleaner
                     cleanMarriageLicense.CeremonyType = dirtyField.SingleValue
 
                 Case "ApplicantsRelated"
-                    Dim applicantsRelated As String = dirtyField.SingleValue
                     ' Only the value "true" sets the flag, and any other value, including empty,
                     ' sets False.
-                    If applicantsRelated = "true" Then
+                    If dirtyField.SingleValue = "true" Then
                         cleanMarriageLicense.AreApplicantsRelated = True
                     Else
                         cleanMarriageLicense.AreApplicantsRelated = False

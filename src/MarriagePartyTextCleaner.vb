@@ -46,8 +46,7 @@ Public Class MarriagePartyTextCleaner
                 Case "MarriageCount"
                     ' Val reads the leading number, as the callers do; empty or non-numeric text
                     ' gives 0.
-                    Dim count As Int32 = Val(dirtyField.SingleValue)
-                    cleanMarriageParty.MarriageCount = count
+                    cleanMarriageParty.MarriageCount = Val(dirtyField.SingleValue)
                 Case "DateEnded"
                     Dim theDate As String = dirtyField.SingleValue
                     If Not String.IsNullOrEmpty(theDate) Then
@@ -68,14 +67,11 @@ Public Class MarriagePartyTextCleaner
                         End If
                     End If
                 Case "EndReason"
-                    Dim endReason As String = dirtyField.SingleValue
-                    cleanMarriageParty.PreviousEndReason = endReason
+                    cleanMarriageParty.PreviousEndReason = dirtyField.SingleValue
                 Case "Education"
-                    Dim ed As Integer = Val(dirtyField.SingleValue)
-                    cleanMarriageParty.Education = ed
+                    cleanMarriageParty.Education = Val(dirtyField.SingleValue)
                 Case "College"
-                    Dim ed As Integer = Val(dirtyField.SingleValue)
-                    cleanMarriageParty.College = ed
+                    cleanMarriageParty.College = Val(dirtyField.SingleValue)
                 Case "FullName"
                     Dim fullName As String = dirtyField.SingleValue
                     ' Names must be "Last, First Middle". "Smith, John Paul" gives last "Smith",
@@ -107,8 +103,7 @@ Public Class MarriagePartyTextCleaner
                 Case "BirthName"
                     cleanMarriageParty.BirthName = dirtyField.SingleValue
                 Case "Type"
-                    Dim pType As Int32 = Val(dirtyField.SingleValue)
-                    cleanMarriageParty.PartyType = pType
+                    cleanMarriageParty.PartyType = Val(dirtyField.SingleValue)
                 ' ConvertMarriageLicenses sends the names in parts and these fields, under their
                 ' own names.
                 Case "FirstName"
