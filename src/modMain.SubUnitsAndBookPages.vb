@@ -20,8 +20,8 @@ Partial Module modMain
         Dim dtSub As New DataTable
         Dim RecCount As Integer
         Dim SubID As Integer
-        Dim r As String, r1 As String, r2 As String
-        Dim t As String
+        Dim strBlock As String, strLotStart As String, strLotEnd As String
+        Dim strStatus As String
         Dim SubName As String
 
         cmdSrc.Connection = conSrc
@@ -41,8 +41,8 @@ Partial Module modMain
 
             ' Val drops leading zeros before the subdivision lookup, so a code of "0042" is looked
             ' up as "42".
-            Dim StrSplit As String = Trim(Val(drSub("SubCode") & "").ToString)
-            SubID = GetSubIDByCode(conDest, StrSplit)
+            Dim strSubCode As String = Trim(Val(drSub("SubCode") & "").ToString)
+            SubID = GetSubIDByCode(conDest, strSubCode)
             SubName = Trim(drSub("SubdivisionName"))
 
             Dim lines As New List(Of String)
@@ -66,72 +66,72 @@ Partial Module modMain
 
             For Each line In lines
 
-                t = String.Empty
-                r = String.Empty
-                r1 = String.Empty
-                r2 = String.Empty
+                strStatus = String.Empty
+                strBlock = String.Empty
+                strLotStart = String.Empty
+                strLotEnd = String.Empty
 
                 ' Each 4-character field is consumed only when at least 4 characters remain, so a
                 ' short entry leaves the fields it lacks empty.
                 If line.Length >= 4 Then
-                    r = line.Substring(0, 4)
-                    line = line.Substring(r.Length, line.Length - r.Length)
-                    r = Trim(r)
-                    If r.Length > 4 Then
-                        WriteConversionLog(0, String.Empty, r, String.Empty, String.Empty, String.Empty, "Block entry is too long to fit the database field", ConversionSections.Lookups.ToString, "Exception")
+                    strBlock = line.Substring(0, 4)
+                    line = line.Substring(strBlock.Length, line.Length - strBlock.Length)
+                    strBlock = Trim(strBlock)
+                    If strBlock.Length > 4 Then
+                        WriteConversionLog(0, String.Empty, strBlock, String.Empty, String.Empty, String.Empty, "Block entry is too long to fit the database field", ConversionSections.Lookups.ToString, "Exception")
                         Exit For
                     End If
                 End If
 
                 If line.Length >= 4 Then
-                    r1 = line.Substring(0, 4)
-                    line = line.Substring(r1.Length, line.Length - r1.Length)
+                    strLotStart = line.Substring(0, 4)
+                    line = line.Substring(strLotStart.Length, line.Length - strLotStart.Length)
                 End If
 
                 If line.Length >= 4 Then
-                    r2 = line.Substring(0, 4)
-                    line = line.Substring(r2.Length, line.Length - r2.Length) & ""
-                    r2 = Trim(r2)
+                    strLotEnd = line.Substring(0, 4)
+                    line = line.Substring(strLotEnd.Length, line.Length - strLotEnd.Length) & ""
+                    strLotEnd = Trim(strLotEnd)
                 End If
 
                 ' Whatever follows the three fields is the status; only "R" and "V" are expanded,
                 ' and any other text is stored as-is in Notes.
-                t = line
-                If t = "R" Then
-                    t = "REPLAT"
-                ElseIf t = "V" Then
-                    t = "VACATED"
+                strStatus = line
+                If strStatus = "R" Then
+                    strStatus = "REPLAT"
+                ElseIf strStatus = "V" Then
+                    strStatus = "VACATED"
                 End If
 
-                UpdateStatus("Importing Subdivision Units for " & StrSplit, False)
+                UpdateStatus("Importing Subdivision Units for " & strSubCode, False)
                 Dim l1int As Integer = 0
                 Dim l2int As Integer = 0
 
                 ' A block range such as "1-3" inserts blocks 1, 2 and 3, all with the same lot
                 ' text. Lot ranges are not expanded for these entries, because both branches
                 ' continue to the next entry.
-                If r.Contains("-") Then
+                If strBlock.Contains("-") Then
 
                     Dim start As Integer = 0
-                    Dim stop_Renamed As Integer = 0
+                    Dim finish As Integer = 0
 
-                    If r.Contains("-") Then
+                    If strBlock.Contains("-") Then
                         Dim range1 As String = String.Empty
                         Dim range2 As String = String.Empty
 
-                        range1 = r.Substring(0, r.IndexOf("-"))
-                        range2 = r.Substring(r.IndexOf("-") + 1, r.Length - (r.IndexOf("-") + 1))
+                        range1 = strBlock.Substring(0, strBlock.IndexOf("-"))
+                        range2 = strBlock.Substring(strBlock.IndexOf("-") + 1, strBlock.Length - (strBlock.IndexOf("-") + 1))
                         start = Val(Trim(range1) & "")
-                        stop_Renamed = Val(Trim(range2) & "")
+                        finish = Val(Trim(range2) & "")
 
                         If IsNumeric(Trim(range1)) AndAlso IsNumeric(Trim(range2)) Then
-                            For block1 As Integer = start To stop_Renamed
-                                Sql = "INSERT INTO SubdivisionUnits (SubdivisionID, Block, Lot, Notes) VALUES (" & SubID & ", '" & SqlSafe(block1.ToString) & "', '" & SqlSafe(Trim(r1)) & "', '" & SqlSafe(t) & "')"
+                            For block1 As Integer = start To finish
+                                Sql = "INSERT INTO SubdivisionUnits (SubdivisionID, Block, Lot, Notes) VALUES (" & SubID & ", '" & SqlSafe(block1.ToString) & "', '" & SqlSafe(Trim(strLotStart)) & "', '" & SqlSafe(strStatus) & "')"
                                 cmdDest.CommandText = Sql
                                 cmdDest.ExecuteNonQuery()
                             Next
                         Else
-                            frmMain.WriteLogEntry(SubName & " > " & "Unable to parse range of block entry text " & r)
+                            frmMain.WriteLogEntry(SubName & " > " & "Unable to parse range of block entry text " & strBlock)
 
                             Continue For
                         End If
@@ -140,47 +140,47 @@ Partial Module modMain
                     End If
                 End If
 
-                ' And binds tighter than Or, so this reads (r1 and r2 both numeric) Or (r1 holds a
-                ' dash).
-                If IsNumeric(Trim(r1)) AndAlso IsNumeric(Trim(r2)) Or r1.Contains("-") Then
+                ' And binds tighter than Or, so this reads (strLotStart and strLotEnd both numeric) Or
+                ' (strLotStart holds a dash).
+                If IsNumeric(Trim(strLotStart)) AndAlso IsNumeric(Trim(strLotEnd)) Or strLotStart.Contains("-") Then
 
                     ' The lot range comes either from a dash inside the lot-start field ("5-8") or
                     ' from the start/end pair ("5" and "8"). Both forms insert lots 5 through 8.
-                    If r1.Contains("-") Then
+                    If strLotStart.Contains("-") Then
                         Dim tmpStr As String
-                        tmpStr = r1
-                        r1 = tmpStr.Substring(0, tmpStr.IndexOf("-"))
-                        r2 = tmpStr.Substring(tmpStr.IndexOf("-") + 1, tmpStr.Length - (tmpStr.IndexOf("-") + 1))
-                        l1int = Val(Trim(r1) & "")
-                        l2int = Val(Trim(r2) & "")
+                        tmpStr = strLotStart
+                        strLotStart = tmpStr.Substring(0, tmpStr.IndexOf("-"))
+                        strLotEnd = tmpStr.Substring(tmpStr.IndexOf("-") + 1, tmpStr.Length - (tmpStr.IndexOf("-") + 1))
+                        l1int = Val(Trim(strLotStart) & "")
+                        l2int = Val(Trim(strLotEnd) & "")
                     Else
-                        l1int = Val(r1 & "")
-                        l2int = Val(r2 & "")
+                        l1int = Val(strLotStart & "")
+                        l2int = Val(strLotEnd & "")
                     End If
 
                     ' If either bound is zero or non-numeric, a single row is stored with the raw
                     ' lot text. If start is greater than end, the loop inserts nothing.
                     If l1int > 0 AndAlso l2int > 0 Then
                         For lint As Integer = l1int To l2int
-                            Sql = "INSERT INTO SubdivisionUnits (SubdivisionID, Block, Lot, Notes) VALUES (" & SubID & ", '" & SqlSafe(r) & "', '" & SqlSafe(lint.ToString) & "', '" & SqlSafe(t) & "')"
+                            Sql = "INSERT INTO SubdivisionUnits (SubdivisionID, Block, Lot, Notes) VALUES (" & SubID & ", '" & SqlSafe(strBlock) & "', '" & SqlSafe(lint.ToString) & "', '" & SqlSafe(strStatus) & "')"
                             cmdDest.CommandText = Sql
                             cmdDest.ExecuteNonQuery()
                         Next
                     Else
-                        r = Trim(r)
-                        r1 = Trim(r1) & ""
-                        If Not String.IsNullOrEmpty(r) AndAlso Not String.IsNullOrEmpty(r1) Then
-                            Sql = "INSERT INTO SubdivisionUnits (SubdivisionID, Block, Lot, Notes) VALUES (" & SubID & ", '" & SqlSafe(r) & "', '" & SqlSafe(r1) & "', '" & SqlSafe(t) & "')"
+                        strBlock = Trim(strBlock)
+                        strLotStart = Trim(strLotStart) & ""
+                        If Not String.IsNullOrEmpty(strBlock) AndAlso Not String.IsNullOrEmpty(strLotStart) Then
+                            Sql = "INSERT INTO SubdivisionUnits (SubdivisionID, Block, Lot, Notes) VALUES (" & SubID & ", '" & SqlSafe(strBlock) & "', '" & SqlSafe(strLotStart) & "', '" & SqlSafe(strStatus) & "')"
                             cmdDest.CommandText = Sql
                             cmdDest.ExecuteNonQuery()
                         End If
                     End If
                 Else
-                    r = Trim(r) & ""
-                    r1 = Trim(r1) & ""
+                    strBlock = Trim(strBlock) & ""
+                    strLotStart = Trim(strLotStart) & ""
 
-                    If Not String.IsNullOrEmpty(r) AndAlso Not String.IsNullOrEmpty(r1) Then
-                        Sql = "INSERT INTO SubdivisionUnits (SubdivisionID, Block, Lot, Notes) VALUES (" & SubID & ", '" & SqlSafe(r) & "', '" & SqlSafe(r1) & "', '" & SqlSafe(t) & "')"
+                    If Not String.IsNullOrEmpty(strBlock) AndAlso Not String.IsNullOrEmpty(strLotStart) Then
+                        Sql = "INSERT INTO SubdivisionUnits (SubdivisionID, Block, Lot, Notes) VALUES (" & SubID & ", '" & SqlSafe(strBlock) & "', '" & SqlSafe(strLotStart) & "', '" & SqlSafe(strStatus) & "')"
                         cmdDest.CommandText = Sql
                         cmdDest.ExecuteNonQuery()
                     End If
