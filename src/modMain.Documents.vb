@@ -228,9 +228,8 @@ Partial Module modMain
                 mydoc.ConversionSection = "Documents"
                 mydoc.Comment = "Truncating ReceivedFrom"
                 mydoc.Type = "Truncation"
-                Dim newItem = mydoc
 
-                logs.Add(newItem)
+                logs.Add(mydoc)
 
                 strReceivedFrom = strReceivedFrom.Substring(0, 50)
             End If
@@ -262,8 +261,7 @@ Partial Module modMain
                 mydoc.ConversionSection = "Documents"
                 mydoc.Comment = "Truncating ReturnTo"
                 mydoc.Type = "Truncation"
-                Dim newItem = mydoc
-                logs.Add(newItem)
+                logs.Add(mydoc)
                 strReturnedTo = strReturnedTo.Substring(0, 50)
 
             End If
@@ -294,8 +292,7 @@ Partial Module modMain
                 mydoc.ConversionSection = "Documents"
                 mydoc.Comment = "Truncating ReturnAdd1"
                 mydoc.Type = "Truncation"
-                Dim newItem = mydoc
-                logs.Add(newItem)
+                logs.Add(mydoc)
                 strReturnAdd1 = strReturnAdd1.Substring(0, 50)
 
             End If
@@ -326,8 +323,7 @@ Partial Module modMain
                 mydoc.ConversionSection = "Documents"
                 mydoc.Comment = "Truncating ReturnAdd2"
                 mydoc.Type = "Truncation"
-                Dim newItem = mydoc
-                logs.Add(newItem)
+                logs.Add(mydoc)
 
             End If
             item = New DirtyFieldData
@@ -522,9 +518,8 @@ Partial Module modMain
                 mydoc.ConversionSection = "Documents"
                 mydoc.Comment = "Truncating ReturnCity"
                 mydoc.Type = "Truncation"
-                Dim newItem = mydoc
 
-                logs.Add(newItem)
+                logs.Add(mydoc)
                 strReturnCity = strReturnCity.Substring(0, 50)
             End If
 
@@ -544,8 +539,7 @@ Partial Module modMain
                 mydoc.ConversionSection = "Documents"
                 mydoc.Comment = "Truncating ReturnZip"
                 mydoc.Type = "Truncation"
-                Dim newItem = mydoc
-                logs.Add(newItem)
+                logs.Add(mydoc)
                 strReturnZip = strReturnZip.Substring(0, 10)
             End If
 
@@ -566,8 +560,7 @@ Partial Module modMain
                     mydoc.ConversionSection = "Documents"
                     mydoc.Comment = "Invalid Return State"
                     mydoc.Type = "Invalid Entry"
-                    Dim newItem = mydoc
-                    logs.Add(newItem)
+                    logs.Add(mydoc)
 
                 End If
 
@@ -621,12 +614,11 @@ Partial Module modMain
                 mydoc.TitleNumber = String.Empty
                 mydoc.ReleasedBy = String.Empty
                 mydoc.ReceiptID = 0
-                Dim newDoc = mydoc
                 'add documents 
                 Try
                     ' If the store fails, Continue While skips the rest of this row. No key
                     ' row, events, book/page or truncation logs are written for it.
-                    Documents.StoreDocument(newDoc)
+                    Documents.StoreDocument(mydoc)
                 Catch ex As Exception
                     WriteConversionLog(0, docNumber, String.Empty, String.Empty, ex.Message, If(ex.InnerException Is Nothing, String.Empty, ex.InnerException.ToString), _
                         "Exception occurred writing document " & docNumber, ConversionSections.Documents.ToString, "Exception")
@@ -667,8 +659,7 @@ Partial Module modMain
                 converted.ItemID = lngNewID
                 converted.WorkStation = GetMachineName()
 
-                Dim convertedEvent = converted
-                events.Add(convertedEvent)
+                events.Add(converted)
 
 
                 Dim Created As New EventLog
@@ -680,8 +671,7 @@ Partial Module modMain
                 Created.UserID = 1
                 Created.WorkStation = GetMachineName()
 
-                Dim createdEvent = Created
-                events.Add(createdEvent)
+                events.Add(Created)
 
                 'add modified event to the event table if the document has been modified at any time.
 
@@ -695,9 +685,8 @@ Partial Module modMain
                     Modified.UserID = 1
                     Modified.WorkStation = String.Empty
 
-                    Dim newEvent = Modified
 
-                    events.Add(newEvent)
+                    events.Add(Modified)
                 End If
 
                 EventLogProvider.StoreEventLogs(events)
@@ -747,9 +736,8 @@ Partial Module modMain
                 docInst.InstrumentId = lngInstID
                 docInst.Book = book
                 docInst.Page = page
-                Dim docInstrument = docInst
 
-                DocumentInstruments.StoreDocumentInstrument(docInstrument)
+                DocumentInstruments.StoreDocumentInstrument(docInst)
 
                 'receipt items and transactions
                 If curTofTo > 0 Then
@@ -760,10 +748,7 @@ Partial Module modMain
                     receiptItemToSave.InstrumentID = lngInstID
                     receiptItemToSave.ChargeTotal = curTofTo
 
-
-                    Dim newReceiptItem = receiptItemToSave
-
-                    receiptItems.Add(newReceiptItem)
+                    receiptItems.Add(receiptItemToSave)
                     Try
                         ConversionStorage.DataController.receiptitem.StoreReceiptItems(receiptItems)
                     Catch ex As Exception
@@ -777,8 +762,7 @@ Partial Module modMain
                         cnvLog.Type = "Exception"
                         cnvLog.NewValue = String.Empty
                         cnvLog.OriginalValue = String.Empty
-                        Dim log = cnvLog
-                        ConversionLogProvider.StoreConversionLog(log)
+                        ConversionLogProvider.StoreConversionLog(cnvLog)
                     End Try
 
                     'get newReceipt general ID
@@ -799,9 +783,8 @@ Partial Module modMain
                     ' opposite, so each pair nets to zero.
                     t.Amount = curTofTo * -1
                     t.PaymentType = "Charge"
-                    Dim transaction1 = t
 
-                    transactions.Add(transaction1)
+                    transactions.Add(t)
 
                     t = New Transaction
                     t.ReceiptID = lngNewrcpt
@@ -810,9 +793,8 @@ Partial Module modMain
                     t.AccountID = 0
                     t.Amount = curTofTo
                     t.PaymentType = "Cash"
-                    Dim transaction2 = t
 
-                    transactions.Add(transaction2)
+                    transactions.Add(t)
 
                     Try
                         ConversionStorage.DataController.receiptitem.StoreReceiptItems(receiptItems)
@@ -827,8 +809,7 @@ Partial Module modMain
                         cnvLog.Type = "Exception"
                         cnvLog.NewValue = String.Empty
                         cnvLog.OriginalValue = String.Empty
-                        Dim log = cnvLog
-                        ConversionLogProvider.StoreConversionLog(log)
+                        ConversionLogProvider.StoreConversionLog(cnvLog)
                     End Try
 
 
