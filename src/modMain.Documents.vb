@@ -24,7 +24,7 @@ Partial Module modMain
         Dim lngDeptID As Integer
         Dim strDeptName As String
         Dim strStartDoc As String
-        Dim record As Integer
+        Dim useBookPage As Integer
         Dim nullDate As Date?
 
         cmdSrc.Connection = conSrc
@@ -38,20 +38,20 @@ Partial Module modMain
 
         strDeptName = "RECORDER"
         lngDeptID = GetDepartmentID(conDest, strDeptName)
-        Dim startDoc As String = String.Empty
+        Dim strAddQuery As String = String.Empty
         strStartDoc = frmMain.txtStartDoc.Text
 
         If Not String.IsNullOrEmpty(strStartDoc) Then
             ' Limits both queries to reception numbers above the one entered, so an
             ' interrupted run can carry on past the last document it converted.
-            startDoc = " AND RECM_RECEPTION_NUMBER > " & strStartDoc
+            strAddQuery = " AND RECM_RECEPTION_NUMBER > " & strStartDoc
         End If
 
         ' The LEFT JOIN keeps master rows that have no image row, and their RECI_ columns come
         ' back null. Grouping on every other column with MAX(RECM_AMOUNT) merges rows that
         ' differ only in amount into one document. Ordering by reception number keeps resuming
         ' with the start number consistent.
-        strsql = "SELECT DISTINCT RECM_RECEPTION_NUMBER, RECM_DOCUMENT_DATE, MAX(RECM_AMOUNT) AS AMT, RECI_NUMBER_OF_PAGES, RECM_RECEPTION_DATE, RECM_BOOK_PAGE, RECI_BOOK, RECI_PAGE, RECM_DOCUMENT_CODE, RECM_DOCUMENT_TYPE, RECI_DOCUMENT_CODE, RECI_DOCUMENT_TYPE, RECI_RECEPTION_DATE, RECI_RECEPTION_TIME, RECI_AM_PM, RECI_RECEIVED_FROM, RECI_DELIVER_TO, RECI_ADDRESS_1, RECI_CITY_STATE_ZIP FROM [RECMSTP.csv] AS MST LEFT JOIN [RECIMGP.csv] AS IMG ON MST.RECM_RECEPTION_NUMBER = IMG.RECI_RECEPTION_NUMBER WHERE RECM_RECEPTION_NUMBER <> 0 " & startDoc & " GROUP BY RECM_RECEPTION_NUMBER, RECM_DOCUMENT_DATE, RECI_NUMBER_OF_PAGES, RECM_RECEPTION_DATE, RECM_BOOK_PAGE, RECI_BOOK, RECI_PAGE, RECM_DOCUMENT_CODE, RECM_DOCUMENT_TYPE, RECI_DOCUMENT_CODE, RECI_DOCUMENT_TYPE, RECI_RECEPTION_DATE, RECI_RECEPTION_TIME, RECI_AM_PM, RECI_RECEIVED_FROM, RECI_DELIVER_TO, RECI_ADDRESS_1, RECI_CITY_STATE_ZIP ORDER BY [MST].RECM_RECEPTION_NUMBER"
+        strsql = "SELECT DISTINCT RECM_RECEPTION_NUMBER, RECM_DOCUMENT_DATE, MAX(RECM_AMOUNT) AS AMT, RECI_NUMBER_OF_PAGES, RECM_RECEPTION_DATE, RECM_BOOK_PAGE, RECI_BOOK, RECI_PAGE, RECM_DOCUMENT_CODE, RECM_DOCUMENT_TYPE, RECI_DOCUMENT_CODE, RECI_DOCUMENT_TYPE, RECI_RECEPTION_DATE, RECI_RECEPTION_TIME, RECI_AM_PM, RECI_RECEIVED_FROM, RECI_DELIVER_TO, RECI_ADDRESS_1, RECI_CITY_STATE_ZIP FROM [RECMSTP.csv] AS MST LEFT JOIN [RECIMGP.csv] AS IMG ON MST.RECM_RECEPTION_NUMBER = IMG.RECI_RECEPTION_NUMBER WHERE RECM_RECEPTION_NUMBER <> 0 " & strAddQuery & " GROUP BY RECM_RECEPTION_NUMBER, RECM_DOCUMENT_DATE, RECI_NUMBER_OF_PAGES, RECM_RECEPTION_DATE, RECM_BOOK_PAGE, RECI_BOOK, RECI_PAGE, RECM_DOCUMENT_CODE, RECM_DOCUMENT_TYPE, RECI_DOCUMENT_CODE, RECI_DOCUMENT_TYPE, RECI_RECEPTION_DATE, RECI_RECEPTION_TIME, RECI_AM_PM, RECI_RECEIVED_FROM, RECI_DELIVER_TO, RECI_ADDRESS_1, RECI_CITY_STATE_ZIP ORDER BY [MST].RECM_RECEPTION_NUMBER"
         cmdSrc.CommandText = strsql
         da.SelectCommand = cmdSrc
         da.Fill(dtTotal)
@@ -304,11 +304,11 @@ Partial Module modMain
             fields.Add(item)
 
             Dim returnAddr2 As String = String.Empty
-            Dim returnAdd2Num As String = ""
+            Dim returnAdd2FieldName As String = ""
             Dim strReturnAdd2 As String = String.Empty
-            If Not String.IsNullOrEmpty(returnAdd2Num) Then
-                If Not IsDBNull(drCheck(returnAdd2Num)) Then
-                    strReturnAdd2 = Trim(drCheck(returnAdd2Num))
+            If Not String.IsNullOrEmpty(returnAdd2FieldName) Then
+                If Not IsDBNull(drCheck(returnAdd2FieldName)) Then
+                    strReturnAdd2 = Trim(drCheck(returnAdd2FieldName))
                 End If
                 strReturnAdd2 = strReturnAdd2 & returnAddr2
             End If
@@ -547,13 +547,13 @@ Partial Module modMain
             ' comes back, the state is stored empty and logged as an invalid entry. Values of
             ' two characters or fewer pass through unchanged.
             If strReturnState.Length > 2 Then
-                Dim temp As String = strReturnState
+                Dim strOrigState As String = strReturnState
                 strReturnState = GetStateAbbrev(conDest, strReturnState)
                 If String.IsNullOrEmpty(strReturnState) Then
                     Dim mydoc As New ConversionLog
                     mydoc.DocID = 0
                     mydoc.DocNumber = docNumber
-                    mydoc.OriginalValue = temp
+                    mydoc.OriginalValue = strOrigState
                     mydoc.NewValue = strReturnState
                     mydoc.Exception = String.Empty
                     mydoc.InnerException = String.Empty
@@ -575,7 +575,7 @@ Partial Module modMain
             ' Both stamps are the run time, so DateCreated, DateModified and the Created event
             ' show when the conversion ran, not the source dates.
             Dim dteEvent As Date = Now.Date + Now.TimeOfDay
-            Dim dteCutoff As Date = Now.Date + Now.TimeOfDay
+            Dim dteModified As Date = Now.Date + Now.TimeOfDay
             Dim lngEventID As Integer = 0
 
             'If Document Record Date is after the cutoff date 
@@ -594,7 +594,7 @@ Partial Module modMain
 
                 mydoc.CreatorID = doc.UserID
                 mydoc.DateCreated = dteEvent
-                mydoc.DateModified = dteCutoff
+                mydoc.DateModified = dteModified
                 mydoc.DateReturned = nullDate
                 mydoc.DateValidated = nullDate
                 mydoc.Pages = lngPGS
@@ -705,14 +705,14 @@ Partial Module modMain
                 ' and page "45" once Val drops the zeros. Anything shorter falls back to the
                 ' image BOOK and PAGE columns.
                 If String.IsNullOrEmpty(bkpg) OrElse bkpg.Length < 5 Then
-                    record = 0
+                    useBookPage = 0
                 Else
-                    record = 1
+                    useBookPage = 1
                 End If
 
                 ' The Integer flag is read as a Boolean, where any nonzero value means the
                 ' combined field is used.
-                If record Then
+                If useBookPage Then
                     page = Microsoft.VisualBasic.Right(bkpg, 4)
                     book = bkpg.Substring(0, bkpg.Length - page.Length)
                     page = Val(page & "").ToString
@@ -833,14 +833,14 @@ Partial Module modMain
         ' This runs after every document has been stored so remarks can find their DocID. Only
         ' rows with RECM_LEGAL_SW = 0 are read. DISTINCT removes repeated number and remark
         ' pairs, but different remarks for the same number are each appended in turn.
-        strsql = "SELECT DISTINCT RECM_RECEPTION_NUMBER, RECM_REMARKS FROM [RECMSTP.csv] WHERE RECM_LEGAL_SW = 0" & startDoc & " ORDER BY RECM_RECEPTION_NUMBER"
+        strsql = "SELECT DISTINCT RECM_RECEPTION_NUMBER, RECM_REMARKS FROM [RECMSTP.csv] WHERE RECM_LEGAL_SW = 0" & strAddQuery & " ORDER BY RECM_RECEPTION_NUMBER"
         cmdSrc.CommandText = strsql
 
         drCheck = cmdSrc.ExecuteReader
         While drCheck.Read
-            Dim docRemarks As String
+            Dim docNotes As String
             Dim docNumber As String = String.Empty
-            Dim [rem] As String = String.Empty
+            Dim remarks As String = String.Empty
             Dim ID As Integer = 0
             If Not IsDBNull(drCheck("RECM_RECEPTION_NUMBER")) Then
                 docNumber = Trim(drCheck("RECM_RECEPTION_NUMBER"))
@@ -848,18 +848,18 @@ Partial Module modMain
                 ' skipped.
                 ID = GetKeyId(conDest, docNumber)
             End If
-            docRemarks = GetDocNotes(conDest, ID)
+            docNotes = GetDocNotes(conDest, ID)
             If Not IsDBNull(drCheck("RECM_REMARKS")) Then
-                [rem] = Trim(drCheck("RECM_REMARKS"))
+                remarks = Trim(drCheck("RECM_REMARKS"))
             End If
 
             ' Remarks are appended to whatever notes are already stored, including the
             ' "DOCUMENT TYPE:" line from the first pass, with a newline between them. Running
             ' this pass again appends the same remarks a second time.
-            If Not String.IsNullOrEmpty(docRemarks) Then
-                docRemarks = docRemarks & Environment.NewLine & [rem]
+            If Not String.IsNullOrEmpty(docNotes) Then
+                docNotes = docNotes & Environment.NewLine & remarks
             Else
-                docRemarks = docRemarks & [rem]
+                docNotes = docNotes & remarks
             End If
 
             If ID > 0 Then
@@ -871,7 +871,7 @@ Partial Module modMain
                     strsql = "UPDATE Documents SET Notes = @Notes WHERE DocID = @DocID"
                     cmdSql.CommandText = strsql
                     cmdSql.Parameters.Clear()
-                    cmdSql.Parameters.AddWithValue("@Notes", docRemarks)
+                    cmdSql.Parameters.AddWithValue("@Notes", docNotes)
                     cmdSql.Parameters.AddWithValue("@DocID", ID)
                     cmdSql.ExecuteNonQuery()
 
