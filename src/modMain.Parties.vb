@@ -182,7 +182,7 @@ Partial Module modMain
                         Dim party As New Party
                         party.DocumentID = intNewDocId
                         party.PartyName = prevPartyText
-                        party.PartyType = 1
+                        party.PartyType = PartyTypes.Grantor
                         party.SortOrder = intSortOrder
                         Dim newParty = party
                         Try
@@ -352,7 +352,7 @@ Partial Module modMain
                         Dim party As New Party
                         party.DocumentID = intNewDocId
                         party.PartyName = prevParty2Text
-                        party.PartyType = 2
+                        party.PartyType = PartyTypes.Grantee
                         party.SortOrder = intSortOrder
                         Dim grantee = party
                         Try
