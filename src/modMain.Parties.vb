@@ -184,10 +184,9 @@ Partial Module modMain
                         party.PartyName = prevPartyText
                         party.PartyType = PartyTypes.Grantor
                         party.SortOrder = intSortOrder
-                        Dim newParty = party
                         Try
                             ' write record to database
-                            Parties.StoreParty(newParty)
+                            Parties.StoreParty(party)
                         Catch ex As Exception
                             ' The failure is logged and the loop moves on to the next row, so the
                             ' address is not keyed to the party stored before.
@@ -223,11 +222,10 @@ Partial Module modMain
                         newPartyAddress.City = If(Not String.IsNullOrEmpty(strCity), strCity, strCityState)
                         newPartyAddress.State = strState
                         newPartyAddress.Zip = strZip5
-                        Dim partyAddress = newPartyAddress
 
                         Try
                             ' write record to database
-                            PartyAddresses.StorePartyAddress(partyAddress)
+                            PartyAddresses.StorePartyAddress(newPartyAddress)
                         Catch ex As Exception
                             WriteConversionLog(intNewDocId, strDocNumber, String.Empty, String.Empty, ex.Message, If(ex.InnerException Is Nothing, String.Empty, ex.InnerException.ToString), "Exception occurred writing grantor address", ConversionSections.Parties.ToString, "Exception")
                         End Try
@@ -354,10 +352,9 @@ Partial Module modMain
                         party.PartyName = prevParty2Text
                         party.PartyType = PartyTypes.Grantee
                         party.SortOrder = intSortOrder
-                        Dim grantee = party
                         Try
                             ' write record to database
-                            Parties.StoreParty(grantee)
+                            Parties.StoreParty(party)
                         Catch ex As Exception
                             WriteConversionLog(intNewDocId, strDocNumber, String.Empty, String.Empty, ex.Message, If(ex.InnerException Is Nothing, String.Empty, ex.InnerException.ToString), "Exception occurred writing grantee record", ConversionSections.Parties.ToString, "Exception")
                             Continue Do
@@ -381,11 +378,10 @@ Partial Module modMain
                         newPartyAddress.City = If(Not String.IsNullOrEmpty(strCity), strCity, strCityState)
                         newPartyAddress.State = strState
                         newPartyAddress.Zip = strZip5
-                        Dim partyAddress = newPartyAddress
 
                         Try
                             ' write record to database
-                            PartyAddresses.StorePartyAddress(partyAddress)
+                            PartyAddresses.StorePartyAddress(newPartyAddress)
                         Catch ex As Exception
                             WriteConversionLog(intNewDocId, strDocNumber, String.Empty, String.Empty, ex.Message, If(ex.InnerException Is Nothing, String.Empty, ex.InnerException.ToString), "Exception occurred writing grantee address", ConversionSections.Parties.ToString, "Exception")
                         End Try
@@ -529,8 +525,7 @@ Partial Module modMain
                 newParty.PartyName = cleanedUpParty.PartyName
                 newParty.PartyType = PartyTypes.Grantee
                 newParty.SortOrder = intSort
-                Dim party = newParty
-                lstParties.Add(party)
+                lstParties.Add(newParty)
 
                 ' The status line shows the name as read from the export, before cleaning.
                 UpdateStatus("Converting grantee " & strPartyName & " for doc " & strDocNumber, False)
@@ -538,7 +533,7 @@ Partial Module modMain
                 If intDocID > 0 Then
                     Try
                         ' write record to database
-                        Parties.StoreParty(party)
+                        Parties.StoreParty(newParty)
                     Catch ex As Exception
                         Dim strException = ex.Message
                         Dim strInnerException = String.Empty
@@ -557,8 +552,7 @@ Partial Module modMain
                         newLog.NewValue = String.Empty
                         newLog.Comment = strComment
                         newLog.ConversionSection = strSection
-                        Dim log = newLog
-                        ConversionLogProvider.StoreConversionLog(log)
+                        ConversionLogProvider.StoreConversionLog(newLog)
                     End Try
                 End If
 
