@@ -463,11 +463,11 @@ Partial Module modMain
             ' get the dirty data we need
             Dim lstDirtyData As New List(Of DirtyFieldData)
             Dim data As New DirtyFieldData
-            Dim strParty As String = "RECM_RECEPTION_NUMBER" & String.Empty
+            Dim strField As String = "RECM_RECEPTION_NUMBER"
             strDocNumber = String.Empty
-            If Not String.IsNullOrEmpty(strParty) Then
-                If Not IsDBNull(drSource(strParty)) Then
-                    strDocNumber = Trim(drSource(strParty)).ToString
+            If Not String.IsNullOrEmpty(strField) Then
+                If Not IsDBNull(drSource(strField)) Then
+                    strDocNumber = Trim(drSource(strField))
                 End If
             End If
             data.DataType = ConvertedDataType.String
@@ -487,11 +487,11 @@ Partial Module modMain
             ' skipped silently here, along with those recorded on or before the start date.
             If dtRecordDate > dtStartDate Then
 
-                strParty = "RECM_GRANTEE" & String.Empty
+                strField = "RECM_GRANTEE"
                 strPartyName = String.Empty
-                If Not String.IsNullOrEmpty(strParty) Then
-                    If Not IsDBNull(drSource(strParty)) Then
-                        strPartyName = Trim(drSource(strParty))
+                If Not String.IsNullOrEmpty(strField) Then
+                    If Not IsDBNull(drSource(strField)) Then
+                        strPartyName = Trim(drSource(strField))
                     End If
                 End If
                 data = New DirtyFieldData
