@@ -28,8 +28,8 @@ Partial Module modMain
         Dim strSQL As String
         Dim strDocNumber As String
         Dim strStartDocNumber As String
-        Dim prevPartyText As String
-        Dim prevParty2Text As String
+        Dim strGrantorName As String
+        Dim strGranteeName As String
         Dim intDepartmentID As Integer
         Dim strDepartment As String
 
@@ -79,7 +79,7 @@ Partial Module modMain
             End If
 
             ' parties      
-            prevPartyText = String.Empty
+            strGrantorName = String.Empty
             intPartyId = 0
             If intNewDocId > 0 Then
                 dtRecordDate = GetRecordDate(conDest, intNewDocId)
@@ -92,13 +92,13 @@ Partial Module modMain
 
                     ' grantor goes in the Parties table
                     If Not IsDBNull(drSource("UCSPNM")) Then
-                        prevPartyText = Trim(drSource("UCSPNM"))
+                        strGrantorName = Trim(drSource("UCSPNM"))
                         ' Party names are cut to 70 characters and address lines to 50. Each cut
                         ' is logged with both the full and the shortened text; for example, an
                         ' 82-character name keeps its first 70.
-                        If prevPartyText.Length > 70 Then
-                            WriteConversionLog(intNewDocId, strDocNumber, prevPartyText, prevPartyText.Substring(0, 70), String.Empty, String.Empty, "Truncating Grantor name", ConversionSections.Parties.ToString, "Truncation")
-                            prevPartyText = prevPartyText.Substring(0, 70)
+                        If strGrantorName.Length > 70 Then
+                            WriteConversionLog(intNewDocId, strDocNumber, strGrantorName, strGrantorName.Substring(0, 70), String.Empty, String.Empty, "Truncating Grantor name", ConversionSections.Parties.ToString, "Truncation")
+                            strGrantorName = strGrantorName.Substring(0, 70)
                         End If
                     End If
                     intSortOrder = 0
@@ -177,11 +177,11 @@ Partial Module modMain
                     UpdateStatus("Converting secured parties for doc " & strDocNumber, False)
 
                     ' we write this party to the database
-                    If Not String.IsNullOrEmpty(prevPartyText) Then
+                    If Not String.IsNullOrEmpty(strGrantorName) Then
                         ' write parties record
                         Dim party As New Party
                         party.DocumentID = intNewDocId
-                        party.PartyName = prevPartyText
+                        party.PartyName = strGrantorName
                         party.PartyType = PartyTypes.Grantor
                         party.SortOrder = intSortOrder
                         Try
@@ -233,9 +233,9 @@ Partial Module modMain
                     End If
 
                 Else
-                    ' prevPartyText was reset above and is only filled inside the date branch, so
+                    ' strGrantorName was reset above and is only filled inside the date branch, so
                     ' this log entry never carries the party name.
-                    WriteConversionLog(0, strDocNumber, prevPartyText, String.Empty, String.Empty, String.Empty, "No document found for grantor", ConversionSections.Parties.ToString, "No Parent Record")
+                    WriteConversionLog(0, strDocNumber, strGrantorName, String.Empty, String.Empty, String.Empty, "No document found for grantor", ConversionSections.Parties.ToString, "No Parent Record")
                 End If
             End If
         Loop
@@ -271,7 +271,7 @@ Partial Module modMain
             End If
 
             ' parties      
-            prevParty2Text = String.Empty
+            strGranteeName = String.Empty
             intPartyId = 0
             If intNewDocId > 0 Then
                 dtRecordDate = GetRecordDate(conDest, intNewDocId)
@@ -279,10 +279,10 @@ Partial Module modMain
                 If dtRecordDate > dtStartDate Then
 
                     If Not IsDBNull(drSource("UCDBNM")) Then
-                        prevParty2Text = Trim(drSource("UCDBNM"))
-                        If prevParty2Text.Length > 70 Then
-                            WriteConversionLog(intNewDocId, strDocNumber, prevParty2Text, prevParty2Text.Substring(0, 70), String.Empty, String.Empty, "Truncating Grantee name", ConversionSections.Parties.ToString, "Truncation")
-                            prevParty2Text = prevParty2Text.Substring(0, 70)
+                        strGranteeName = Trim(drSource("UCDBNM"))
+                        If strGranteeName.Length > 70 Then
+                            WriteConversionLog(intNewDocId, strDocNumber, strGranteeName, strGranteeName.Substring(0, 70), String.Empty, String.Empty, "Truncating Grantee name", ConversionSections.Parties.ToString, "Truncation")
+                            strGranteeName = strGranteeName.Substring(0, 70)
                         End If
                     End If
                     intSortOrder = 0
@@ -345,11 +345,11 @@ Partial Module modMain
                     UpdateStatus("Converting debtors for doc " & strDocNumber, False)
 
                     ' write this party to the database
-                    If Not String.IsNullOrEmpty(prevParty2Text) Then
+                    If Not String.IsNullOrEmpty(strGranteeName) Then
                         ' write parties record
                         Dim party As New Party
                         party.DocumentID = intNewDocId
-                        party.PartyName = prevParty2Text
+                        party.PartyName = strGranteeName
                         party.PartyType = PartyTypes.Grantee
                         party.SortOrder = intSortOrder
                         Try
@@ -387,7 +387,7 @@ Partial Module modMain
                         End Try
                     End If
                 Else
-                    WriteConversionLog(0, strDocNumber, prevParty2Text, String.Empty, String.Empty, String.Empty, "No document found for grantee", ConversionSections.Parties.ToString, "No Parent Record")
+                    WriteConversionLog(0, strDocNumber, strGranteeName, String.Empty, String.Empty, String.Empty, "No document found for grantee", ConversionSections.Parties.ToString, "No Parent Record")
                 End If
             End If
         Loop
