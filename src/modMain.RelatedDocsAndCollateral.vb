@@ -32,11 +32,11 @@ Partial Module modMain
         comDest.Connection = conDest
 
         'Get records
-        Dim lngStartDoc As String = frmMain.txtStartDoc.Text
-        If Not String.IsNullOrEmpty(lngStartDoc) Then
+        Dim strStartDoc As String = frmMain.txtStartDoc.Text
+        If Not String.IsNullOrEmpty(strStartDoc) Then
             ' Val keeps only the leading number of the start box text. For example "1200abc" gives
             ' 1200, and text with no leading digits gives 0.
-            strWhere = " AND UCMINS > " & CStr(Val(lngStartDoc))
+            strWhere = " AND UCMINS > " & CStr(Val(strStartDoc))
         End If
 
         ' The ORDER BY is what makes the grouping work. All rows of one UCMNBR must arrive
@@ -178,12 +178,12 @@ Partial Module modMain
         comDest.Connection = conDest
 
         'Get records
-        Dim lngStartDoc As String = frmMain.txtStartDoc.Text
-        If Not String.IsNullOrEmpty(lngStartDoc) Then
+        Dim strStartDoc As String = frmMain.txtStartDoc.Text
+        If Not String.IsNullOrEmpty(strStartDoc) Then
             strWhere = " AND DocNumber > ?"
             ' OleDb binds "?" placeholders by position, not by name. The parameter has to be added
             ' before the Fill and reader calls use comSrc.
-            comSrc.Parameters.AddWithValue("DocNumber", lngStartDoc)
+            comSrc.Parameters.AddWithValue("DocNumber", strStartDoc)
         End If
 
         lngDeptID = GetDepartmentID(conDest, "UCC")
@@ -343,9 +343,9 @@ Partial Module modMain
         comDest.Connection = conDest
 
         'Get records
-        Dim lngStartDoc As String = frmMain.txtStartDoc.Text
-        If Not String.IsNullOrEmpty(lngStartDoc) Then
-            strWhere = " AND RECM_RECEPTION_NUMBER > " & CStr(Val(lngStartDoc))
+        Dim strStartDoc As String = frmMain.txtStartDoc.Text
+        If Not String.IsNullOrEmpty(strStartDoc) Then
+            strWhere = " AND RECM_RECEPTION_NUMBER > " & CStr(Val(strStartDoc))
         End If
 
         ' The WHERE clause returns only rows that have at least one assign, release or correct
