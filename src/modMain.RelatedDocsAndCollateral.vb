@@ -54,7 +54,7 @@ Partial Module modMain
 
         drSrc = comSrc.ExecuteReader()
 
-        Dim strCurrentOBNumber As String = String.Empty
+        Dim strCurrentOBID As String = String.Empty
         Dim strOBNumber As String = String.Empty
         Dim lngOBKeyID As Int32
         Dim strRelatedDocNumber As String
@@ -75,9 +75,9 @@ Partial Module modMain
 
             ' A new UCMNBR starts a group. Its UCMINS is looked up once, and that key is reused
             ' for every following row of the group.
-            If strOBID <> strCurrentOBNumber Then
+            If strOBID <> strCurrentOBID Then
                 lngOBKeyID = GlobalMethods.GetKeyId(conDest, strOBNumber)
-                strCurrentOBNumber = strOBID
+                strCurrentOBID = strOBID
             Else
                 ' Cleared for each row, so a row without a UCMINS links nothing.
                 strRelatedDocNumber = String.Empty
@@ -121,7 +121,7 @@ Partial Module modMain
 
                 End If
 
-                strCurrentOBNumber = strOBID
+                strCurrentOBID = strOBID
 
             End If
 
