@@ -169,7 +169,6 @@ Partial Module modMain
         Dim strVin As String
         Dim strDescription As String
 
-        Dim objCollateral As ConversionStorage.Domain.Collateral
         Dim newVal As Object
 
         'Set connections
@@ -276,12 +275,10 @@ Partial Module modMain
                         c.VIN = strVin
 
                         'Store information
-                        objCollateral = c
-
                         GlobalMethods.UpdateStatus("Converting collateral for doc " & strDescription, False)
                         ' A failed store is logged and the next title row is taken.
                         Try
-                            ConversionStorage.DataController.Collaterals.StoreCollateral(objCollateral)
+                            ConversionStorage.DataController.Collaterals.StoreCollateral(c)
                         Catch ex As Exception
                             WriteConversionLog(intDocID, String.Empty, String.Empty, String.Empty, ex.Message, If(ex.InnerException Is Nothing, "", ex.InnerException.ToString()), "Exception occurred writing collateral record", ConversionSections.Documents.ToString(), "Exception")
                         End Try
@@ -642,11 +639,10 @@ Partial Module modMain
             If lngNewDocID > 0 Then
 
                 'RelatedDocID, DocID, RelatedDocNumber, RelatedBook, RelatedPage, RelatedVolCert, PartialRelease, FullRelease, Released
-                Dim strRd As String = "INSERT INTO RelatedDocs ([RelatedDocID], [DocID], [RelatedDocNumber], [RelatedBook], [RelatedPage], [RelatedVolCert], [PartialRelease], [FullRelease], [Released])" & _
+                strSQL = "INSERT INTO RelatedDocs ([RelatedDocID], [DocID], [RelatedDocNumber], [RelatedBook], [RelatedPage], [RelatedVolCert], [PartialRelease], [FullRelease], [Released])" & _
                                       "VALUES (" & CStr(lngNewDocNumber) & ", " & CStr(lngNewDocID) & ", @RelatedDocNumber, " & _
                                       " '', '', '', " & CStr(0) & ", " & CStr(0) & ", " & CStr(0) & ")"
 
-                strSQL = strRd
                 comDest.CommandText = strSQL
                 ' comDest is reused for every row, so the earlier @RelatedDocNumber has to be
                 ' removed before it is added again.
