@@ -75,7 +75,7 @@ Partial Module modMain
             ' array and write that row's lots or sections.
             Dim arrLot() As String = Nothing
             Dim arrSection() As String = Nothing
-            Dim srtTemp As String
+            Dim strLotEntry As String
             Dim strTransactionCode As String
             Dim intLegalSort As Integer
             Dim dirties As List(Of DirtyFieldData)
@@ -529,7 +529,7 @@ Partial Module modMain
                 ' One record is written per lot, all sharing block, twp, rge and section, with
                 ' LegalSort counting up. For example, "1, 2,3" writes lots "1", "2" and "3" with
                 ' LegalSort 1, 2 and 3.
-                For Each srtTemp In arrLot
+                For Each strLotEntry In arrLot
                     intLegalSort = intLegalSort + 1
 
                     Dim legal As New ConversionStorage.Domain.Legal
@@ -537,7 +537,7 @@ Partial Module modMain
                         .DocID = lngTransForId
                         .CityID = lngCityId
                         .SubdivisionID = lngSubdivisionId
-                        .Lot = Trim(srtTemp)
+                        .Lot = Trim(strLotEntry)
                         .Block = strBlock
                         .Twp = strTwp
                         .Rge = strRange
