@@ -46,7 +46,7 @@ Partial Module modMain
         strSaleDate = frmMain.txtDate.Text
         ' DateValue drops any time part, so the cutoff is midnight at the start of the entered
         ' day. Text that is not a date throws before any row is read.
-        dteSaleDate = CDate(DateValue(strSaleDate))
+        dteSaleDate = DateValue(strSaleDate)
         strDept = "RECORDER"
         intDepartment = GetDepartmentID(conDest, strDept)
 
@@ -212,7 +212,7 @@ Partial Module modMain
         End If
 
         strSaleDate = frmMain.txtDate.Text
-        dteSaleDate = CDate(DateValue(strSaleDate))
+        dteSaleDate = DateValue(strSaleDate)
 
         ' Rows with a UCRINS of 0 are left out.
         strQuery = "SELECT * FROM [UCCRCT.csv]" & _
@@ -504,7 +504,7 @@ Partial Module modMain
         End If
 
         strSaleDate = frmMain.txtDate.Text
-        dteSaleDate = CDate(DateValue(strSaleDate))
+        dteSaleDate = DateValue(strSaleDate)
 
         strQuery = "SELECT * FROM [RECFEEP.csv]" & strAddQuery & " ORDER BY RFEE_RECEPTION_NUMBER"
         cmdSrc.CommandText = strQuery
