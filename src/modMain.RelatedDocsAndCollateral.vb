@@ -169,7 +169,7 @@ Partial Module modMain
         Dim strVin As String
         Dim strDescription As String
 
-        Dim newVal As Object
+        Dim rowTitle As Object
 
         'Set connections
         comSrc.Connection = conSrc
@@ -248,22 +248,22 @@ Partial Module modMain
                     ' One collateral record is stored for each matching title row. The fields are
                     ' reset per document, not per row, so a null in a later row keeps the value
                     ' from the row before.
-                    For Each newVal In dtSourceData.Rows
-                        If Not IsDBNull(newVal("Year")) Then
-                            strYr = Trim(newVal("Year"))
+                    For Each rowTitle In dtSourceData.Rows
+                        If Not IsDBNull(rowTitle("Year")) Then
+                            strYr = Trim(rowTitle("Year"))
                         End If
-                        If Not IsDBNull(newVal("Make1")) Then
-                            strMake = Trim(newVal("Make1"))
+                        If Not IsDBNull(rowTitle("Make1")) Then
+                            strMake = Trim(rowTitle("Make1"))
                         End If
-                        If Not IsDBNull(newVal("Model")) Then
-                            strModel = Trim(newVal("Model"))
+                        If Not IsDBNull(rowTitle("Model")) Then
+                            strModel = Trim(rowTitle("Model"))
                             If Not String.IsNullOrEmpty(strModel) Then
                                 ' The model is carried only in Notes, prefixed "Model: ".
                                 strNotes = "Model: " & strModel
                             End If
                         End If
-                        If Not IsDBNull(newVal("VIN")) Then
-                            strVin = Trim(newVal("VIN"))
+                        If Not IsDBNull(rowTitle("VIN")) Then
+                            strVin = Trim(rowTitle("VIN"))
                         End If
 
                         Dim c As New ConversionStorage.Domain.Collateral
