@@ -28,8 +28,8 @@ Partial Module modMain
         Dim strSQL As String
         Dim strDocNumber As String
         Dim strStartDocNumber As String
-        Dim prevPartyText As String
-        Dim prevParty2Text As String
+        Dim strGrantorName As String
+        Dim strGranteeName As String
         Dim intDepartmentID As Integer
         Dim strDepartment As String
 
@@ -79,7 +79,7 @@ Partial Module modMain
             End If
 
             ' parties      
-            prevPartyText = String.Empty
+            strGrantorName = String.Empty
             intPartyId = 0
             If intNewDocId > 0 Then
                 dtRecordDate = GetRecordDate(conDest, intNewDocId)
@@ -92,13 +92,13 @@ Partial Module modMain
 
                     ' grantor goes in the Parties table
                     If Not IsDBNull(drSource("UCSPNM")) Then
-                        prevPartyText = Trim(drSource("UCSPNM"))
+                        strGrantorName = Trim(drSource("UCSPNM"))
                         ' Party names are cut to 70 characters and address lines to 50. Each cut
                         ' is logged with both the full and the shortened text; for example, an
                         ' 82-character name keeps its first 70.
-                        If prevPartyText.Length > 70 Then
-                            WriteConversionLog(intNewDocId, strDocNumber, prevPartyText, prevPartyText.Substring(0, 70), String.Empty, String.Empty, "Truncating Grantor name", ConversionSections.Parties.ToString, "Truncation")
-                            prevPartyText = prevPartyText.Substring(0, 70)
+                        If strGrantorName.Length > 70 Then
+                            WriteConversionLog(intNewDocId, strDocNumber, strGrantorName, strGrantorName.Substring(0, 70), String.Empty, String.Empty, "Truncating Grantor name", ConversionSections.Parties.ToString, "Truncation")
+                            strGrantorName = strGrantorName.Substring(0, 70)
                         End If
                     End If
                     intSortOrder = 0
@@ -177,17 +177,16 @@ Partial Module modMain
                     UpdateStatus("Converting secured parties for doc " & strDocNumber, False)
 
                     ' we write this party to the database
-                    If Not String.IsNullOrEmpty(prevPartyText) Then
+                    If Not String.IsNullOrEmpty(strGrantorName) Then
                         ' write parties record
                         Dim party As New Party
                         party.DocumentID = intNewDocId
-                        party.PartyName = prevPartyText
-                        party.PartyType = 1
+                        party.PartyName = strGrantorName
+                        party.PartyType = PartyTypes.Grantor
                         party.SortOrder = intSortOrder
-                        Dim newParty = party
                         Try
                             ' write record to database
-                            Parties.StoreParty(newParty)
+                            Parties.StoreParty(party)
                         Catch ex As Exception
                             ' The failure is logged and the loop moves on to the next row, so the
                             ' address is not keyed to the party stored before.
@@ -223,11 +222,10 @@ Partial Module modMain
                         newPartyAddress.City = If(Not String.IsNullOrEmpty(strCity), strCity, strCityState)
                         newPartyAddress.State = strState
                         newPartyAddress.Zip = strZip5
-                        Dim partyAddress = newPartyAddress
 
                         Try
                             ' write record to database
-                            PartyAddresses.StorePartyAddress(partyAddress)
+                            PartyAddresses.StorePartyAddress(newPartyAddress)
                         Catch ex As Exception
                             WriteConversionLog(intNewDocId, strDocNumber, String.Empty, String.Empty, ex.Message, If(ex.InnerException Is Nothing, String.Empty, ex.InnerException.ToString), "Exception occurred writing grantor address", ConversionSections.Parties.ToString, "Exception")
                         End Try
@@ -235,9 +233,9 @@ Partial Module modMain
                     End If
 
                 Else
-                    ' prevPartyText was reset above and is only filled inside the date branch, so
+                    ' strGrantorName was reset above and is only filled inside the date branch, so
                     ' this log entry never carries the party name.
-                    WriteConversionLog(0, strDocNumber, prevPartyText, String.Empty, String.Empty, String.Empty, "No document found for grantor", ConversionSections.Parties.ToString, "No Parent Record")
+                    WriteConversionLog(0, strDocNumber, strGrantorName, String.Empty, String.Empty, String.Empty, "No document found for grantor", ConversionSections.Parties.ToString, "No Parent Record")
                 End If
             End If
         Loop
@@ -273,7 +271,7 @@ Partial Module modMain
             End If
 
             ' parties      
-            prevParty2Text = String.Empty
+            strGranteeName = String.Empty
             intPartyId = 0
             If intNewDocId > 0 Then
                 dtRecordDate = GetRecordDate(conDest, intNewDocId)
@@ -281,10 +279,10 @@ Partial Module modMain
                 If dtRecordDate > dtStartDate Then
 
                     If Not IsDBNull(drSource("UCDBNM")) Then
-                        prevParty2Text = Trim(drSource("UCDBNM"))
-                        If prevParty2Text.Length > 70 Then
-                            WriteConversionLog(intNewDocId, strDocNumber, prevParty2Text, prevParty2Text.Substring(0, 70), String.Empty, String.Empty, "Truncating Grantee name", ConversionSections.Parties.ToString, "Truncation")
-                            prevParty2Text = prevParty2Text.Substring(0, 70)
+                        strGranteeName = Trim(drSource("UCDBNM"))
+                        If strGranteeName.Length > 70 Then
+                            WriteConversionLog(intNewDocId, strDocNumber, strGranteeName, strGranteeName.Substring(0, 70), String.Empty, String.Empty, "Truncating Grantee name", ConversionSections.Parties.ToString, "Truncation")
+                            strGranteeName = strGranteeName.Substring(0, 70)
                         End If
                     End If
                     intSortOrder = 0
@@ -347,17 +345,16 @@ Partial Module modMain
                     UpdateStatus("Converting debtors for doc " & strDocNumber, False)
 
                     ' write this party to the database
-                    If Not String.IsNullOrEmpty(prevParty2Text) Then
+                    If Not String.IsNullOrEmpty(strGranteeName) Then
                         ' write parties record
                         Dim party As New Party
                         party.DocumentID = intNewDocId
-                        party.PartyName = prevParty2Text
-                        party.PartyType = 2
+                        party.PartyName = strGranteeName
+                        party.PartyType = PartyTypes.Grantee
                         party.SortOrder = intSortOrder
-                        Dim grantee = party
                         Try
                             ' write record to database
-                            Parties.StoreParty(grantee)
+                            Parties.StoreParty(party)
                         Catch ex As Exception
                             WriteConversionLog(intNewDocId, strDocNumber, String.Empty, String.Empty, ex.Message, If(ex.InnerException Is Nothing, String.Empty, ex.InnerException.ToString), "Exception occurred writing grantee record", ConversionSections.Parties.ToString, "Exception")
                             Continue Do
@@ -381,17 +378,16 @@ Partial Module modMain
                         newPartyAddress.City = If(Not String.IsNullOrEmpty(strCity), strCity, strCityState)
                         newPartyAddress.State = strState
                         newPartyAddress.Zip = strZip5
-                        Dim partyAddress = newPartyAddress
 
                         Try
                             ' write record to database
-                            PartyAddresses.StorePartyAddress(partyAddress)
+                            PartyAddresses.StorePartyAddress(newPartyAddress)
                         Catch ex As Exception
                             WriteConversionLog(intNewDocId, strDocNumber, String.Empty, String.Empty, ex.Message, If(ex.InnerException Is Nothing, String.Empty, ex.InnerException.ToString), "Exception occurred writing grantee address", ConversionSections.Parties.ToString, "Exception")
                         End Try
                     End If
                 Else
-                    WriteConversionLog(0, strDocNumber, prevParty2Text, String.Empty, String.Empty, String.Empty, "No document found for grantee", ConversionSections.Parties.ToString, "No Parent Record")
+                    WriteConversionLog(0, strDocNumber, strGranteeName, String.Empty, String.Empty, String.Empty, "No document found for grantee", ConversionSections.Parties.ToString, "No Parent Record")
                 End If
             End If
         Loop
@@ -467,11 +463,11 @@ Partial Module modMain
             ' get the dirty data we need
             Dim lstDirtyData As New List(Of DirtyFieldData)
             Dim data As New DirtyFieldData
-            Dim strParty As String = "RECM_RECEPTION_NUMBER" & String.Empty
+            Dim strField As String = "RECM_RECEPTION_NUMBER"
             strDocNumber = String.Empty
-            If Not String.IsNullOrEmpty(strParty) Then
-                If Not IsDBNull(drSource(strParty)) Then
-                    strDocNumber = Trim(drSource(strParty)).ToString
+            If Not String.IsNullOrEmpty(strField) Then
+                If Not IsDBNull(drSource(strField)) Then
+                    strDocNumber = Trim(drSource(strField))
                 End If
             End If
             data.DataType = ConvertedDataType.String
@@ -491,11 +487,11 @@ Partial Module modMain
             ' skipped silently here, along with those recorded on or before the start date.
             If dtRecordDate > dtStartDate Then
 
-                strParty = "RECM_GRANTEE" & String.Empty
+                strField = "RECM_GRANTEE"
                 strPartyName = String.Empty
-                If Not String.IsNullOrEmpty(strParty) Then
-                    If Not IsDBNull(drSource(strParty)) Then
-                        strPartyName = Trim(drSource(strParty))
+                If Not String.IsNullOrEmpty(strField) Then
+                    If Not IsDBNull(drSource(strField)) Then
+                        strPartyName = Trim(drSource(strField))
                     End If
                 End If
                 data = New DirtyFieldData
@@ -529,8 +525,7 @@ Partial Module modMain
                 newParty.PartyName = cleanedUpParty.PartyName
                 newParty.PartyType = PartyTypes.Grantee
                 newParty.SortOrder = intSort
-                Dim party = newParty
-                lstParties.Add(party)
+                lstParties.Add(newParty)
 
                 ' The status line shows the name as read from the export, before cleaning.
                 UpdateStatus("Converting grantee " & strPartyName & " for doc " & strDocNumber, False)
@@ -538,7 +533,7 @@ Partial Module modMain
                 If intDocID > 0 Then
                     Try
                         ' write record to database
-                        Parties.StoreParty(party)
+                        Parties.StoreParty(newParty)
                     Catch ex As Exception
                         Dim strException = ex.Message
                         Dim strInnerException = String.Empty
@@ -557,8 +552,7 @@ Partial Module modMain
                         newLog.NewValue = String.Empty
                         newLog.Comment = strComment
                         newLog.ConversionSection = strSection
-                        Dim log = newLog
-                        ConversionLogProvider.StoreConversionLog(log)
+                        ConversionLogProvider.StoreConversionLog(newLog)
                     End Try
                 End If
 

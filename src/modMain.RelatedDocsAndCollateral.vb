@@ -32,11 +32,11 @@ Partial Module modMain
         comDest.Connection = conDest
 
         'Get records
-        Dim lngStartDoc As String = frmMain.txtStartDoc.Text
-        If Not String.IsNullOrEmpty(lngStartDoc) Then
+        Dim strStartDoc As String = frmMain.txtStartDoc.Text
+        If Not String.IsNullOrEmpty(strStartDoc) Then
             ' Val keeps only the leading number of the start box text. For example "1200abc" gives
             ' 1200, and text with no leading digits gives 0.
-            strWhere = " AND UCMINS > " & CStr(Val(lngStartDoc))
+            strWhere = " AND UCMINS > " & CStr(Val(strStartDoc))
         End If
 
         ' The ORDER BY is what makes the grouping work. All rows of one UCMNBR must arrive
@@ -54,7 +54,7 @@ Partial Module modMain
 
         drSrc = comSrc.ExecuteReader()
 
-        Dim strCurrentOBNumber As String = String.Empty
+        Dim strCurrentOBID As String = String.Empty
         Dim strOBNumber As String = String.Empty
         Dim lngOBKeyID As Int32
         Dim strRelatedDocNumber As String
@@ -75,9 +75,9 @@ Partial Module modMain
 
             ' A new UCMNBR starts a group. Its UCMINS is looked up once, and that key is reused
             ' for every following row of the group.
-            If strOBID <> strCurrentOBNumber Then
+            If strOBID <> strCurrentOBID Then
                 lngOBKeyID = GlobalMethods.GetKeyId(conDest, strOBNumber)
-                strCurrentOBNumber = strOBID
+                strCurrentOBID = strOBID
             Else
                 ' Cleared for each row, so a row without a UCMINS links nothing.
                 strRelatedDocNumber = String.Empty
@@ -121,7 +121,7 @@ Partial Module modMain
 
                 End If
 
-                strCurrentOBNumber = strOBID
+                strCurrentOBID = strOBID
 
             End If
 
@@ -169,8 +169,7 @@ Partial Module modMain
         Dim strVin As String
         Dim strDescription As String
 
-        Dim objCollateral As ConversionStorage.Domain.Collateral
-        Dim newVal As Object
+        Dim rowTitle As Object
 
         'Set connections
         comSrc.Connection = conSrc
@@ -178,12 +177,12 @@ Partial Module modMain
         comDest.Connection = conDest
 
         'Get records
-        Dim lngStartDoc As String = frmMain.txtStartDoc.Text
-        If Not String.IsNullOrEmpty(lngStartDoc) Then
+        Dim strStartDoc As String = frmMain.txtStartDoc.Text
+        If Not String.IsNullOrEmpty(strStartDoc) Then
             strWhere = " AND DocNumber > ?"
             ' OleDb binds "?" placeholders by position, not by name. The parameter has to be added
             ' before the Fill and reader calls use comSrc.
-            comSrc.Parameters.AddWithValue("DocNumber", lngStartDoc)
+            comSrc.Parameters.AddWithValue("DocNumber", strStartDoc)
         End If
 
         lngDeptID = GetDepartmentID(conDest, "UCC")
@@ -249,22 +248,22 @@ Partial Module modMain
                     ' One collateral record is stored for each matching title row. The fields are
                     ' reset per document, not per row, so a null in a later row keeps the value
                     ' from the row before.
-                    For Each newVal In dtSourceData.Rows
-                        If Not IsDBNull(newVal("Year")) Then
-                            strYr = Trim(newVal("Year"))
+                    For Each rowTitle In dtSourceData.Rows
+                        If Not IsDBNull(rowTitle("Year")) Then
+                            strYr = Trim(rowTitle("Year"))
                         End If
-                        If Not IsDBNull(newVal("Make1")) Then
-                            strMake = Trim(newVal("Make1"))
+                        If Not IsDBNull(rowTitle("Make1")) Then
+                            strMake = Trim(rowTitle("Make1"))
                         End If
-                        If Not IsDBNull(newVal("Model")) Then
-                            strModel = Trim(newVal("Model"))
+                        If Not IsDBNull(rowTitle("Model")) Then
+                            strModel = Trim(rowTitle("Model"))
                             If Not String.IsNullOrEmpty(strModel) Then
                                 ' The model is carried only in Notes, prefixed "Model: ".
                                 strNotes = "Model: " & strModel
                             End If
                         End If
-                        If Not IsDBNull(newVal("VIN")) Then
-                            strVin = Trim(newVal("VIN"))
+                        If Not IsDBNull(rowTitle("VIN")) Then
+                            strVin = Trim(rowTitle("VIN"))
                         End If
 
                         Dim c As New ConversionStorage.Domain.Collateral
@@ -276,12 +275,10 @@ Partial Module modMain
                         c.VIN = strVin
 
                         'Store information
-                        objCollateral = c
-
                         GlobalMethods.UpdateStatus("Converting collateral for doc " & strDescription, False)
                         ' A failed store is logged and the next title row is taken.
                         Try
-                            ConversionStorage.DataController.Collaterals.StoreCollateral(objCollateral)
+                            ConversionStorage.DataController.Collaterals.StoreCollateral(c)
                         Catch ex As Exception
                             WriteConversionLog(intDocID, String.Empty, String.Empty, String.Empty, ex.Message, If(ex.InnerException Is Nothing, "", ex.InnerException.ToString()), "Exception occurred writing collateral record", ConversionSections.Documents.ToString(), "Exception")
                         End Try
@@ -343,9 +340,9 @@ Partial Module modMain
         comDest.Connection = conDest
 
         'Get records
-        Dim lngStartDoc As String = frmMain.txtStartDoc.Text
-        If Not String.IsNullOrEmpty(lngStartDoc) Then
-            strWhere = " AND RECM_RECEPTION_NUMBER > " & CStr(Val(lngStartDoc))
+        Dim strStartDoc As String = frmMain.txtStartDoc.Text
+        If Not String.IsNullOrEmpty(strStartDoc) Then
+            strWhere = " AND RECM_RECEPTION_NUMBER > " & CStr(Val(strStartDoc))
         End If
 
         ' The WHERE clause returns only rows that have at least one assign, release or correct
@@ -642,11 +639,10 @@ Partial Module modMain
             If lngNewDocID > 0 Then
 
                 'RelatedDocID, DocID, RelatedDocNumber, RelatedBook, RelatedPage, RelatedVolCert, PartialRelease, FullRelease, Released
-                Dim strRd As String = "INSERT INTO RelatedDocs ([RelatedDocID], [DocID], [RelatedDocNumber], [RelatedBook], [RelatedPage], [RelatedVolCert], [PartialRelease], [FullRelease], [Released])" & _
+                strSQL = "INSERT INTO RelatedDocs ([RelatedDocID], [DocID], [RelatedDocNumber], [RelatedBook], [RelatedPage], [RelatedVolCert], [PartialRelease], [FullRelease], [Released])" & _
                                       "VALUES (" & CStr(lngNewDocNumber) & ", " & CStr(lngNewDocID) & ", @RelatedDocNumber, " & _
                                       " '', '', '', " & CStr(0) & ", " & CStr(0) & ", " & CStr(0) & ")"
 
-                strSQL = strRd
                 comDest.CommandText = strSQL
                 ' comDest is reused for every row, so the earlier @RelatedDocNumber has to be
                 ' removed before it is added again.
