@@ -1,6 +1,5 @@
 Imports ConversionStorage
 Imports System.Data.Odbc
-Imports ConversionStorage.Utilities
 Imports System.Data.SqlClient
 
 Partial Module modMain
