@@ -71,7 +71,7 @@ Partial Module modMain
         Dim marrDOB As String
         Dim marrSin As String
         Dim marrProofId As Integer
-        Dim marrEndedReasonId As Integer
+        Dim intBrideEducation As Integer
         Dim bCollegeReceived As Integer
         Dim pMarrCnt As Integer
         Dim pMarrRelatedDate As String
@@ -86,7 +86,7 @@ Partial Module modMain
         Dim bPOB As String
         Dim bSource As String
         Dim bRace As String
-        Dim strBrideSSN As String
+        Dim strGroomSSN As String
 
         '// Cleaned fields for license
         Dim rawFields As List(Of DirtyFieldData)
@@ -873,12 +873,10 @@ Partial Module modMain
             dfd.SingleValue = pRelatedEnded
             rawFields.Add(dfd)
 
-            ' ABREDUCELM is kept in marrEndedReasonId and sent to the cleaner as the Education
-            ' field. It is not used as an end reason.
-            marrEndedReasonId = 0
+            intBrideEducation = 0
             fldName = "ABREDUCELM"
             If Not IsDBNull(odrSource(fldName)) Then
-                marrEndedReasonId = (Val(odrSource(fldName) & ""))
+                intBrideEducation = (Val(odrSource(fldName) & ""))
             End If
 
             '//4. A CLG, College completed level = A, Applicant's college received.
@@ -890,7 +888,7 @@ Partial Module modMain
             dfd = New DirtyFieldData()
             dfd.DataType = ConvertedDataType.Numeric
             dfd.FieldName = "Education"
-            dfd.SingleValue = marrEndedReasonId
+            dfd.SingleValue = intBrideEducation
             rawFields.Add(dfd)
 
             dfd = New DirtyFieldData()
@@ -917,21 +915,21 @@ Partial Module modMain
             dfd.SingleValue = strMarrName
             rawFields.Add(dfd)
 
-            Dim strGroomBirthName As String
+            Dim strBrideBirthName As String
             fldName = "ABRMDNAME"
-            strGroomBirthName = String.Empty
+            strBrideBirthName = String.Empty
             If Not String.IsNullOrEmpty(fldName) Then
                 hasMod = odrSource(fldName) IsNot DBNull.Value
 
                 If hasMod Then
-                    strGroomBirthName = Trim(CStr(odrSource(fldName)))
+                    strBrideBirthName = Trim(CStr(odrSource(fldName)))
 
                 End If
             End If
             dfd = New DirtyFieldData()
             dfd.DataType = ConvertedDataType.String
             dfd.FieldName = "BirthName"
-            dfd.SingleValue = strGroomBirthName
+            dfd.SingleValue = strBrideBirthName
             rawFields.Add(dfd)
 
             dfd = New DirtyFieldData()
@@ -1296,21 +1294,21 @@ Partial Module modMain
             dfdItem.SingleValue = bSource
             dfdList.Add(dfdItem)
 
-            Dim strBridestate As String
+            Dim strGroomState As String
             fldName = "AGRST"
-            strBridestate = String.Empty
+            strGroomState = String.Empty
             If Not String.IsNullOrEmpty(fldName) Then
                 hasMod = odrSource(fldName) IsNot DBNull.Value
 
                 If hasMod Then
-                    strBridestate = Trim(CStr(odrSource(fldName)))
+                    strGroomState = Trim(CStr(odrSource(fldName)))
 
                 End If
             End If
             dfdItem = New DirtyFieldData()
             dfdItem.DataType = ConvertedDataType.String
             dfdItem.FieldName = "State"
-            dfdItem.SingleValue = strBridestate
+            dfdItem.SingleValue = strGroomState
             dfdList.Add(dfdItem)
 
             strSql = ""
@@ -1389,18 +1387,18 @@ Partial Module modMain
             dfdList.Add(dfdItem)
 
             fldName = "AGRSSN"
-            strBrideSSN = String.Empty
+            strGroomSSN = String.Empty
             If Not String.IsNullOrEmpty(fldName) Then
                 hasMod = odrSource(fldName) IsNot DBNull.Value
 
                 If hasMod Then
-                    strBrideSSN = Trim(CStr(odrSource(fldName)))
+                    strGroomSSN = Trim(CStr(odrSource(fldName)))
                 End If
             End If
             dfdItem = New DirtyFieldData()
             dfdItem.DataType = ConvertedDataType.String
             dfdItem.FieldName = "SSN"
-            dfdItem.SingleValue = strBrideSSN
+            dfdItem.SingleValue = strGroomSSN
             dfdList.Add(dfdItem)
 
             marrSin = String.Empty
@@ -1435,24 +1433,24 @@ Partial Module modMain
             dfdItem.SingleValue = bMarrRelatedDate
             dfdList.Add(dfdItem)
 
-            Dim strBrideEndReason As String
+            Dim strGroomEndReason As String
             fldName = "AGRMREND"
-            strBrideEndReason = String.Empty
+            strGroomEndReason = String.Empty
             Dim bEndReasonId As Integer = 0
             If Not String.IsNullOrEmpty(fldName) Then
                 hasMod = odrSource(fldName) IsNot DBNull.Value
                 If hasMod Then
-                    strBrideEndReason = Trim(CStr(odrSource(fldName)))
+                    strGroomEndReason = Trim(CStr(odrSource(fldName)))
                 End If
             End If
 
-            If Not String.IsNullOrEmpty(strBrideEndReason) Then
+            If Not String.IsNullOrEmpty(strGroomEndReason) Then
                 ' This is the same substring lookup for the AG* party. Its result goes to
                 ' groomParty.EndReasonID, while the first party uses pRelatedEndedId.
                 strSql = "SELECT ReasonID FROM MarriageEndReasons WHERE Reason LIKE '%' + @Reason + '%'"
                 cmdDestination.CommandText = strSql
                 cmdDestination.Parameters.Clear()
-                cmdDestination.Parameters.AddWithValue("@Reason", strBrideEndReason)
+                cmdDestination.Parameters.AddWithValue("@Reason", strGroomEndReason)
                 bEndReasonId = Val(cmdDestination.ExecuteScalar() & "")
                 cmdDestination.Parameters.Clear()
             End If
@@ -1460,64 +1458,64 @@ Partial Module modMain
             dfdItem = New DirtyFieldData()
             dfdItem.DataType = ConvertedDataType.String
             dfdItem.FieldName = "EndReason"
-            dfdItem.SingleValue = strBrideEndReason
+            dfdItem.SingleValue = strGroomEndReason
             dfdList.Add(dfdItem)
 
-            Dim strBrideEducation As Integer
-            Dim strBrideCollege As Integer
-            strBrideEducation = 0
+            Dim intGroomEducation As Integer
+            Dim intGroomCollege As Integer
+            intGroomEducation = 0
             fldName = "AGREDUCELM"
             If Not IsDBNull(odrSource(fldName)) Then
-                strBrideEducation = (Val(odrSource(fldName) & ""))
+                intGroomEducation = (Val(odrSource(fldName) & ""))
             End If
-            strBrideCollege = 0
+            intGroomCollege = 0
             fldName = "AGREDUCCLG"
             If Not IsDBNull(odrSource(fldName)) Then
-                strBrideCollege = (Val(odrSource(fldName) & ""))
+                intGroomCollege = (Val(odrSource(fldName) & ""))
             End If
             dfdItem = New DirtyFieldData()
             dfdItem.DataType = ConvertedDataType.Numeric
             dfdItem.FieldName = "Education"
-            dfdItem.SingleValue = strBrideEducation
+            dfdItem.SingleValue = intGroomEducation
             dfdList.Add(dfdItem)
 
             dfdItem = New DirtyFieldData()
             dfdItem.DataType = ConvertedDataType.Numeric
             dfdItem.FieldName = "College"
-            dfdItem.SingleValue = strBrideCollege
+            dfdItem.SingleValue = intGroomCollege
             dfdList.Add(dfdItem)
 
-            Dim strbrideName As String
+            Dim strGroomName As String
             fldName = "AGRNAME"
-            strbrideName = String.Empty
+            strGroomName = String.Empty
             If Not String.IsNullOrEmpty(fldName) Then
                 hasMod = odrSource(fldName) IsNot DBNull.Value
 
                 If hasMod Then
-                    strbrideName = Trim(CStr(odrSource(fldName)))
+                    strGroomName = Trim(CStr(odrSource(fldName)))
                 End If
             End If
             dfdItem = New DirtyFieldData()
             dfdItem.DataType = ConvertedDataType.String
             dfdItem.FieldName = "FullName"
-            dfdItem.SingleValue = strbrideName
+            dfdItem.SingleValue = strGroomName
             dfdList.Add(dfdItem)
 
-            Dim strBrideTitle As String
+            Dim strGroomTitle As String
             fldName = "AGRTITLE"
-            strBrideTitle = String.Empty
+            strGroomTitle = String.Empty
             If Not String.IsNullOrEmpty(fldName) Then
                 hasMod = odrSource(fldName) IsNot DBNull.Value
 
                 If hasMod Then
-                    strBrideTitle = Trim(CStr(odrSource(fldName)))
+                    strGroomTitle = Trim(CStr(odrSource(fldName)))
 
                 End If
             End If
             dfdItem = New DirtyFieldData()
             dfdItem.DataType = ConvertedDataType.String
             dfdItem.FieldName = "Suffix"
-            dfdItem.SingleValue = strBrideTitle
+            dfdItem.SingleValue = strGroomTitle
             dfdList.Add(dfdItem)
 
             dfdItem = New DirtyFieldData()
@@ -1530,7 +1528,7 @@ Partial Module modMain
 
             bodySet = New List(Of Domain.MarriageParty)
 
-            'cleaning the the bride information
+            'cleaning the groom information
             cleanedMarriage = MarriagePartyTextCleaner.Clean(dfdList)
 
             'try to get a rough match on the race
@@ -1605,7 +1603,7 @@ Partial Module modMain
             'create destination object
             party = New Domain.Party
             party.DocumentID = ApdocId
-            party.PartyName = strbrideName
+            party.PartyName = strGroomName
             party.PartyType = 1
             party.SortOrder = 1
             'persist to database
@@ -1614,7 +1612,7 @@ Partial Module modMain
             If MLdocId > 0 Then
                 party = New Domain.Party
                 party.DocumentID = MLdocId
-                party.PartyName = strbrideName
+                party.PartyName = strGroomName
                 party.PartyType = 1
                 party.SortOrder = 1
                 DataController.Parties.StoreParty(party)
