@@ -48,8 +48,8 @@ Partial Module modMain
 
         Dim Parents As List(Of Domain.MarriagePartyParent)
         Dim mobj As Domain.MarriagePartyParent
-        Dim groom As String
-        Dim bride As String
+        Dim fatherFullName As String
+        Dim motherFullName As String
         Dim gFName, gMName, gLName, gTitle As String
         Dim bFName, bMName, bLName As String
         Dim gFirstName, gMiddleName, groomSrc As String
@@ -65,9 +65,9 @@ Partial Module modMain
         Dim updateid As Integer
 
         Dim marrCounty As String
-        Dim marrEstGroom As String
-        Dim marrEstBride As String
-        Dim bRunNumber As String
+        Dim brideAddressNumber As String
+        Dim groomAddressNumber As String
+        Dim groomUnitNumber As String
         Dim marrDOB As String
         Dim marrSin As String
         Dim marrProofId As Integer
@@ -613,30 +613,29 @@ Partial Module modMain
             dfd.FieldName = "ResidenceCounty"
             dfd.SingleValue = marrCounty
             rawFields.Add(dfd)
-            groom = String.Empty
 
             fldName = "ABRADDRS"
-            marrEstGroom = String.Empty
+            brideAddressNumber = String.Empty
             If Not String.IsNullOrEmpty(fldName) Then
                 hasMod = odrSource(fldName) IsNot DBNull.Value
 
                 If hasMod Then
-                    marrEstGroom = Trim(CStr(odrSource(fldName))) & " "
+                    brideAddressNumber = Trim(CStr(odrSource(fldName))) & " "
                 End If
             End If
-            Dim runNumber As String
+            Dim brideUnitNumber As String
             strSql = "ABRUNTNUM"
-            runNumber = String.Empty
+            brideUnitNumber = String.Empty
             If Not String.IsNullOrEmpty(strSql) Then
                 hasMod = odrSource(strSql) IsNot DBNull.Value
 
                 If hasMod Then
-                    runNumber = Trim(CStr(odrSource(strSql))) & " "
+                    brideUnitNumber = Trim(CStr(odrSource(strSql))) & " "
 
                     ' A unit number always gets a leading "#", so "4B" becomes "#4B ". A value
                     ' already starting with "#" is kept as is.
-                    If Not (runNumber.StartsWith("#")) Then
-                        runNumber = "#" + runNumber
+                    If Not (brideUnitNumber.StartsWith("#")) Then
+                        brideUnitNumber = "#" + brideUnitNumber
                     End If
                 End If
             End If
@@ -661,25 +660,24 @@ Partial Module modMain
                     roadNumber = Trim(CStr(odrSource(strSql))) & " "
                 End If
             End If
-            Dim strStructureName As String
+            Dim strStreetName As String
             fldName = "ABRSTRNAME"
-            strStructureName = String.Empty
+            strStreetName = String.Empty
             If Not String.IsNullOrEmpty(fldName) Then
                 hasMod = odrSource(fldName) IsNot DBNull.Value
 
                 If hasMod Then
-                    strStructureName = Trim(CStr(odrSource(fldName)))
+                    strStreetName = Trim(CStr(odrSource(fldName)))
                 End If
             End If
 
             ' The address parts each carry a trailing space and are simply concatenated. For
             ' example "12 " + "#3 " + "N " + "" + "MAIN" gives "12 #3 N MAIN". A missing part adds
             ' nothing, and only the last part has no trailing space.
-            groom = marrEstGroom & runNumber & strStreetDir & roadNumber & strStructureName
             dfd = New DirtyFieldData()
             dfd.DataType = ConvertedDataType.String
             dfd.FieldName = "Street"
-            dfd.SingleValue = groom
+            dfd.SingleValue = brideAddressNumber & brideUnitNumber & strStreetDir & roadNumber & strStreetName
             rawFields.Add(dfd)
 
             Dim strCity As String
@@ -1037,7 +1035,7 @@ Partial Module modMain
             '//END: WRITE TO PARTY TABLE
 
 
-            groom = ""
+            fatherFullName = ""
             gFName = String.Empty
             gMName = String.Empty
             gLName = String.Empty
@@ -1070,7 +1068,7 @@ Partial Module modMain
             ' FirstName "JOHN" and MiddleName "ALLEN". Without a comma only FullName is filled,
             ' and the parts stay empty.
             If Not String.IsNullOrEmpty(marrFather) Then
-                groom = marrFather
+                fatherFullName = marrFather
 
                 ' List of father name formats ==>  "dad" OR "dad Jr" OR "dad jr." OR "dad sr" OR "dad sr." OR "dad, jr" OR "dad, jr." OR "dad, sr" OR "dad, sr." OR "dad, dad Jr" OR "dad, dad jr." OR "dad, dad sr" OR "dad, dad sr." OR "first dad" OR "first dad, jr" OR "first dad, jr." OR "first dad, sr" OR "first dad, sr." 
                 If marrFather.Contains(",") Then
@@ -1101,7 +1099,7 @@ Partial Module modMain
                     gLName = groomSrc
                 End If
 
-                groom = groom & gTitle
+                fatherFullName = fatherFullName & gTitle
             End If
 
             ' A fresh list is built per party, so each StoreMarriagePartyParents call carries
@@ -1112,7 +1110,7 @@ Partial Module modMain
             mobj = New Domain.MarriagePartyParent
 
             mobj.PartyID = insertID
-            mobj.FullName = groom
+            mobj.FullName = fatherFullName
             mobj.FirstName = gFName
             mobj.MiddleName = gMName
             mobj.LastName = gLName
@@ -1124,7 +1122,7 @@ Partial Module modMain
 
             Parents.Add(mobj)
 
-            bride = ""
+            motherFullName = ""
             bFName = ""
             bMName = ""
             bLName = ""
@@ -1148,7 +1146,7 @@ Partial Module modMain
                 ' For the mother, the text before the comma is her maiden name. "JONES, MARY ANN"
                 ' gives MaidenName "JONES", FirstName "MARY" and MiddleName "ANN". LastName is
                 ' always blank.
-                bride = marrMother
+                motherFullName = marrMother
 
                 '6. Name tests:  "mom maiden" OR "mom maiden, mom Jr" OR "mom maiden, mom jr." OR "mom maiden, mom sr" OR "mom maiden, mom sr." OR "mom" OR "mom, jr" OR "mom, jr." OR "mom, sr" OR "mom, sr."
                 If marrMother.Contains(",") Then
@@ -1180,7 +1178,7 @@ Partial Module modMain
             mobj = New Domain.MarriagePartyParent
 
             mobj.PartyID = insertID
-            mobj.FullName = bride
+            mobj.FullName = motherFullName
             mobj.FirstName = bFName
             mobj.MiddleName = bMName
             mobj.LastName = ""
@@ -1215,27 +1213,26 @@ Partial Module modMain
             dfdItem.SingleValue = marrCounty
             dfdList.Add(dfdItem)
 
-            bride = String.Empty
             fldName = "AGRADDRS"
-            marrEstBride = String.Empty
+            groomAddressNumber = String.Empty
             If Not String.IsNullOrEmpty(fldName) Then
                 hasMod = odrSource(fldName) IsNot DBNull.Value
 
                 If hasMod Then
-                    marrEstBride = Trim(CStr(odrSource(fldName))) & " "
+                    groomAddressNumber = Trim(CStr(odrSource(fldName))) & " "
                 End If
             End If
             fldName = "AGRUNTNUM"
-            bRunNumber = String.Empty
+            groomUnitNumber = String.Empty
             If Not String.IsNullOrEmpty(fldName) Then
                 hasMod = odrSource(fldName) IsNot DBNull.Value
 
                 If hasMod Then
-                    bRunNumber = Trim(CStr(odrSource(fldName))) & " "
+                    groomUnitNumber = Trim(CStr(odrSource(fldName))) & " "
 
                     ' This is the same "#" prefix rule for the AG* party's unit number.
-                    If Not (bRunNumber.StartsWith("#")) Then
-                        bRunNumber = "#" + bRunNumber
+                    If Not (groomUnitNumber.StartsWith("#")) Then
+                        groomUnitNumber = "#" + groomUnitNumber
                     End If
                 End If
             End If
@@ -1260,22 +1257,19 @@ Partial Module modMain
                 End If
             End If
             fldName = "AGRSTRNAME"
-            strStructureName = String.Empty
+            strStreetName = String.Empty
             If Not String.IsNullOrEmpty(fldName) Then
                 hasMod = odrSource(fldName) IsNot DBNull.Value
 
                 If hasMod Then
-                    strStructureName = Trim(CStr(odrSource(fldName)))
+                    strStreetName = Trim(CStr(odrSource(fldName)))
                 End If
             End If
 
-            ' bride holds the street line of the AG* party here. It is reset before it is used for
-            ' a parent name again.
-            bride = marrEstBride & bRunNumber & strStreetDir & roadNumber & strStructureName
             dfdItem = New DirtyFieldData()
             dfdItem.DataType = ConvertedDataType.String
             dfdItem.FieldName = "Street"
-            dfdItem.SingleValue = bride
+            dfdItem.SingleValue = groomAddressNumber & groomUnitNumber & strStreetDir & roadNumber & strStreetName
 
             dfdList.Add(dfdItem)
 
@@ -1619,7 +1613,7 @@ Partial Module modMain
             End If '//END: WRITE TO PARTY TABLE
 
 
-            groom = ""
+            fatherFullName = ""
             gFName = String.Empty
             gMName = String.Empty
             gLName = String.Empty
@@ -1644,7 +1638,7 @@ Partial Module modMain
             End If
 
             If Not String.IsNullOrEmpty(marrFather) Then
-                groom = marrFather
+                fatherFullName = marrFather
 
                 '4. Groom's father Name tests:  "dad" OR "dad Jr" OR "dad jr." OR "dad sr" OR "dad sr." OR "dad, jr" OR "dad, jr." OR "dad, sr" OR "dad, sr." OR "dad, dad Jr" OR "dad, dad jr." OR "dad, dad sr" OR "dad, dad sr." OR "first dad" OR "first dad, jr" OR "first dad, jr." OR "first dad, sr" OR "first dad, sr." 
                 If marrFather.Contains(",") Then
@@ -1670,7 +1664,7 @@ Partial Module modMain
                     gLName = groomSrc
                 End If
 
-                groom = groom & gTitle
+                fatherFullName = fatherFullName & gTitle
             End If
 
             ' The AG* party's parents use the same parsing rules as the first party's. Only the
@@ -1681,7 +1675,7 @@ Partial Module modMain
             mobj = New Domain.MarriagePartyParent
 
             mobj.PartyID = insertID
-            mobj.FullName = groom
+            mobj.FullName = fatherFullName
             mobj.FirstName = gFName
             mobj.MiddleName = gMName
             mobj.LastName = gLName
@@ -1693,7 +1687,7 @@ Partial Module modMain
 
             Parents.Add(mobj)
 
-            bride = ""
+            motherFullName = ""
             bFName = ""
             bMName = ""
             bLName = ""
@@ -1714,7 +1708,7 @@ Partial Module modMain
             End If
 
             If Not String.IsNullOrEmpty(marrMother) Then
-                bride = marrMother
+                motherFullName = marrMother
 
                 '6. Names tests:"mom maiden" OR "mom maiden, mom Jr" OR "mom maiden, mom jr." OR "mom maiden, mom sr" OR "mom maiden, mom sr." OR "mom" OR "mom, jr" OR "mom, jr." OR "mom, sr" OR "mom, sr."
                 If marrMother.Contains(",") Then
@@ -1745,7 +1739,7 @@ Partial Module modMain
             mobj = New Domain.MarriagePartyParent
 
             mobj.PartyID = insertID
-            mobj.FullName = bride
+            mobj.FullName = motherFullName
             mobj.FirstName = bFName
             mobj.MiddleName = bMName
             mobj.LastName = ""
