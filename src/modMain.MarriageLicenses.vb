@@ -857,44 +857,44 @@ Partial Module modMain
             Dim br_PartyID As Integer = Val(cmdDest.ExecuteScalar() & "")
 
             'Write bride father record.
-            Dim bd_Family As String = String.Empty
-            Dim bd_FamilyPOB As String = String.Empty
-            Dim bd_FamilyRes As String = String.Empty
-            Dim bd_FamilyPOB_ID As Integer = 0
-            Dim bd_FamilyRes_ID As Integer = 0
+            Dim brideFatherName As String = String.Empty
+            Dim brideFatherPOB As String = String.Empty
+            Dim brideFatherResidence As String = String.Empty
+            Dim brideFatherPOBID As Integer = 0
+            Dim brideFatherStateID As Integer = 0
 
             ' Parent names, birth states and residences are read from the row directly and do not
             ' go through MarriagePartyTextCleaner.
             If Not IsDBNull(rsSrc("BDadName")) Then
-                bd_Family = Trim(rsSrc("BDadName"))
+                brideFatherName = Trim(rsSrc("BDadName"))
             End If
 
             ' A NULL birth state leaves the text empty and the ID 0. Text with no space keeps ID
             ' 0, because only the part after the last space is looked up.
             If Not IsDBNull(rsSrc("BDadBirthState")) Then
-                bd_FamilyPOB = Trim(rsSrc("BDadBirthState"))
-                If bd_FamilyPOB.Contains(" ") Then
+                brideFatherPOB = Trim(rsSrc("BDadBirthState"))
+                If brideFatherPOB.Contains(" ") Then
                     ' Only the text after the last space is looked up as a state. For example,
                     ' "Columbus Ohio" has its last space at index 8 and length 13, so Substring(8,
                     ' 5) gives " Ohio", which trims to "Ohio". A one-word value such as "Ohio" has
                     ' no space and keeps ID 0. Only the final word of a multi-word value is looked
                     ' up.
-                    Dim bd_FamPOBStateString As String = Trim(bd_FamilyPOB.Substring(bd_FamilyPOB.LastIndexOf(" "), (bd_FamilyPOB.Length - bd_FamilyPOB.LastIndexOf(" "))))
-                    bd_FamilyPOB_ID = GetStateID(conDest, bd_FamPOBStateString)
+                    Dim strPOBState As String = Trim(brideFatherPOB.Substring(brideFatherPOB.LastIndexOf(" "), (brideFatherPOB.Length - brideFatherPOB.LastIndexOf(" "))))
+                    brideFatherPOBID = GetStateID(conDest, strPOBState)
                 End If
             End If
 
             If Not IsDBNull(rsSrc("BDadResidence")) Then
-                bd_FamilyRes = Trim(rsSrc("BDadResidence"))
-                If bd_FamilyRes.Contains(" ") Then
-                    Dim bd_FamillyResStateString As String = Trim(bd_FamilyRes.Substring(bd_FamilyRes.LastIndexOf(" "), (bd_FamilyRes.Length - bd_FamilyRes.LastIndexOf(" "))))
-                    bd_FamilyRes_ID = GetStateID(conDest, bd_FamillyResStateString)
+                brideFatherResidence = Trim(rsSrc("BDadResidence"))
+                If brideFatherResidence.Contains(" ") Then
+                    Dim strResidenceState As String = Trim(brideFatherResidence.Substring(brideFatherResidence.LastIndexOf(" "), (brideFatherResidence.Length - brideFatherResidence.LastIndexOf(" "))))
+                    brideFatherStateID = GetStateID(conDest, strResidenceState)
                 End If
             End If
 
             ' A parent row is written only when the name is present. A residence or birth state
             ' with no name writes nothing. The state lookups above still run either way.
-            If Not String.IsNullOrEmpty(bd_Family) Then
+            If Not String.IsNullOrEmpty(brideFatherName) Then
 
                 ' PartyID, State, POB and Type are written straight into the SQL text as integers.
                 ' Only the name and residence text go in as parameters. ParentType.Father
@@ -915,8 +915,8 @@ Partial Module modMain
                        "@LastName, " & _
                        "@City, " & _
                        "@Location," & _
-                       "" & bd_FamilyRes_ID & ", " & _
-                       "" & bd_FamilyPOB_ID & ", " & _
+                       "" & brideFatherStateID & ", " & _
+                       "" & brideFatherPOBID & ", " & _
                        ParentType.Father & ")"
 
                 cmdDest.CommandText = sSQL
@@ -924,11 +924,11 @@ Partial Module modMain
                 ' parameters are cleared before adding, because AddWithValue with a name already
                 ' in the collection adds a second entry rather than replacing it.
                 cmdDest.Parameters.Clear()
-                cmdDest.Parameters.AddWithValue("@FullName", bd_Family)
+                cmdDest.Parameters.AddWithValue("@FullName", brideFatherName)
                 ' The same full-name text is bound to both the FullName and LastName parameters.
-                cmdDest.Parameters.AddWithValue("@LastName", bd_Family)
-                cmdDest.Parameters.AddWithValue("@City", bd_FamilyRes)
-                cmdDest.Parameters.AddWithValue("@Location", bd_FamilyRes)
+                cmdDest.Parameters.AddWithValue("@LastName", brideFatherName)
+                cmdDest.Parameters.AddWithValue("@City", brideFatherResidence)
+                cmdDest.Parameters.AddWithValue("@Location", brideFatherResidence)
 
 
                 ' A failed parent insert is caught here, so the remaining parent and groom writes
@@ -962,33 +962,33 @@ Partial Module modMain
             End If
 
             'Write the bride mother record
-            Dim bm_Family As String = String.Empty
-            Dim bm_FamilyPOB As String = String.Empty
-            Dim bm_FamilyRes As String = String.Empty
-            Dim bm_FamilyPOB_ID As Integer = 0
-            Dim bm_FamilyRes_ID As Integer = 0
+            Dim brideMotherName As String = String.Empty
+            Dim brideMotherPOB As String = String.Empty
+            Dim brideMotherResidence As String = String.Empty
+            Dim brideMotherPOBID As Integer = 0
+            Dim brideMotherStateID As Integer = 0
 
             If Not IsDBNull(rsSrc("BMomName")) Then
-                bm_Family = Trim(rsSrc("BMomName"))
+                brideMotherName = Trim(rsSrc("BMomName"))
             End If
 
             If Not IsDBNull(rsSrc("BMomBirthState")) Then
-                bm_FamilyPOB = Trim(rsSrc("BMomBirthState"))
-                If bm_FamilyPOB.Contains(" ") Then
-                    Dim bm_FamPOBStateString As String = Trim(bm_FamilyPOB.Substring(bm_FamilyPOB.LastIndexOf(" "), (bm_FamilyPOB.Length - bm_FamilyPOB.LastIndexOf(" "))))
-                    bm_FamilyPOB_ID = GetStateID(conDest, bm_FamPOBStateString)
+                brideMotherPOB = Trim(rsSrc("BMomBirthState"))
+                If brideMotherPOB.Contains(" ") Then
+                    Dim strPOBState As String = Trim(brideMotherPOB.Substring(brideMotherPOB.LastIndexOf(" "), (brideMotherPOB.Length - brideMotherPOB.LastIndexOf(" "))))
+                    brideMotherPOBID = GetStateID(conDest, strPOBState)
                 End If
             End If
 
             If Not IsDBNull(rsSrc("BMomResidence")) Then
-                bm_FamilyRes = Trim(rsSrc("BMomResidence"))
-                If bm_FamilyRes.Contains(" ") Then
-                    Dim bm_FamillyResStateString As String = Trim(bm_FamilyRes.Substring(bm_FamilyRes.LastIndexOf(" "), (bm_FamilyRes.Length - bm_FamilyRes.LastIndexOf(" "))))
-                    bm_FamilyRes_ID = GetStateID(conDest, bm_FamillyResStateString)
+                brideMotherResidence = Trim(rsSrc("BMomResidence"))
+                If brideMotherResidence.Contains(" ") Then
+                    Dim strResidenceState As String = Trim(brideMotherResidence.Substring(brideMotherResidence.LastIndexOf(" "), (brideMotherResidence.Length - brideMotherResidence.LastIndexOf(" "))))
+                    brideMotherStateID = GetStateID(conDest, strResidenceState)
                 End If
             End If
 
-            If Not String.IsNullOrEmpty(bm_Family) Then
+            If Not String.IsNullOrEmpty(brideMotherName) Then
 
                 sSQL = "INSERT INTO MarriagePartyParents (" & _
                        "[PartyID], " & _
@@ -1004,16 +1004,16 @@ Partial Module modMain
                        "@LastName, " & _
                        "@City, " & _
                        "@Location," & _
-                       "" & bm_FamilyRes_ID & ", " & _
-                       "" & bm_FamilyPOB_ID & ", " & _
+                       "" & brideMotherStateID & ", " & _
+                       "" & brideMotherPOBID & ", " & _
                        ParentType.Mother & ")"
 
                 cmdDest.CommandText = sSQL
                 cmdDest.Parameters.Clear()
-                cmdDest.Parameters.AddWithValue("@FullName", bm_Family)
-                cmdDest.Parameters.AddWithValue("@LastName", bm_Family)
-                cmdDest.Parameters.AddWithValue("@City", bm_FamilyRes)
-                cmdDest.Parameters.AddWithValue("@Location", bm_FamilyRes)
+                cmdDest.Parameters.AddWithValue("@FullName", brideMotherName)
+                cmdDest.Parameters.AddWithValue("@LastName", brideMotherName)
+                cmdDest.Parameters.AddWithValue("@City", brideMotherResidence)
+                cmdDest.Parameters.AddWithValue("@Location", brideMotherResidence)
 
                 Try
                     cmdDest.ExecuteNonQuery()
@@ -1534,33 +1534,33 @@ Partial Module modMain
             Dim agr_PartyID As Integer = Val(cmdDest.ExecuteScalar() & "")
 
             'Write groom father record.
-            Dim agfa_Family As String = String.Empty
-            Dim agfa_FamilyPOB As String = String.Empty
-            Dim agfa_FamilyRes As String = String.Empty
-            Dim agfa_FamilyPOB_ID As Integer = 0
-            Dim agfa_FamilyRes_ID As Integer = 0
+            Dim groomFatherName As String = String.Empty
+            Dim groomFatherPOB As String = String.Empty
+            Dim groomFatherResidence As String = String.Empty
+            Dim groomFatherPOBID As Integer = 0
+            Dim groomFatherStateID As Integer = 0
 
             If Not IsDBNull(rsSrc("ADadName")) Then
-                agfa_Family = Trim(rsSrc("ADadName"))
+                groomFatherName = Trim(rsSrc("ADadName"))
             End If
 
             If Not IsDBNull(rsSrc("ADadBirthState")) Then
-                agfa_FamilyPOB = Trim(rsSrc("ADadBirthState"))
-                If agfa_FamilyPOB.Contains(" ") Then
-                    Dim agfa_FamPOBStateString As String = Trim(agfa_FamilyPOB.Substring(agfa_FamilyPOB.LastIndexOf(" "), (agfa_FamilyPOB.Length - agfa_FamilyPOB.LastIndexOf(" "))))
-                    agfa_FamilyPOB_ID = GetStateID(conDest, agfa_FamPOBStateString)
+                groomFatherPOB = Trim(rsSrc("ADadBirthState"))
+                If groomFatherPOB.Contains(" ") Then
+                    Dim strPOBState As String = Trim(groomFatherPOB.Substring(groomFatherPOB.LastIndexOf(" "), (groomFatherPOB.Length - groomFatherPOB.LastIndexOf(" "))))
+                    groomFatherPOBID = GetStateID(conDest, strPOBState)
                 End If
             End If
 
             If Not IsDBNull(rsSrc("ADadResidence")) Then
-                agfa_FamilyRes = Trim(rsSrc("ADadResidence"))
-                If agfa_FamilyRes.Contains(" ") Then
-                    Dim agfa_FamillyResStateString As String = Trim(agfa_FamilyRes.Substring(agfa_FamilyRes.LastIndexOf(" "), (agfa_FamilyRes.Length - agfa_FamilyRes.LastIndexOf(" "))))
-                    agfa_FamilyRes_ID = GetStateID(conDest, agfa_FamillyResStateString)
+                groomFatherResidence = Trim(rsSrc("ADadResidence"))
+                If groomFatherResidence.Contains(" ") Then
+                    Dim strResidenceState As String = Trim(groomFatherResidence.Substring(groomFatherResidence.LastIndexOf(" "), (groomFatherResidence.Length - groomFatherResidence.LastIndexOf(" "))))
+                    groomFatherStateID = GetStateID(conDest, strResidenceState)
                 End If
             End If
 
-            If Not String.IsNullOrEmpty(agfa_Family) Then
+            If Not String.IsNullOrEmpty(groomFatherName) Then
 
                 sSQL = "INSERT INTO MarriagePartyParents (" & _
                        "[PartyID], " & _
@@ -1576,16 +1576,16 @@ Partial Module modMain
                        "@LastName, " & _
                        "@City, " & _
                        "@Location," & _
-                       "" & agfa_FamilyRes_ID & ", " & _
-                       "" & agfa_FamilyPOB_ID & ", " & _
+                       "" & groomFatherStateID & ", " & _
+                       "" & groomFatherPOBID & ", " & _
                        ParentType.Father & ")"
 
                 cmdDest.CommandText = sSQL
                 cmdDest.Parameters.Clear()
-                cmdDest.Parameters.AddWithValue("@FullName", agfa_Family)
-                cmdDest.Parameters.AddWithValue("@LastName", agfa_Family)
-                cmdDest.Parameters.AddWithValue("@City", agfa_FamilyRes)
-                cmdDest.Parameters.AddWithValue("@Location", agfa_FamilyRes)
+                cmdDest.Parameters.AddWithValue("@FullName", groomFatherName)
+                cmdDest.Parameters.AddWithValue("@LastName", groomFatherName)
+                cmdDest.Parameters.AddWithValue("@City", groomFatherResidence)
+                cmdDest.Parameters.AddWithValue("@Location", groomFatherResidence)
 
                 Try
                     cmdDest.ExecuteNonQuery()
@@ -1615,33 +1615,33 @@ Partial Module modMain
 
 
             'Write groom mother record
-            Dim agm_Family As String = String.Empty
-            Dim agm_FamilyPOB As String = String.Empty
-            Dim agm_FamilyRes As String = String.Empty
-            Dim agm_FamilyPOB_ID As Integer = 0
-            Dim agm_FamilyRes_ID As Integer = 0
+            Dim groomMotherName As String = String.Empty
+            Dim groomMotherPOB As String = String.Empty
+            Dim groomMotherResidence As String = String.Empty
+            Dim groomMotherPOBID As Integer = 0
+            Dim groomMotherStateID As Integer = 0
 
             If Not IsDBNull(rsSrc("AMomName")) Then
-                agm_Family = Trim(rsSrc("AMomName"))
+                groomMotherName = Trim(rsSrc("AMomName"))
             End If
 
             If Not IsDBNull(rsSrc("AMomBirthState")) Then
-                agm_FamilyPOB = Trim(rsSrc("AMomBirthState"))
-                If agm_FamilyPOB.Contains(" ") Then
-                    Dim agm_FamPOBStateString As String = Trim(agm_FamilyPOB.Substring(agm_FamilyPOB.LastIndexOf(" "), (agm_FamilyPOB.Length - agm_FamilyPOB.LastIndexOf(" "))))
-                    agm_FamilyPOB_ID = GetStateID(conDest, agm_FamPOBStateString)
+                groomMotherPOB = Trim(rsSrc("AMomBirthState"))
+                If groomMotherPOB.Contains(" ") Then
+                    Dim strPOBState As String = Trim(groomMotherPOB.Substring(groomMotherPOB.LastIndexOf(" "), (groomMotherPOB.Length - groomMotherPOB.LastIndexOf(" "))))
+                    groomMotherPOBID = GetStateID(conDest, strPOBState)
                 End If
             End If
 
             If Not IsDBNull(rsSrc("AMomResidence")) Then
-                agm_FamilyRes = Trim(rsSrc("AMomResidence"))
-                If agm_FamilyRes.Contains(" ") Then
-                    Dim agm_FamillyResStateString As String = Trim(agm_FamilyRes.Substring(agm_FamilyRes.LastIndexOf(" "), (agm_FamilyRes.Length - agm_FamilyRes.LastIndexOf(" "))))
-                    agm_FamilyRes_ID = GetStateID(conDest, agm_FamillyResStateString)
+                groomMotherResidence = Trim(rsSrc("AMomResidence"))
+                If groomMotherResidence.Contains(" ") Then
+                    Dim strResidenceState As String = Trim(groomMotherResidence.Substring(groomMotherResidence.LastIndexOf(" "), (groomMotherResidence.Length - groomMotherResidence.LastIndexOf(" "))))
+                    groomMotherStateID = GetStateID(conDest, strResidenceState)
                 End If
             End If
 
-            If Not String.IsNullOrEmpty(agm_Family) Then
+            If Not String.IsNullOrEmpty(groomMotherName) Then
 
                 sSQL = "INSERT INTO MarriagePartyParents (" & _
                        "[PartyID], " & _
@@ -1657,16 +1657,16 @@ Partial Module modMain
                        "@LastName, " & _
                        "@City, " & _
                        "@Location," & _
-                       "" & agm_FamilyRes_ID & ", " & _
-                       "" & agm_FamilyPOB_ID & ", " & _
+                       "" & groomMotherStateID & ", " & _
+                       "" & groomMotherPOBID & ", " & _
                        ParentType.Mother & ")"
 
                 cmdDest.CommandText = sSQL
                 cmdDest.Parameters.Clear()
-                cmdDest.Parameters.AddWithValue("@FullName", agm_Family)
-                cmdDest.Parameters.AddWithValue("@LastName", agm_Family)
-                cmdDest.Parameters.AddWithValue("@City", agm_FamilyRes)
-                cmdDest.Parameters.AddWithValue("@Location", agm_FamilyRes)
+                cmdDest.Parameters.AddWithValue("@FullName", groomMotherName)
+                cmdDest.Parameters.AddWithValue("@LastName", groomMotherName)
+                cmdDest.Parameters.AddWithValue("@City", groomMotherResidence)
+                cmdDest.Parameters.AddWithValue("@Location", groomMotherResidence)
 
                 Try
                     cmdDest.ExecuteNonQuery()
