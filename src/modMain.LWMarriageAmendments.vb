@@ -47,7 +47,7 @@ Partial Module modMain
         Dim cleanedLicense As CleanedUpMarriageLicense
 
         Dim Parents As List(Of Domain.MarriagePartyParent)
-        Dim mobj As Domain.MarriagePartyParent
+        Dim mpp As Domain.MarriagePartyParent
         Dim fatherFullName As String
         Dim motherFullName As String
         Dim gFName, gMName, gLName, gTitle As String
@@ -60,16 +60,16 @@ Partial Module modMain
 
         Dim brideParty As Domain.MarriageParty
         Dim groomParty As Domain.MarriageParty
-        Dim bodySet As List(Of Domain.MarriageParty)
+        Dim groomSet As List(Of Domain.MarriageParty)
         Dim insertID As Integer
-        Dim updateid As Integer
+        Dim marrLicenseId As Integer
 
         Dim marrCounty As String
         Dim brideAddressNumber As String
         Dim groomAddressNumber As String
         Dim groomUnitNumber As String
         Dim marrDOB As String
-        Dim marrSin As String
+        Dim marrProofDescription As String
         Dim marrProofId As Integer
         Dim intBrideEducation As Integer
         Dim bCollegeReceived As Integer
@@ -584,12 +584,12 @@ Partial Module modMain
                 Continue Do
             End Try
 
-            ' updateid is the licence identity that every party and witness row of this record
-            ' points to through LicenseID. It has to be read after StoreLicenses and before the
-            ' next record's licence is stored.
+            ' marrLicenseId is the licence identity that every party and witness row of this
+            ' record points to through LicenseID. It has to be read after StoreLicenses and before
+            ' the next record's licence is stored.
             strSql = "SELECT IDENT_CURRENT('MarriageLicenses')"
             cmdDestination.CommandText = strSql
-            updateid = Val(cmdDestination.ExecuteScalar() & "")
+            marrLicenseId = Val(cmdDestination.ExecuteScalar() & "")
 
             '//END: LICENSE RECORD CREATION
 
@@ -807,7 +807,7 @@ Partial Module modMain
             dfd.SingleValue = strSSN
             rawFields.Add(dfd)
 
-            marrSin = String.Empty
+            marrProofDescription = String.Empty
             marrProofId = 0
 
             'get marriage count for party as integer
@@ -949,7 +949,7 @@ Partial Module modMain
             'Martial status not to leave it null we are inserting an empty string
 
             brideParty = New Domain.MarriageParty
-            brideParty.LicenseID = updateid
+            brideParty.LicenseID = marrLicenseId
             brideParty.Type = cleanedMarriage.PartyType
             brideParty.LastName = cleanedMarriage.LastName
             brideParty.FirstName = cleanedMarriage.FirstName
@@ -971,7 +971,7 @@ Partial Module modMain
             brideParty.EndReasonID = pRelatedEndedId
             brideParty.MaidenName = cleanedMarriage.BirthName
             brideParty.MaritalStatus = String.Empty
-            brideParty.ProofDescription = marrSin
+            brideParty.ProofDescription = marrProofDescription
             brideParty.MaritalStatusID = 0
             brideParty.SSN = cleanedMarriage.SSN
             brideParty.PreviousMarriageLocation = cleanedMarriage.PreviousMarriageLocation
@@ -1107,20 +1107,20 @@ Partial Module modMain
             Parents = New List(Of Domain.MarriagePartyParent)
 
             '//Write groom df_mrg_other record
-            mobj = New Domain.MarriagePartyParent
+            mpp = New Domain.MarriagePartyParent
 
-            mobj.PartyID = insertID
-            mobj.FullName = fatherFullName
-            mobj.FirstName = gFName
-            mobj.MiddleName = gMName
-            mobj.LastName = gLName
-            mobj.City = ""
-            mobj.Location = ""
-            mobj.State = 0
-            mobj.POB = fatherPOBId
-            mobj.Type = ParentType.Father
+            mpp.PartyID = insertID
+            mpp.FullName = fatherFullName
+            mpp.FirstName = gFName
+            mpp.MiddleName = gMName
+            mpp.LastName = gLName
+            mpp.City = ""
+            mpp.Location = ""
+            mpp.State = 0
+            mpp.POB = fatherPOBId
+            mpp.Type = ParentType.Father
 
-            Parents.Add(mobj)
+            Parents.Add(mpp)
 
             motherFullName = ""
             bFName = ""
@@ -1175,20 +1175,20 @@ Partial Module modMain
                 End If
             End If
 
-            mobj = New Domain.MarriagePartyParent
+            mpp = New Domain.MarriagePartyParent
 
-            mobj.PartyID = insertID
-            mobj.FullName = motherFullName
-            mobj.FirstName = bFName
-            mobj.MiddleName = bMName
-            mobj.LastName = ""
-            mobj.MaidenName = bLName
-            mobj.City = ""
-            mobj.State = 0
-            mobj.POB = motherPOBId
-            mobj.Type = ParentType.Mother
+            mpp.PartyID = insertID
+            mpp.FullName = motherFullName
+            mpp.FirstName = bFName
+            mpp.MiddleName = bMName
+            mpp.LastName = ""
+            mpp.MaidenName = bLName
+            mpp.City = ""
+            mpp.State = 0
+            mpp.POB = motherPOBId
+            mpp.Type = ParentType.Mother
 
-            Parents.Add(mobj)
+            Parents.Add(mpp)
 
             '//Write bride df_mrg_other record
             DataController.MarriagePartyParent.StoreMarriagePartyParents(Parents)
@@ -1395,7 +1395,7 @@ Partial Module modMain
             dfdItem.SingleValue = strGroomSSN
             dfdList.Add(dfdItem)
 
-            marrSin = String.Empty
+            marrProofDescription = String.Empty
             marrProofId = 0
             'get marriage count for party as integer
             strSql = "AGRMRNUM"
@@ -1520,7 +1520,7 @@ Partial Module modMain
             dfdItem.SingleValue = 1
             dfdList.Add(dfdItem)
 
-            bodySet = New List(Of Domain.MarriageParty)
+            groomSet = New List(Of Domain.MarriageParty)
 
             'cleaning the groom information
             cleanedMarriage = MarriagePartyTextCleaner.Clean(dfdList)
@@ -1531,7 +1531,7 @@ Partial Module modMain
 
             groomParty = New Domain.MarriageParty
 
-            groomParty.LicenseID = updateid
+            groomParty.LicenseID = marrLicenseId
             groomParty.Type = cleanedMarriage.PartyType
             groomParty.LastName = cleanedMarriage.LastName
             groomParty.FirstName = cleanedMarriage.FirstName
@@ -1554,7 +1554,7 @@ Partial Module modMain
             ' from the cleaned BirthName.
             groomParty.MaidenName = ""
             groomParty.MaritalStatus = String.Empty
-            groomParty.ProofDescription = marrSin
+            groomParty.ProofDescription = marrProofDescription
             groomParty.MaritalStatusID = 0
             groomParty.SSN = cleanedMarriage.SSN
             groomParty.PreviousMarriageLocation = cleanedMarriage.PreviousMarriageLocation
@@ -1576,12 +1576,12 @@ Partial Module modMain
             groomParty.AltLastName = cleanedMarriage.AltLastName
             groomParty.FelonyLocation = cleanedMarriage.FelonlyLocation
             groomParty.HasFelonyConviction = cleanedMarriage.HasFelonyConviction
-            bodySet.Add(groomParty)
+            groomSet.Add(groomParty)
 
             ' This second party has the same rule: a store failure is logged and the rest of the
             ' record skipped.
             Try
-                DataController.MarriageParty.StoreMarriageParties(bodySet)
+                DataController.MarriageParty.StoreMarriageParties(groomSet)
             Catch ex As Exception
                 WriteConversionLog(ApdocId, strValue, "", "", "", "", "Exception occurred writing groom record", "Marriage Licenses", "Conversion")
                 Continue Do
@@ -1672,20 +1672,20 @@ Partial Module modMain
             Parents = New List(Of Domain.MarriagePartyParent)
 
             '//Write groom df_mrg_other record
-            mobj = New Domain.MarriagePartyParent
+            mpp = New Domain.MarriagePartyParent
 
-            mobj.PartyID = insertID
-            mobj.FullName = fatherFullName
-            mobj.FirstName = gFName
-            mobj.MiddleName = gMName
-            mobj.LastName = gLName
-            mobj.City = ""
-            mobj.Location = ""
-            mobj.State = 0
-            mobj.POB = fatherPOBId
-            mobj.Type = ParentType.Father
+            mpp.PartyID = insertID
+            mpp.FullName = fatherFullName
+            mpp.FirstName = gFName
+            mpp.MiddleName = gMName
+            mpp.LastName = gLName
+            mpp.City = ""
+            mpp.Location = ""
+            mpp.State = 0
+            mpp.POB = fatherPOBId
+            mpp.Type = ParentType.Father
 
-            Parents.Add(mobj)
+            Parents.Add(mpp)
 
             motherFullName = ""
             bFName = ""
@@ -1736,20 +1736,20 @@ Partial Module modMain
             End If
 
             '//Write bride df_mrg_other record
-            mobj = New Domain.MarriagePartyParent
+            mpp = New Domain.MarriagePartyParent
 
-            mobj.PartyID = insertID
-            mobj.FullName = motherFullName
-            mobj.FirstName = bFName
-            mobj.MiddleName = bMName
-            mobj.LastName = ""
-            mobj.MaidenName = bLName
-            mobj.City = ""
-            mobj.State = 0
-            mobj.POB = motherPOBId
-            mobj.Type = ParentType.Mother
+            mpp.PartyID = insertID
+            mpp.FullName = motherFullName
+            mpp.FirstName = bFName
+            mpp.MiddleName = bMName
+            mpp.LastName = ""
+            mpp.MaidenName = bLName
+            mpp.City = ""
+            mpp.State = 0
+            mpp.POB = motherPOBId
+            mpp.Type = ParentType.Mother
 
-            Parents.Add(mobj)
+            Parents.Add(mpp)
 
             DataController.MarriagePartyParent.StoreMarriagePartyParents(Parents)
 
@@ -1800,7 +1800,7 @@ Partial Module modMain
 
 
             ' Both ordinary witnesses are written with Type 1 against the licence identity in
-            ' updateid. The state is stored as an id, and 0 means none was given.
+            ' marrLicenseId. The state is stored as an id, and 0 means none was given.
             If Not String.IsNullOrEmpty(witName1) Then
                 strSqlWIT = "INSERT INTO MarriageWitnesses ([Name], [City], [State], [FirstName], [LastName], [Type], [LicenseID]) VALUES (@Name, @City, @State, @FirstName, @LastName, @Type, @LicenseID)"
                 cmdDestination.CommandText = strSqlWIT
@@ -1811,7 +1811,7 @@ Partial Module modMain
                 cmdDestination.Parameters.AddWithValue("@FirstName", witFName1)
                 cmdDestination.Parameters.AddWithValue("@LastName", witLName1)
                 cmdDestination.Parameters.AddWithValue("@Type", 1)
-                cmdDestination.Parameters.AddWithValue("@LicenseID", updateid)
+                cmdDestination.Parameters.AddWithValue("@LicenseID", marrLicenseId)
                 cmdDestination.ExecuteNonQuery()
                 ' The parameters are cleared after each insert so the next command on the shared
                 ' cmdDestination starts empty.
@@ -1865,7 +1865,7 @@ Partial Module modMain
                 cmdDestination.Parameters.AddWithValue("@FirstName", witFName2)
                 cmdDestination.Parameters.AddWithValue("@LastName", witLName2)
                 cmdDestination.Parameters.AddWithValue("@Type", 1)
-                cmdDestination.Parameters.AddWithValue("@LicenseID", updateid)
+                cmdDestination.Parameters.AddWithValue("@LicenseID", marrLicenseId)
                 cmdDestination.ExecuteNonQuery()
                 cmdDestination.Parameters.Clear()
             End If
@@ -1936,7 +1936,7 @@ Partial Module modMain
                 cmdDestination.Parameters.AddWithValue("@Street", witBStreet)
                 ' Type 4 sets this row apart from the two Type 1 witnesses of the same licence.
                 cmdDestination.Parameters.AddWithValue("@Type", 4)
-                cmdDestination.Parameters.AddWithValue("@LicenseID", updateid)
+                cmdDestination.Parameters.AddWithValue("@LicenseID", marrLicenseId)
                 cmdDestination.ExecuteNonQuery()
                 cmdDestination.Parameters.Clear()
             End If
