@@ -50,9 +50,9 @@ Partial Module modMain
             Dim strRecordedDate As String
             Dim strBook As String
             Dim strMarriageType As String
-            Dim strDTAType As String
+            Dim strApplicantsRelated As String
             Dim FieldsBefore As New List(Of DirtyFieldData)
-            Dim blnConvertDTAsAsMarriageApplications As Boolean = False
+            Dim blnRelatedDoc As Boolean = False
 
             '*** Party/Parties
             Dim lstMarriagePartyParents As List(Of MarriagePartyParent)
@@ -150,7 +150,7 @@ Partial Module modMain
                         ' Only a received date other than "0" sets this flag. The flag decides
                         ' whether the license row gets the "ML" document as RecordedDocID or
                         ' 0.
-                        blnConvertDTAsAsMarriageApplications = True
+                        blnRelatedDoc = True
                     Else
                         strDTARecDateTime = DateValue("1/1/1900").ToShortDateString
                     End If
@@ -335,11 +335,11 @@ Partial Module modMain
 
             '*** This data is not in the data already converted
             strMarrDate = ""        'MAPLNRLTDFLG
-            strDTAType = ""
+            strApplicantsRelated = ""
             If Not String.IsNullOrEmpty(strMarrDate) Then
                 If Not IsDBNull(drSrc(strMarrDate)) Then
                     If drSrc(strMarrDate) = "true" Then
-                        strDTAType = "true"
+                        strApplicantsRelated = "true"
                     End If
                 End If
             End If
@@ -347,22 +347,22 @@ Partial Module modMain
             fd = New DirtyFieldData
             fd.DataType = ConvertedDataType.String
             fd.FieldName = "ApplicantsRelated"
-            fd.SingleValue = strDTAType
+            fd.SingleValue = strApplicantsRelated
             FieldsBefore.Add(fd)
 
-            Dim strMarriageType2 As String = String.Empty
+            Dim strHowRelated As String = String.Empty
             strMarrDate = ""                 'MAPLNREL
-            strMarriageType2 = ""
+            strHowRelated = ""
             If Not String.IsNullOrEmpty(strMarrDate) Then
                 If Not IsDBNull(drSrc(strMarrDate)) Then
-                    strMarriageType2 = Trim(drSrc(strMarrDate))
+                    strHowRelated = Trim(drSrc(strMarrDate))
                 End If
             End If
 
             fd = New DirtyFieldData
             fd.DataType = ConvertedDataType.String
             fd.FieldName = "HowRelated"
-            fd.SingleValue = strMarriageType2
+            fd.SingleValue = strHowRelated
             FieldsBefore.Add(fd)
 
             '*** Obviously, this is going to be when a license was issued
@@ -393,18 +393,18 @@ Partial Module modMain
             FieldsBefore.Add(fd)
 
             '*** Again, not used in this conversion
-            Dim strMarriageType1 As String = String.Empty
+            Dim strResidenceAddress As String = String.Empty
             strMarrDate = ""           'MSPPRADDRS
-            strMarriageType1 = ""
+            strResidenceAddress = ""
             If Not String.IsNullOrEmpty(strMarrDate) Then
                 If Not IsDBNull(drSrc(strMarrDate)) Then
-                    strMarriageType1 = Trim(drSrc(strMarrDate))
+                    strResidenceAddress = Trim(drSrc(strMarrDate))
                 End If
             End If
             fd = New DirtyFieldData
             fd.DataType = ConvertedDataType.String
             fd.FieldName = "ResidenceAddress"
-            fd.SingleValue = strMarriageType1
+            fd.SingleValue = strResidenceAddress
             FieldsBefore.Add(fd)
 
             Dim strMarriageType2b As String = String.Empty
@@ -421,32 +421,32 @@ Partial Module modMain
             fd.SingleValue = strMarriageType2b
             FieldsBefore.Add(fd)
 
-            Dim strMarriageType3 As String = String.Empty
+            Dim strResidenceState As String = String.Empty
             strMarrDate = ""               'MSPPRST
-            strMarriageType3 = ""
+            strResidenceState = ""
             If Not String.IsNullOrEmpty(strMarrDate) Then
                 If Not IsDBNull(drSrc(strMarrDate)) Then
-                    strMarriageType3 = Trim(drSrc(strMarrDate))
+                    strResidenceState = Trim(drSrc(strMarrDate))
                 End If
             End If
             fd = New DirtyFieldData
             fd.DataType = ConvertedDataType.String
             fd.FieldName = "ResidenceState"
-            fd.SingleValue = strMarriageType3
+            fd.SingleValue = strResidenceState
             FieldsBefore.Add(fd)
 
-            Dim strMarriageType4 As String = String.Empty
+            Dim strResidenceZip As String = String.Empty
             strMarrDate = ""           'MSPPRZIP
-            strMarriageType4 = ""
+            strResidenceZip = ""
             If Not String.IsNullOrEmpty(strMarrDate) Then
                 If Not IsDBNull(drSrc(strMarrDate)) Then
-                    strMarriageType4 = Trim(drSrc(strMarrDate))
+                    strResidenceZip = Trim(drSrc(strMarrDate))
                 End If
             End If
             fd = New DirtyFieldData
             fd.DataType = ConvertedDataType.String
             fd.FieldName = "ResidenceZip"
-            fd.SingleValue = strMarriageType4
+            fd.SingleValue = strResidenceZip
             FieldsBefore.Add(fd)
 
             Dim strIssuedBy As String = String.Empty
@@ -488,7 +488,7 @@ Partial Module modMain
             l.CeremonyType = c.CeremonyType
             ' Points at the "ML" document only when MOFCDTRECD held a value other than "0". A
             ' null or "0" date leaves 0, even though the "ML" document was still created.
-            l.RecordedDocID = If(blnConvertDTAsAsMarriageApplications, intMasterLicenseID, 0)
+            l.RecordedDocID = If(blnRelatedDoc, intMasterLicenseID, 0)
             l.AreApplicantsRelated = c.AreApplicantsRelated
             l.HowRelated = c.HowRelated
             l.IssuedByTitle = c.IssuedByTitle
