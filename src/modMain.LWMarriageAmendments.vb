@@ -306,7 +306,7 @@ Partial Module modMain
 
             ' The relation from licence document to application document is written only when both
             ' identities came back positive.
-            If (If(MLdocId > 0 AndAlso ApdocId > 0, 1, 0)) <> 0 Then
+            If MLdocId > 0 AndAlso ApdocId > 0 Then
                 Dim rDoc As New Domain.RelatedDocument
                 rDoc.DocID = MLdocId
                 rDoc.RelatedDocID = ApdocId

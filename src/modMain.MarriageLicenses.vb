@@ -64,7 +64,7 @@ Partial Module modMain
             ' TransactionItemId is present on every row that passes the IN filter. strFile stays
             ' empty only if that filter is changed.
             If Not IsDBNull(rsSrc("TransactionItemId")) Then
-                strFile = Trim(rsSrc("TransactionItemId")).ToString
+                strFile = Trim(rsSrc("TransactionItemId"))
             End If
 
             'get the doc id
@@ -535,9 +535,7 @@ Partial Module modMain
             strValue = String.Empty
             If Not String.IsNullOrEmpty(strColumn) Then
                 If Not IsDBNull(rsSrc(strColumn)) Then
-                    If True Then
-                        currentMarriageCount = Val(rsSrc(strColumn) & "")
-                    End If
+                    currentMarriageCount = Val(rsSrc(strColumn) & "")
                 End If
             End If
 
@@ -1213,9 +1211,7 @@ Partial Module modMain
             Dim currentGroomMarriageCount As Integer = 0
             If Not String.IsNullOrEmpty(strColumn) Then
                 If Not IsDBNull(rsSrc(strColumn)) Then
-                    If True Then
-                        currentGroomMarriageCount = Val(rsSrc(strColumn) & "")
-                    End If
+                    currentGroomMarriageCount = Val(rsSrc(strColumn) & "")
                 End If
             End If
 
