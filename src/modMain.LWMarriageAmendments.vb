@@ -877,7 +877,7 @@ Partial Module modMain
                 intBrideEducation = (Val(odrSource(fldName) & ""))
             End If
 
-            '//4. A CLG, College completed level = A, Applicant's college received.
+            '//A CLG, College completed level = A, Applicant's college received.
             fldName = "ABREDUCCLG"
             bCollegeReceived = 0
             If Not IsDBNull(odrSource(fldName)) Then
@@ -1148,7 +1148,7 @@ Partial Module modMain
                 ' always blank.
                 motherFullName = marrMother
 
-                '6. Name tests:  "mom maiden" OR "mom maiden, mom Jr" OR "mom maiden, mom jr." OR "mom maiden, mom sr" OR "mom maiden, mom sr." OR "mom" OR "mom, jr" OR "mom, jr." OR "mom, sr" OR "mom, sr."
+                'Name tests:  "mom maiden" OR "mom maiden, mom Jr" OR "mom maiden, mom jr." OR "mom maiden, mom sr" OR "mom maiden, mom sr." OR "mom" OR "mom, jr" OR "mom, jr." OR "mom, sr" OR "mom, sr."
                 If marrMother.Contains(",") Then
                     brideSrc = String.Empty
                     bFirstName = String.Empty
@@ -1640,7 +1640,7 @@ Partial Module modMain
             If Not String.IsNullOrEmpty(marrFather) Then
                 fatherFullName = marrFather
 
-                '4. Groom's father Name tests:  "dad" OR "dad Jr" OR "dad jr." OR "dad sr" OR "dad sr." OR "dad, jr" OR "dad, jr." OR "dad, sr" OR "dad, sr." OR "dad, dad Jr" OR "dad, dad jr." OR "dad, dad sr" OR "dad, dad sr." OR "first dad" OR "first dad, jr" OR "first dad, jr." OR "first dad, sr" OR "first dad, sr." 
+                'Groom's father Name tests:  "dad" OR "dad Jr" OR "dad jr." OR "dad sr" OR "dad sr." OR "dad, jr" OR "dad, jr." OR "dad, sr" OR "dad, sr." OR "dad, dad Jr" OR "dad, dad jr." OR "dad, dad sr" OR "dad, dad sr." OR "first dad" OR "first dad, jr" OR "first dad, jr." OR "first dad, sr" OR "first dad, sr." 
                 If marrFather.Contains(",") Then
                     groomSrc = String.Empty
                     gFirstName = String.Empty
@@ -1710,7 +1710,7 @@ Partial Module modMain
             If Not String.IsNullOrEmpty(marrMother) Then
                 motherFullName = marrMother
 
-                '6. Names tests:"mom maiden" OR "mom maiden, mom Jr" OR "mom maiden, mom jr." OR "mom maiden, mom sr" OR "mom maiden, mom sr." OR "mom" OR "mom, jr" OR "mom, jr." OR "mom, sr" OR "mom, sr."
+                'Names tests:"mom maiden" OR "mom maiden, mom Jr" OR "mom maiden, mom jr." OR "mom maiden, mom sr" OR "mom maiden, mom sr." OR "mom" OR "mom, jr" OR "mom, jr." OR "mom, sr" OR "mom, sr."
                 If marrMother.Contains(",") Then
                     brideSrc = String.Empty
                     bFirstName = String.Empty

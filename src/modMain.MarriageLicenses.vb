@@ -45,7 +45,7 @@ Partial Module modMain
         cmdSrc.CommandText = sSQL
 
         dadapter.SelectCommand = cmdSrc
-        ' Fill runs the query once to count rows, and ExecuteReader at 42 runs it again to stream
+        ' Fill runs the query once to count rows, and ExecuteReader below runs it again to stream
         ' them. Both runs use the same CommandText, so any change to the SELECT affects both.
         dadapter.Fill(dtMarriage)
         lngRecCount = dtMarriage.Rows.Count
@@ -219,7 +219,7 @@ Partial Module modMain
             marriageDirtyFieldData.Add(licenseRecord)
 
             ' The licence residence comes from the A-prefixed columns, the same ones the groom's
-            ' party record reads at 941 to 1011.
+            ' party record reads further down.
             strColumn = "AResidence"
             strValue = String.Empty
             If Not String.IsNullOrEmpty(strColumn) Then
@@ -288,7 +288,7 @@ Partial Module modMain
             license.ReceiptID = 0
             license.LicenseNumber = clsLic.LicenseNumber
             license.IssuedBy = 0
-            ' IssueDate is fixed here, and the cleaned IssueDate built at 116 is not read. The
+            ' IssueDate is fixed here, and the cleaned IssueDate built above is not read. The
             ' literal parses to 1 January under either month-first or day-first culture order.
             license.IssueDate = DateValue("1/1/1900")
             license.ApplicationDate = clsLic.ApplicationDate
@@ -357,7 +357,8 @@ Partial Module modMain
             Dim marriagePartyDirtyFieldData As List(Of DirtyFieldData) = New List(Of DirtyFieldData)
 
             ' The bride's party fields come from the B-prefixed columns and the groom's from the
-            ' A-prefixed ones. Type 2 at 699 and type 1 at 1328 keep that pairing.
+            ' A-prefixed ones. The Type field sent to the cleaner, 2 for the bride and 1 for the
+            ' groom, keeps that pairing.
             strColumn = "BResidenceCounty"
             strValue = String.Empty
             If Not String.IsNullOrEmpty(strColumn) Then
@@ -485,7 +486,7 @@ Partial Module modMain
             marriagePartyRecord.SingleValue = strValue
             marriagePartyDirtyFieldData.Add(marriagePartyRecord)
 
-            ' BRace is kept in strValue until the Race record at 459.
+            ' BRace is kept in strValue until the Race record below.
             strColumn = "BRace"
             strValue = String.Empty
             If Not String.IsNullOrEmpty(strColumn) Then
@@ -517,7 +518,7 @@ Partial Module modMain
                 End If
             End If
 
-            ' strValue must still hold the BRace text from the read at 433. The proof-type block
+            ' strValue must still hold the BRace text from the read above. The proof-type block
             ' above deliberately uses its own variables. Anything placed between these that
             ' assigns strValue changes the Race field.
             marriagePartyRecord = New DirtyFieldData
@@ -783,14 +784,14 @@ Partial Module modMain
             brideParty.MiddleName = clsParty.MiddleName
             brideParty.MarrigeCount = clsParty.MarriageCount
             brideParty.CourtType = clsParty.CourtType
-            ' ProofTypeID and ProofDescription come from the raw proof-type text read at 441, not
-            ' from the cleaner.
+            ' ProofTypeID and ProofDescription come from the raw bProofType text, not from the
+            ' cleaner.
             brideParty.ProofTypeID = bpTypeId
             brideParty.ResidenceCounty = clsParty.County
             brideParty.BirthPlace = clsParty.BirthPlace
             brideParty.DOB = clsParty.DOB
             ' POB is looked up from the cleaned POB value, whose input carried the leading space
-            ' added at 405.
+            ' added to the birth state.
             brideParty.POB = GetStateID(conDest, clsParty.POB)
             brideParty.RaceID = lngRaceID
             brideParty.DateEnded = clsParty.DateEnded
@@ -1184,7 +1185,7 @@ Partial Module modMain
 
             ' The "AProofType" lookup finds the query's aProofType alias through the reader's
             ' case-insensitive name match. The mapping, its order and the NULL-gives-0 rule are
-            ' the same as the bride's at 441.
+            ' the same as the bride's bProofType.
             strColumn = "AProofType"
             strValue = String.Empty
             Dim aProofType As String = String.Empty
@@ -1453,7 +1454,7 @@ Partial Module modMain
 
             'Write the GROOM record    
             groomMarriageParty = New MarriageParty
-            ' Both parties take lngLicID, which is read once per licence at 307.
+            ' Both parties take lngLicID, which is read once per licence, after StoreLicenses.
             groomMarriageParty.LicenseID = lngLicID
             groomMarriageParty.Type = grClsParty.PartyType
             groomMarriageParty.LastName = grClsParty.LastName
