@@ -903,7 +903,7 @@ Partial Module modMain
             Dim strFirstNamesTwo As String = String.Empty
             Dim strMiddleNamesTwo As String = String.Empty
             Dim strLastNamesTwo As String = String.Empty
-            Dim strBridesBirthPlaces As String = ""
+            Dim strParentBirthPlace As String = ""
             Dim strPreviousMarriageLocations As String = ""
             Dim intStateIDOne As Integer = 0
             Dim intStateIDTwo As Integer = 0
@@ -913,8 +913,8 @@ Partial Module modMain
             Dim strBridesNameSuffixOne As String = String.Empty
             If Not IsDBNull(drSrc("MBRFTITLE")) Then strBridesNameSuffixOne = " " & Trim(drSrc("MBRFTITLE"))
             If Not IsDBNull(drSrc("MBRFBTHPLC")) Then
-                strBridesBirthPlaces = Trim(drSrc("MBRFBTHPLC"))
-                intStateIDOne = GlobalMethods.GetStateID(conDest, strBridesBirthPlaces)
+                strParentBirthPlace = Trim(drSrc("MBRFBTHPLC"))
+                intStateIDOne = GlobalMethods.GetStateID(conDest, strParentBirthPlace)
             End If
 
             ' Father names are split only when they contain a comma. "SMITH, JOHN A" gives
@@ -973,7 +973,7 @@ Partial Module modMain
             Dim strMaidenNamesOne As String = ""
             ' Resets the birthplace and state variables the father block used. Without this, a
             ' mother whose MBRMBTHPLC is null would inherit the father's POB state ID.
-            strBridesBirthPlaces = ""
+            strParentBirthPlace = ""
             strPreviousMarriageLocations = ""
 
             intStateIDOne = 0
@@ -981,8 +981,8 @@ Partial Module modMain
             strParentsFirstNames = String.Empty
             If Not IsDBNull(drSrc("MBRMMDNAME")) Then strParentsFirstNames = Trim(drSrc("MBRMMDNAME"))
             If Not IsDBNull(drSrc("MBRMBTHPLC")) Then
-                strBridesBirthPlaces = Trim(drSrc("MBRMBTHPLC"))
-                intStateIDOne = GlobalMethods.GetStateID(conDest, strBridesBirthPlaces)
+                strParentBirthPlace = Trim(drSrc("MBRMBTHPLC"))
+                intStateIDOne = GlobalMethods.GetStateID(conDest, strParentBirthPlace)
             End If
 
             If Not String.IsNullOrEmpty(strParentsFirstNames) Then
@@ -1400,7 +1400,7 @@ Partial Module modMain
             strFirstNamesTwo = String.Empty
             strMiddleNamesTwo = String.Empty
             strLastNamesTwo = String.Empty
-            strBridesBirthPlaces = ""
+            strParentBirthPlace = ""
             strPreviousMarriageLocations = ""
             intStateIDOne = 0
             intStateIDTwo = 0
@@ -1410,8 +1410,8 @@ Partial Module modMain
             Dim strGroomsNameSuffixOne As String = String.Empty
             If Not IsDBNull(drSrc("MGRFTITLE")) Then strGroomsNameSuffixOne = " " & Trim(drSrc("MGRFTITLE"))
             If Not IsDBNull(drSrc("MGRFBTHPLC")) Then
-                strBridesBirthPlaces = Trim(drSrc("MGRFBTHPLC"))
-                intStateIDOne = GlobalMethods.GetStateID(conDest, strBridesBirthPlaces)
+                strParentBirthPlace = Trim(drSrc("MGRFBTHPLC"))
+                intStateIDOne = GlobalMethods.GetStateID(conDest, strParentBirthPlace)
             End If
 
             If Not String.IsNullOrEmpty(strParentsFirstNames) Then
@@ -1461,7 +1461,7 @@ Partial Module modMain
             strFirstNamesOne = ""
             strMiddleNamesOne = ""
             strMaidenNamesOne = ""
-            strBridesBirthPlaces = ""
+            strParentBirthPlace = ""
             strPreviousMarriageLocations = ""
 
             intStateIDOne = 0
@@ -1469,8 +1469,8 @@ Partial Module modMain
             strParentsFirstNames = String.Empty
             If Not IsDBNull(drSrc("MGRMMDNAME")) Then strParentsFirstNames = Trim(drSrc("MGRMMDNAME"))
             If Not IsDBNull(drSrc("MGRMBTHPLC")) Then
-                strBridesBirthPlaces = Trim(drSrc("MGRMBTHPLC"))
-                intStateIDOne = GlobalMethods.GetStateID(conDest, strBridesBirthPlaces)
+                strParentBirthPlace = Trim(drSrc("MGRMBTHPLC"))
+                intStateIDOne = GlobalMethods.GetStateID(conDest, strParentBirthPlace)
             End If
 
             If Not String.IsNullOrEmpty(strParentsFirstNames) Then
