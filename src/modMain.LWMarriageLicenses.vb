@@ -963,7 +963,7 @@ Partial Module modMain
             mpp.State = 0
             mpp.POB = intStateIDOne
             ' Parent type 1 is the father and 2 the mother, for both bride and groom.
-            mpp.Type = 1
+            mpp.Type = ParentType.Father
             lstMarriagePartyParents.Add(mpp)
 
             '*** Buil brides's mother
@@ -1023,7 +1023,7 @@ Partial Module modMain
             mpp.City = String.Empty
             mpp.State = 0
             mpp.POB = intStateIDOne
-            mpp.Type = 2
+            mpp.Type = ParentType.Mother
             lstMarriagePartyParents.Add(mpp)
             ' Both of the bride's parents are stored in one call. The list is recreated before
             ' the groom's parents, so the bride's parents are not stored a second time.
@@ -1452,7 +1452,7 @@ Partial Module modMain
             mpp.Location = String.Empty
             mpp.State = 0
             mpp.POB = intStateIDOne
-            mpp.Type = 1
+            mpp.Type = ParentType.Father
             lstMarriagePartyParents.Add(mpp)
 
             ' The same reset before the groom's mother, so a null MGRMBTHPLC gives POB 0
@@ -1508,7 +1508,7 @@ Partial Module modMain
             mpp.City = String.Empty
             mpp.State = 0
             mpp.POB = intStateIDOne
-            mpp.Type = 2
+            mpp.Type = ParentType.Mother
             lstMarriagePartyParents.Add(mpp)
             DataController.MarriagePartyParent.StoreMarriagePartyParents(lstMarriagePartyParents)
 
