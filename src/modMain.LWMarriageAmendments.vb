@@ -1,6 +1,5 @@
 Imports ConversionStorage
 Imports System.Data.Odbc
-Imports ConversionStorage.Utilities
 Imports System.Data.SqlClient
 
 Partial Module modMain
@@ -48,9 +47,9 @@ Partial Module modMain
         Dim cleanedLicense As CleanedUpMarriageLicense
 
         Dim Parents As List(Of Domain.MarriagePartyParent)
-        Dim mobj As Domain.MarriagePartyParent
-        Dim groom As String
-        Dim bride As String
+        Dim mpp As Domain.MarriagePartyParent
+        Dim fatherFullName As String
+        Dim motherFullName As String
         Dim gFName, gMName, gLName, gTitle As String
         Dim bFName, bMName, bLName As String
         Dim gFirstName, gMiddleName, groomSrc As String
@@ -61,18 +60,18 @@ Partial Module modMain
 
         Dim brideParty As Domain.MarriageParty
         Dim groomParty As Domain.MarriageParty
-        Dim bodySet As List(Of Domain.MarriageParty)
+        Dim groomSet As List(Of Domain.MarriageParty)
         Dim insertID As Integer
-        Dim updateid As Integer
+        Dim marrLicenseId As Integer
 
         Dim marrCounty As String
-        Dim marrEstGroom As String
-        Dim marrEstBride As String
-        Dim bRunNumber As String
+        Dim brideAddressNumber As String
+        Dim groomAddressNumber As String
+        Dim groomUnitNumber As String
         Dim marrDOB As String
-        Dim marrSin As String
+        Dim marrProofDescription As String
         Dim marrProofId As Integer
-        Dim marrEndedReasonId As Integer
+        Dim intBrideEducation As Integer
         Dim bCollegeReceived As Integer
         Dim pMarrCnt As Integer
         Dim pMarrRelatedDate As String
@@ -87,7 +86,7 @@ Partial Module modMain
         Dim bPOB As String
         Dim bSource As String
         Dim bRace As String
-        Dim strBrideSSN As String
+        Dim strGroomSSN As String
 
         '// Cleaned fields for license
         Dim rawFields As List(Of DirtyFieldData)
@@ -307,7 +306,7 @@ Partial Module modMain
 
             ' The relation from licence document to application document is written only when both
             ' identities came back positive.
-            If (If(MLdocId > 0 AndAlso ApdocId > 0, 1, 0)) <> 0 Then
+            If MLdocId > 0 AndAlso ApdocId > 0 Then
                 Dim rDoc As New Domain.RelatedDocument
                 rDoc.DocID = MLdocId
                 rDoc.RelatedDocID = ApdocId
@@ -585,12 +584,12 @@ Partial Module modMain
                 Continue Do
             End Try
 
-            ' updateid is the licence identity that every party and witness row of this record
-            ' points to through LicenseID. It has to be read after StoreLicenses and before the
-            ' next record's licence is stored.
+            ' marrLicenseId is the licence identity that every party and witness row of this
+            ' record points to through LicenseID. It has to be read after StoreLicenses and before
+            ' the next record's licence is stored.
             strSql = "SELECT IDENT_CURRENT('MarriageLicenses')"
             cmdDestination.CommandText = strSql
-            updateid = Val(cmdDestination.ExecuteScalar() & "")
+            marrLicenseId = Val(cmdDestination.ExecuteScalar() & "")
 
             '//END: LICENSE RECORD CREATION
 
@@ -614,30 +613,29 @@ Partial Module modMain
             dfd.FieldName = "ResidenceCounty"
             dfd.SingleValue = marrCounty
             rawFields.Add(dfd)
-            groom = String.Empty
 
             fldName = "ABRADDRS"
-            marrEstGroom = String.Empty
+            brideAddressNumber = String.Empty
             If Not String.IsNullOrEmpty(fldName) Then
                 hasMod = odrSource(fldName) IsNot DBNull.Value
 
                 If hasMod Then
-                    marrEstGroom = Trim(CStr(odrSource(fldName))) & " "
+                    brideAddressNumber = Trim(CStr(odrSource(fldName))) & " "
                 End If
             End If
-            Dim runNumber As String
+            Dim brideUnitNumber As String
             strSql = "ABRUNTNUM"
-            runNumber = String.Empty
+            brideUnitNumber = String.Empty
             If Not String.IsNullOrEmpty(strSql) Then
                 hasMod = odrSource(strSql) IsNot DBNull.Value
 
                 If hasMod Then
-                    runNumber = Trim(CStr(odrSource(strSql))) & " "
+                    brideUnitNumber = Trim(CStr(odrSource(strSql))) & " "
 
                     ' A unit number always gets a leading "#", so "4B" becomes "#4B ". A value
                     ' already starting with "#" is kept as is.
-                    If Not (runNumber.StartsWith("#")) Then
-                        runNumber = "#" + runNumber
+                    If Not (brideUnitNumber.StartsWith("#")) Then
+                        brideUnitNumber = "#" + brideUnitNumber
                     End If
                 End If
             End If
@@ -662,25 +660,24 @@ Partial Module modMain
                     roadNumber = Trim(CStr(odrSource(strSql))) & " "
                 End If
             End If
-            Dim strStructureName As String
+            Dim strStreetName As String
             fldName = "ABRSTRNAME"
-            strStructureName = String.Empty
+            strStreetName = String.Empty
             If Not String.IsNullOrEmpty(fldName) Then
                 hasMod = odrSource(fldName) IsNot DBNull.Value
 
                 If hasMod Then
-                    strStructureName = Trim(CStr(odrSource(fldName)))
+                    strStreetName = Trim(CStr(odrSource(fldName)))
                 End If
             End If
 
             ' The address parts each carry a trailing space and are simply concatenated. For
             ' example "12 " + "#3 " + "N " + "" + "MAIN" gives "12 #3 N MAIN". A missing part adds
             ' nothing, and only the last part has no trailing space.
-            groom = marrEstGroom & runNumber & strStreetDir & roadNumber & strStructureName
             dfd = New DirtyFieldData()
             dfd.DataType = ConvertedDataType.String
             dfd.FieldName = "Street"
-            dfd.SingleValue = groom
+            dfd.SingleValue = brideAddressNumber & brideUnitNumber & strStreetDir & roadNumber & strStreetName
             rawFields.Add(dfd)
 
             Dim strCity As String
@@ -810,7 +807,7 @@ Partial Module modMain
             dfd.SingleValue = strSSN
             rawFields.Add(dfd)
 
-            marrSin = String.Empty
+            marrProofDescription = String.Empty
             marrProofId = 0
 
             'get marriage count for party as integer
@@ -874,15 +871,13 @@ Partial Module modMain
             dfd.SingleValue = pRelatedEnded
             rawFields.Add(dfd)
 
-            ' ABREDUCELM is kept in marrEndedReasonId and sent to the cleaner as the Education
-            ' field. It is not used as an end reason.
-            marrEndedReasonId = 0
+            intBrideEducation = 0
             fldName = "ABREDUCELM"
             If Not IsDBNull(odrSource(fldName)) Then
-                marrEndedReasonId = (Val(odrSource(fldName) & ""))
+                intBrideEducation = (Val(odrSource(fldName) & ""))
             End If
 
-            '//4. A CLG, College completed level = A, Applicant's college received.
+            '//A CLG, College completed level = A, Applicant's college received.
             fldName = "ABREDUCCLG"
             bCollegeReceived = 0
             If Not IsDBNull(odrSource(fldName)) Then
@@ -891,7 +886,7 @@ Partial Module modMain
             dfd = New DirtyFieldData()
             dfd.DataType = ConvertedDataType.Numeric
             dfd.FieldName = "Education"
-            dfd.SingleValue = marrEndedReasonId
+            dfd.SingleValue = intBrideEducation
             rawFields.Add(dfd)
 
             dfd = New DirtyFieldData()
@@ -918,21 +913,21 @@ Partial Module modMain
             dfd.SingleValue = strMarrName
             rawFields.Add(dfd)
 
-            Dim strGroomBirthName As String
+            Dim strBrideBirthName As String
             fldName = "ABRMDNAME"
-            strGroomBirthName = String.Empty
+            strBrideBirthName = String.Empty
             If Not String.IsNullOrEmpty(fldName) Then
                 hasMod = odrSource(fldName) IsNot DBNull.Value
 
                 If hasMod Then
-                    strGroomBirthName = Trim(CStr(odrSource(fldName)))
+                    strBrideBirthName = Trim(CStr(odrSource(fldName)))
 
                 End If
             End If
             dfd = New DirtyFieldData()
             dfd.DataType = ConvertedDataType.String
             dfd.FieldName = "BirthName"
-            dfd.SingleValue = strGroomBirthName
+            dfd.SingleValue = strBrideBirthName
             rawFields.Add(dfd)
 
             dfd = New DirtyFieldData()
@@ -954,7 +949,7 @@ Partial Module modMain
             'Martial status not to leave it null we are inserting an empty string
 
             brideParty = New Domain.MarriageParty
-            brideParty.LicenseID = updateid
+            brideParty.LicenseID = marrLicenseId
             brideParty.Type = cleanedMarriage.PartyType
             brideParty.LastName = cleanedMarriage.LastName
             brideParty.FirstName = cleanedMarriage.FirstName
@@ -976,7 +971,7 @@ Partial Module modMain
             brideParty.EndReasonID = pRelatedEndedId
             brideParty.MaidenName = cleanedMarriage.BirthName
             brideParty.MaritalStatus = String.Empty
-            brideParty.ProofDescription = marrSin
+            brideParty.ProofDescription = marrProofDescription
             brideParty.MaritalStatusID = 0
             brideParty.SSN = cleanedMarriage.SSN
             brideParty.PreviousMarriageLocation = cleanedMarriage.PreviousMarriageLocation
@@ -1040,7 +1035,7 @@ Partial Module modMain
             '//END: WRITE TO PARTY TABLE
 
 
-            groom = ""
+            fatherFullName = ""
             gFName = String.Empty
             gMName = String.Empty
             gLName = String.Empty
@@ -1073,7 +1068,7 @@ Partial Module modMain
             ' FirstName "JOHN" and MiddleName "ALLEN". Without a comma only FullName is filled,
             ' and the parts stay empty.
             If Not String.IsNullOrEmpty(marrFather) Then
-                groom = marrFather
+                fatherFullName = marrFather
 
                 ' List of father name formats ==>  "dad" OR "dad Jr" OR "dad jr." OR "dad sr" OR "dad sr." OR "dad, jr" OR "dad, jr." OR "dad, sr" OR "dad, sr." OR "dad, dad Jr" OR "dad, dad jr." OR "dad, dad sr" OR "dad, dad sr." OR "first dad" OR "first dad, jr" OR "first dad, jr." OR "first dad, sr" OR "first dad, sr." 
                 If marrFather.Contains(",") Then
@@ -1104,7 +1099,7 @@ Partial Module modMain
                     gLName = groomSrc
                 End If
 
-                groom = groom & gTitle
+                fatherFullName = fatherFullName & gTitle
             End If
 
             ' A fresh list is built per party, so each StoreMarriagePartyParents call carries
@@ -1112,22 +1107,22 @@ Partial Module modMain
             Parents = New List(Of Domain.MarriagePartyParent)
 
             '//Write groom df_mrg_other record
-            mobj = New Domain.MarriagePartyParent
+            mpp = New Domain.MarriagePartyParent
 
-            mobj.PartyID = insertID
-            mobj.FullName = groom
-            mobj.FirstName = gFName
-            mobj.MiddleName = gMName
-            mobj.LastName = gLName
-            mobj.City = ""
-            mobj.Location = ""
-            mobj.State = 0
-            mobj.POB = fatherPOBId
-            mobj.Type = ParentType.Father
+            mpp.PartyID = insertID
+            mpp.FullName = fatherFullName
+            mpp.FirstName = gFName
+            mpp.MiddleName = gMName
+            mpp.LastName = gLName
+            mpp.City = ""
+            mpp.Location = ""
+            mpp.State = 0
+            mpp.POB = fatherPOBId
+            mpp.Type = ParentType.Father
 
-            Parents.Add(mobj)
+            Parents.Add(mpp)
 
-            bride = ""
+            motherFullName = ""
             bFName = ""
             bMName = ""
             bLName = ""
@@ -1151,9 +1146,9 @@ Partial Module modMain
                 ' For the mother, the text before the comma is her maiden name. "JONES, MARY ANN"
                 ' gives MaidenName "JONES", FirstName "MARY" and MiddleName "ANN". LastName is
                 ' always blank.
-                bride = marrMother
+                motherFullName = marrMother
 
-                '6. Name tests:  "mom maiden" OR "mom maiden, mom Jr" OR "mom maiden, mom jr." OR "mom maiden, mom sr" OR "mom maiden, mom sr." OR "mom" OR "mom, jr" OR "mom, jr." OR "mom, sr" OR "mom, sr."
+                'Name tests:  "mom maiden" OR "mom maiden, mom Jr" OR "mom maiden, mom jr." OR "mom maiden, mom sr" OR "mom maiden, mom sr." OR "mom" OR "mom, jr" OR "mom, jr." OR "mom, sr" OR "mom, sr."
                 If marrMother.Contains(",") Then
                     brideSrc = String.Empty
                     bFirstName = String.Empty
@@ -1180,20 +1175,20 @@ Partial Module modMain
                 End If
             End If
 
-            mobj = New Domain.MarriagePartyParent
+            mpp = New Domain.MarriagePartyParent
 
-            mobj.PartyID = insertID
-            mobj.FullName = bride
-            mobj.FirstName = bFName
-            mobj.MiddleName = bMName
-            mobj.LastName = ""
-            mobj.MaidenName = bLName
-            mobj.City = ""
-            mobj.State = 0
-            mobj.POB = motherPOBId
-            mobj.Type = ParentType.Mother
+            mpp.PartyID = insertID
+            mpp.FullName = motherFullName
+            mpp.FirstName = bFName
+            mpp.MiddleName = bMName
+            mpp.LastName = ""
+            mpp.MaidenName = bLName
+            mpp.City = ""
+            mpp.State = 0
+            mpp.POB = motherPOBId
+            mpp.Type = ParentType.Mother
 
-            Parents.Add(mobj)
+            Parents.Add(mpp)
 
             '//Write bride df_mrg_other record
             DataController.MarriagePartyParent.StoreMarriagePartyParents(Parents)
@@ -1218,27 +1213,26 @@ Partial Module modMain
             dfdItem.SingleValue = marrCounty
             dfdList.Add(dfdItem)
 
-            bride = String.Empty
             fldName = "AGRADDRS"
-            marrEstBride = String.Empty
+            groomAddressNumber = String.Empty
             If Not String.IsNullOrEmpty(fldName) Then
                 hasMod = odrSource(fldName) IsNot DBNull.Value
 
                 If hasMod Then
-                    marrEstBride = Trim(CStr(odrSource(fldName))) & " "
+                    groomAddressNumber = Trim(CStr(odrSource(fldName))) & " "
                 End If
             End If
             fldName = "AGRUNTNUM"
-            bRunNumber = String.Empty
+            groomUnitNumber = String.Empty
             If Not String.IsNullOrEmpty(fldName) Then
                 hasMod = odrSource(fldName) IsNot DBNull.Value
 
                 If hasMod Then
-                    bRunNumber = Trim(CStr(odrSource(fldName))) & " "
+                    groomUnitNumber = Trim(CStr(odrSource(fldName))) & " "
 
                     ' This is the same "#" prefix rule for the AG* party's unit number.
-                    If Not (bRunNumber.StartsWith("#")) Then
-                        bRunNumber = "#" + bRunNumber
+                    If Not (groomUnitNumber.StartsWith("#")) Then
+                        groomUnitNumber = "#" + groomUnitNumber
                     End If
                 End If
             End If
@@ -1263,22 +1257,19 @@ Partial Module modMain
                 End If
             End If
             fldName = "AGRSTRNAME"
-            strStructureName = String.Empty
+            strStreetName = String.Empty
             If Not String.IsNullOrEmpty(fldName) Then
                 hasMod = odrSource(fldName) IsNot DBNull.Value
 
                 If hasMod Then
-                    strStructureName = Trim(CStr(odrSource(fldName)))
+                    strStreetName = Trim(CStr(odrSource(fldName)))
                 End If
             End If
 
-            ' bride holds the street line of the AG* party here. It is reset before it is used for
-            ' a parent name again.
-            bride = marrEstBride & bRunNumber & strStreetDir & roadNumber & strStructureName
             dfdItem = New DirtyFieldData()
             dfdItem.DataType = ConvertedDataType.String
             dfdItem.FieldName = "Street"
-            dfdItem.SingleValue = bride
+            dfdItem.SingleValue = groomAddressNumber & groomUnitNumber & strStreetDir & roadNumber & strStreetName
 
             dfdList.Add(dfdItem)
 
@@ -1297,21 +1288,21 @@ Partial Module modMain
             dfdItem.SingleValue = bSource
             dfdList.Add(dfdItem)
 
-            Dim strBridestate As String
+            Dim strGroomState As String
             fldName = "AGRST"
-            strBridestate = String.Empty
+            strGroomState = String.Empty
             If Not String.IsNullOrEmpty(fldName) Then
                 hasMod = odrSource(fldName) IsNot DBNull.Value
 
                 If hasMod Then
-                    strBridestate = Trim(CStr(odrSource(fldName)))
+                    strGroomState = Trim(CStr(odrSource(fldName)))
 
                 End If
             End If
             dfdItem = New DirtyFieldData()
             dfdItem.DataType = ConvertedDataType.String
             dfdItem.FieldName = "State"
-            dfdItem.SingleValue = strBridestate
+            dfdItem.SingleValue = strGroomState
             dfdList.Add(dfdItem)
 
             strSql = ""
@@ -1390,21 +1381,21 @@ Partial Module modMain
             dfdList.Add(dfdItem)
 
             fldName = "AGRSSN"
-            strBrideSSN = String.Empty
+            strGroomSSN = String.Empty
             If Not String.IsNullOrEmpty(fldName) Then
                 hasMod = odrSource(fldName) IsNot DBNull.Value
 
                 If hasMod Then
-                    strBrideSSN = Trim(CStr(odrSource(fldName)))
+                    strGroomSSN = Trim(CStr(odrSource(fldName)))
                 End If
             End If
             dfdItem = New DirtyFieldData()
             dfdItem.DataType = ConvertedDataType.String
             dfdItem.FieldName = "SSN"
-            dfdItem.SingleValue = strBrideSSN
+            dfdItem.SingleValue = strGroomSSN
             dfdList.Add(dfdItem)
 
-            marrSin = String.Empty
+            marrProofDescription = String.Empty
             marrProofId = 0
             'get marriage count for party as integer
             strSql = "AGRMRNUM"
@@ -1436,24 +1427,24 @@ Partial Module modMain
             dfdItem.SingleValue = bMarrRelatedDate
             dfdList.Add(dfdItem)
 
-            Dim strBrideEndReason As String
+            Dim strGroomEndReason As String
             fldName = "AGRMREND"
-            strBrideEndReason = String.Empty
+            strGroomEndReason = String.Empty
             Dim bEndReasonId As Integer = 0
             If Not String.IsNullOrEmpty(fldName) Then
                 hasMod = odrSource(fldName) IsNot DBNull.Value
                 If hasMod Then
-                    strBrideEndReason = Trim(CStr(odrSource(fldName)))
+                    strGroomEndReason = Trim(CStr(odrSource(fldName)))
                 End If
             End If
 
-            If Not String.IsNullOrEmpty(strBrideEndReason) Then
+            If Not String.IsNullOrEmpty(strGroomEndReason) Then
                 ' This is the same substring lookup for the AG* party. Its result goes to
                 ' groomParty.EndReasonID, while the first party uses pRelatedEndedId.
                 strSql = "SELECT ReasonID FROM MarriageEndReasons WHERE Reason LIKE '%' + @Reason + '%'"
                 cmdDestination.CommandText = strSql
                 cmdDestination.Parameters.Clear()
-                cmdDestination.Parameters.AddWithValue("@Reason", strBrideEndReason)
+                cmdDestination.Parameters.AddWithValue("@Reason", strGroomEndReason)
                 bEndReasonId = Val(cmdDestination.ExecuteScalar() & "")
                 cmdDestination.Parameters.Clear()
             End If
@@ -1461,64 +1452,64 @@ Partial Module modMain
             dfdItem = New DirtyFieldData()
             dfdItem.DataType = ConvertedDataType.String
             dfdItem.FieldName = "EndReason"
-            dfdItem.SingleValue = strBrideEndReason
+            dfdItem.SingleValue = strGroomEndReason
             dfdList.Add(dfdItem)
 
-            Dim strBrideEducation As Integer
-            Dim strBrideCollege As Integer
-            strBrideEducation = 0
+            Dim intGroomEducation As Integer
+            Dim intGroomCollege As Integer
+            intGroomEducation = 0
             fldName = "AGREDUCELM"
             If Not IsDBNull(odrSource(fldName)) Then
-                strBrideEducation = (Val(odrSource(fldName) & ""))
+                intGroomEducation = (Val(odrSource(fldName) & ""))
             End If
-            strBrideCollege = 0
+            intGroomCollege = 0
             fldName = "AGREDUCCLG"
             If Not IsDBNull(odrSource(fldName)) Then
-                strBrideCollege = (Val(odrSource(fldName) & ""))
+                intGroomCollege = (Val(odrSource(fldName) & ""))
             End If
             dfdItem = New DirtyFieldData()
             dfdItem.DataType = ConvertedDataType.Numeric
             dfdItem.FieldName = "Education"
-            dfdItem.SingleValue = strBrideEducation
+            dfdItem.SingleValue = intGroomEducation
             dfdList.Add(dfdItem)
 
             dfdItem = New DirtyFieldData()
             dfdItem.DataType = ConvertedDataType.Numeric
             dfdItem.FieldName = "College"
-            dfdItem.SingleValue = strBrideCollege
+            dfdItem.SingleValue = intGroomCollege
             dfdList.Add(dfdItem)
 
-            Dim strbrideName As String
+            Dim strGroomName As String
             fldName = "AGRNAME"
-            strbrideName = String.Empty
+            strGroomName = String.Empty
             If Not String.IsNullOrEmpty(fldName) Then
                 hasMod = odrSource(fldName) IsNot DBNull.Value
 
                 If hasMod Then
-                    strbrideName = Trim(CStr(odrSource(fldName)))
+                    strGroomName = Trim(CStr(odrSource(fldName)))
                 End If
             End If
             dfdItem = New DirtyFieldData()
             dfdItem.DataType = ConvertedDataType.String
             dfdItem.FieldName = "FullName"
-            dfdItem.SingleValue = strbrideName
+            dfdItem.SingleValue = strGroomName
             dfdList.Add(dfdItem)
 
-            Dim strBrideTitle As String
+            Dim strGroomTitle As String
             fldName = "AGRTITLE"
-            strBrideTitle = String.Empty
+            strGroomTitle = String.Empty
             If Not String.IsNullOrEmpty(fldName) Then
                 hasMod = odrSource(fldName) IsNot DBNull.Value
 
                 If hasMod Then
-                    strBrideTitle = Trim(CStr(odrSource(fldName)))
+                    strGroomTitle = Trim(CStr(odrSource(fldName)))
 
                 End If
             End If
             dfdItem = New DirtyFieldData()
             dfdItem.DataType = ConvertedDataType.String
             dfdItem.FieldName = "Suffix"
-            dfdItem.SingleValue = strBrideTitle
+            dfdItem.SingleValue = strGroomTitle
             dfdList.Add(dfdItem)
 
             dfdItem = New DirtyFieldData()
@@ -1529,9 +1520,9 @@ Partial Module modMain
             dfdItem.SingleValue = 1
             dfdList.Add(dfdItem)
 
-            bodySet = New List(Of Domain.MarriageParty)
+            groomSet = New List(Of Domain.MarriageParty)
 
-            'cleaning the the bride information
+            'cleaning the groom information
             cleanedMarriage = MarriagePartyTextCleaner.Clean(dfdList)
 
             'try to get a rough match on the race
@@ -1540,7 +1531,7 @@ Partial Module modMain
 
             groomParty = New Domain.MarriageParty
 
-            groomParty.LicenseID = updateid
+            groomParty.LicenseID = marrLicenseId
             groomParty.Type = cleanedMarriage.PartyType
             groomParty.LastName = cleanedMarriage.LastName
             groomParty.FirstName = cleanedMarriage.FirstName
@@ -1563,7 +1554,7 @@ Partial Module modMain
             ' from the cleaned BirthName.
             groomParty.MaidenName = ""
             groomParty.MaritalStatus = String.Empty
-            groomParty.ProofDescription = marrSin
+            groomParty.ProofDescription = marrProofDescription
             groomParty.MaritalStatusID = 0
             groomParty.SSN = cleanedMarriage.SSN
             groomParty.PreviousMarriageLocation = cleanedMarriage.PreviousMarriageLocation
@@ -1585,12 +1576,12 @@ Partial Module modMain
             groomParty.AltLastName = cleanedMarriage.AltLastName
             groomParty.FelonyLocation = cleanedMarriage.FelonlyLocation
             groomParty.HasFelonyConviction = cleanedMarriage.HasFelonyConviction
-            bodySet.Add(groomParty)
+            groomSet.Add(groomParty)
 
             ' This second party has the same rule: a store failure is logged and the rest of the
             ' record skipped.
             Try
-                DataController.MarriageParty.StoreMarriageParties(bodySet)
+                DataController.MarriageParty.StoreMarriageParties(groomSet)
             Catch ex As Exception
                 WriteConversionLog(ApdocId, strValue, "", "", "", "", "Exception occurred writing groom record", "Marriage Licenses", "Conversion")
                 Continue Do
@@ -1606,7 +1597,7 @@ Partial Module modMain
             'create destination object
             party = New Domain.Party
             party.DocumentID = ApdocId
-            party.PartyName = strbrideName
+            party.PartyName = strGroomName
             party.PartyType = 1
             party.SortOrder = 1
             'persist to database
@@ -1615,14 +1606,14 @@ Partial Module modMain
             If MLdocId > 0 Then
                 party = New Domain.Party
                 party.DocumentID = MLdocId
-                party.PartyName = strbrideName
+                party.PartyName = strGroomName
                 party.PartyType = 1
                 party.SortOrder = 1
                 DataController.Parties.StoreParty(party)
             End If '//END: WRITE TO PARTY TABLE
 
 
-            groom = ""
+            fatherFullName = ""
             gFName = String.Empty
             gMName = String.Empty
             gLName = String.Empty
@@ -1647,9 +1638,9 @@ Partial Module modMain
             End If
 
             If Not String.IsNullOrEmpty(marrFather) Then
-                groom = marrFather
+                fatherFullName = marrFather
 
-                '4. Groom's father Name tests:  "dad" OR "dad Jr" OR "dad jr." OR "dad sr" OR "dad sr." OR "dad, jr" OR "dad, jr." OR "dad, sr" OR "dad, sr." OR "dad, dad Jr" OR "dad, dad jr." OR "dad, dad sr" OR "dad, dad sr." OR "first dad" OR "first dad, jr" OR "first dad, jr." OR "first dad, sr" OR "first dad, sr." 
+                'Groom's father Name tests:  "dad" OR "dad Jr" OR "dad jr." OR "dad sr" OR "dad sr." OR "dad, jr" OR "dad, jr." OR "dad, sr" OR "dad, sr." OR "dad, dad Jr" OR "dad, dad jr." OR "dad, dad sr" OR "dad, dad sr." OR "first dad" OR "first dad, jr" OR "first dad, jr." OR "first dad, sr" OR "first dad, sr." 
                 If marrFather.Contains(",") Then
                     groomSrc = String.Empty
                     gFirstName = String.Empty
@@ -1673,7 +1664,7 @@ Partial Module modMain
                     gLName = groomSrc
                 End If
 
-                groom = groom & gTitle
+                fatherFullName = fatherFullName & gTitle
             End If
 
             ' The AG* party's parents use the same parsing rules as the first party's. Only the
@@ -1681,22 +1672,22 @@ Partial Module modMain
             Parents = New List(Of Domain.MarriagePartyParent)
 
             '//Write groom df_mrg_other record
-            mobj = New Domain.MarriagePartyParent
+            mpp = New Domain.MarriagePartyParent
 
-            mobj.PartyID = insertID
-            mobj.FullName = groom
-            mobj.FirstName = gFName
-            mobj.MiddleName = gMName
-            mobj.LastName = gLName
-            mobj.City = ""
-            mobj.Location = ""
-            mobj.State = 0
-            mobj.POB = fatherPOBId
-            mobj.Type = ParentType.Father
+            mpp.PartyID = insertID
+            mpp.FullName = fatherFullName
+            mpp.FirstName = gFName
+            mpp.MiddleName = gMName
+            mpp.LastName = gLName
+            mpp.City = ""
+            mpp.Location = ""
+            mpp.State = 0
+            mpp.POB = fatherPOBId
+            mpp.Type = ParentType.Father
 
-            Parents.Add(mobj)
+            Parents.Add(mpp)
 
-            bride = ""
+            motherFullName = ""
             bFName = ""
             bMName = ""
             bLName = ""
@@ -1717,9 +1708,9 @@ Partial Module modMain
             End If
 
             If Not String.IsNullOrEmpty(marrMother) Then
-                bride = marrMother
+                motherFullName = marrMother
 
-                '6. Names tests:"mom maiden" OR "mom maiden, mom Jr" OR "mom maiden, mom jr." OR "mom maiden, mom sr" OR "mom maiden, mom sr." OR "mom" OR "mom, jr" OR "mom, jr." OR "mom, sr" OR "mom, sr."
+                'Names tests:"mom maiden" OR "mom maiden, mom Jr" OR "mom maiden, mom jr." OR "mom maiden, mom sr" OR "mom maiden, mom sr." OR "mom" OR "mom, jr" OR "mom, jr." OR "mom, sr" OR "mom, sr."
                 If marrMother.Contains(",") Then
                     brideSrc = String.Empty
                     bFirstName = String.Empty
@@ -1745,20 +1736,20 @@ Partial Module modMain
             End If
 
             '//Write bride df_mrg_other record
-            mobj = New Domain.MarriagePartyParent
+            mpp = New Domain.MarriagePartyParent
 
-            mobj.PartyID = insertID
-            mobj.FullName = bride
-            mobj.FirstName = bFName
-            mobj.MiddleName = bMName
-            mobj.LastName = ""
-            mobj.MaidenName = bLName
-            mobj.City = ""
-            mobj.State = 0
-            mobj.POB = motherPOBId
-            mobj.Type = ParentType.Mother
+            mpp.PartyID = insertID
+            mpp.FullName = motherFullName
+            mpp.FirstName = bFName
+            mpp.MiddleName = bMName
+            mpp.LastName = ""
+            mpp.MaidenName = bLName
+            mpp.City = ""
+            mpp.State = 0
+            mpp.POB = motherPOBId
+            mpp.Type = ParentType.Mother
 
-            Parents.Add(mobj)
+            Parents.Add(mpp)
 
             DataController.MarriagePartyParent.StoreMarriagePartyParents(Parents)
 
@@ -1809,7 +1800,7 @@ Partial Module modMain
 
 
             ' Both ordinary witnesses are written with Type 1 against the licence identity in
-            ' updateid. The state is stored as an id, and 0 means none was given.
+            ' marrLicenseId. The state is stored as an id, and 0 means none was given.
             If Not String.IsNullOrEmpty(witName1) Then
                 strSqlWIT = "INSERT INTO MarriageWitnesses ([Name], [City], [State], [FirstName], [LastName], [Type], [LicenseID]) VALUES (@Name, @City, @State, @FirstName, @LastName, @Type, @LicenseID)"
                 cmdDestination.CommandText = strSqlWIT
@@ -1820,7 +1811,7 @@ Partial Module modMain
                 cmdDestination.Parameters.AddWithValue("@FirstName", witFName1)
                 cmdDestination.Parameters.AddWithValue("@LastName", witLName1)
                 cmdDestination.Parameters.AddWithValue("@Type", 1)
-                cmdDestination.Parameters.AddWithValue("@LicenseID", updateid)
+                cmdDestination.Parameters.AddWithValue("@LicenseID", marrLicenseId)
                 cmdDestination.ExecuteNonQuery()
                 ' The parameters are cleared after each insert so the next command on the shared
                 ' cmdDestination starts empty.
@@ -1874,7 +1865,7 @@ Partial Module modMain
                 cmdDestination.Parameters.AddWithValue("@FirstName", witFName2)
                 cmdDestination.Parameters.AddWithValue("@LastName", witLName2)
                 cmdDestination.Parameters.AddWithValue("@Type", 1)
-                cmdDestination.Parameters.AddWithValue("@LicenseID", updateid)
+                cmdDestination.Parameters.AddWithValue("@LicenseID", marrLicenseId)
                 cmdDestination.ExecuteNonQuery()
                 cmdDestination.Parameters.Clear()
             End If
@@ -1945,7 +1936,7 @@ Partial Module modMain
                 cmdDestination.Parameters.AddWithValue("@Street", witBStreet)
                 ' Type 4 sets this row apart from the two Type 1 witnesses of the same licence.
                 cmdDestination.Parameters.AddWithValue("@Type", 4)
-                cmdDestination.Parameters.AddWithValue("@LicenseID", updateid)
+                cmdDestination.Parameters.AddWithValue("@LicenseID", marrLicenseId)
                 cmdDestination.ExecuteNonQuery()
                 cmdDestination.Parameters.Clear()
             End If

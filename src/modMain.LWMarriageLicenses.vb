@@ -50,9 +50,9 @@ Partial Module modMain
             Dim strRecordedDate As String
             Dim strBook As String
             Dim strMarriageType As String
-            Dim strDTAType As String
+            Dim strApplicantsRelated As String
             Dim FieldsBefore As New List(Of DirtyFieldData)
-            Dim blnConvertDTAsAsMarriageApplications As Boolean = False
+            Dim blnRelatedDoc As Boolean = False
 
             '*** Party/Parties
             Dim lstMarriagePartyParents As List(Of MarriagePartyParent)
@@ -150,7 +150,7 @@ Partial Module modMain
                         ' Only a received date other than "0" sets this flag. The flag decides
                         ' whether the license row gets the "ML" document as RecordedDocID or
                         ' 0.
-                        blnConvertDTAsAsMarriageApplications = True
+                        blnRelatedDoc = True
                     Else
                         strDTARecDateTime = DateValue("1/1/1900").ToShortDateString
                     End If
@@ -335,11 +335,11 @@ Partial Module modMain
 
             '*** This data is not in the data already converted
             strMarrDate = ""        'MAPLNRLTDFLG
-            strDTAType = ""
+            strApplicantsRelated = ""
             If Not String.IsNullOrEmpty(strMarrDate) Then
                 If Not IsDBNull(drSrc(strMarrDate)) Then
                     If drSrc(strMarrDate) = "true" Then
-                        strDTAType = "true"
+                        strApplicantsRelated = "true"
                     End If
                 End If
             End If
@@ -347,22 +347,22 @@ Partial Module modMain
             fd = New DirtyFieldData
             fd.DataType = ConvertedDataType.String
             fd.FieldName = "ApplicantsRelated"
-            fd.SingleValue = strDTAType
+            fd.SingleValue = strApplicantsRelated
             FieldsBefore.Add(fd)
 
-            Dim strMarriageType2 As String = String.Empty
+            Dim strHowRelated As String = String.Empty
             strMarrDate = ""                 'MAPLNREL
-            strMarriageType2 = ""
+            strHowRelated = ""
             If Not String.IsNullOrEmpty(strMarrDate) Then
                 If Not IsDBNull(drSrc(strMarrDate)) Then
-                    strMarriageType2 = Trim(drSrc(strMarrDate))
+                    strHowRelated = Trim(drSrc(strMarrDate))
                 End If
             End If
 
             fd = New DirtyFieldData
             fd.DataType = ConvertedDataType.String
             fd.FieldName = "HowRelated"
-            fd.SingleValue = strMarriageType2
+            fd.SingleValue = strHowRelated
             FieldsBefore.Add(fd)
 
             '*** Obviously, this is going to be when a license was issued
@@ -393,18 +393,18 @@ Partial Module modMain
             FieldsBefore.Add(fd)
 
             '*** Again, not used in this conversion
-            Dim strMarriageType1 As String = String.Empty
+            Dim strResidenceAddress As String = String.Empty
             strMarrDate = ""           'MSPPRADDRS
-            strMarriageType1 = ""
+            strResidenceAddress = ""
             If Not String.IsNullOrEmpty(strMarrDate) Then
                 If Not IsDBNull(drSrc(strMarrDate)) Then
-                    strMarriageType1 = Trim(drSrc(strMarrDate))
+                    strResidenceAddress = Trim(drSrc(strMarrDate))
                 End If
             End If
             fd = New DirtyFieldData
             fd.DataType = ConvertedDataType.String
             fd.FieldName = "ResidenceAddress"
-            fd.SingleValue = strMarriageType1
+            fd.SingleValue = strResidenceAddress
             FieldsBefore.Add(fd)
 
             Dim strMarriageType2b As String = String.Empty
@@ -421,32 +421,32 @@ Partial Module modMain
             fd.SingleValue = strMarriageType2b
             FieldsBefore.Add(fd)
 
-            Dim strMarriageType3 As String = String.Empty
+            Dim strResidenceState As String = String.Empty
             strMarrDate = ""               'MSPPRST
-            strMarriageType3 = ""
+            strResidenceState = ""
             If Not String.IsNullOrEmpty(strMarrDate) Then
                 If Not IsDBNull(drSrc(strMarrDate)) Then
-                    strMarriageType3 = Trim(drSrc(strMarrDate))
+                    strResidenceState = Trim(drSrc(strMarrDate))
                 End If
             End If
             fd = New DirtyFieldData
             fd.DataType = ConvertedDataType.String
             fd.FieldName = "ResidenceState"
-            fd.SingleValue = strMarriageType3
+            fd.SingleValue = strResidenceState
             FieldsBefore.Add(fd)
 
-            Dim strMarriageType4 As String = String.Empty
+            Dim strResidenceZip As String = String.Empty
             strMarrDate = ""           'MSPPRZIP
-            strMarriageType4 = ""
+            strResidenceZip = ""
             If Not String.IsNullOrEmpty(strMarrDate) Then
                 If Not IsDBNull(drSrc(strMarrDate)) Then
-                    strMarriageType4 = Trim(drSrc(strMarrDate))
+                    strResidenceZip = Trim(drSrc(strMarrDate))
                 End If
             End If
             fd = New DirtyFieldData
             fd.DataType = ConvertedDataType.String
             fd.FieldName = "ResidenceZip"
-            fd.SingleValue = strMarriageType4
+            fd.SingleValue = strResidenceZip
             FieldsBefore.Add(fd)
 
             Dim strIssuedBy As String = String.Empty
@@ -488,7 +488,7 @@ Partial Module modMain
             l.CeremonyType = c.CeremonyType
             ' Points at the "ML" document only when MOFCDTRECD held a value other than "0". A
             ' null or "0" date leaves 0, even though the "ML" document was still created.
-            l.RecordedDocID = If(blnConvertDTAsAsMarriageApplications, intMasterLicenseID, 0)
+            l.RecordedDocID = If(blnRelatedDoc, intMasterLicenseID, 0)
             l.AreApplicantsRelated = c.AreApplicantsRelated
             l.HowRelated = c.HowRelated
             l.IssuedByTitle = c.IssuedByTitle
@@ -903,7 +903,7 @@ Partial Module modMain
             Dim strFirstNamesTwo As String = String.Empty
             Dim strMiddleNamesTwo As String = String.Empty
             Dim strLastNamesTwo As String = String.Empty
-            Dim strBridesBirthPlaces As String = ""
+            Dim strParentBirthPlace As String = ""
             Dim strPreviousMarriageLocations As String = ""
             Dim intStateIDOne As Integer = 0
             Dim intStateIDTwo As Integer = 0
@@ -913,8 +913,8 @@ Partial Module modMain
             Dim strBridesNameSuffixOne As String = String.Empty
             If Not IsDBNull(drSrc("MBRFTITLE")) Then strBridesNameSuffixOne = " " & Trim(drSrc("MBRFTITLE"))
             If Not IsDBNull(drSrc("MBRFBTHPLC")) Then
-                strBridesBirthPlaces = Trim(drSrc("MBRFBTHPLC"))
-                intStateIDOne = GlobalMethods.GetStateID(conDest, strBridesBirthPlaces)
+                strParentBirthPlace = Trim(drSrc("MBRFBTHPLC"))
+                intStateIDOne = GlobalMethods.GetStateID(conDest, strParentBirthPlace)
             End If
 
             ' Father names are split only when they contain a comma. "SMITH, JOHN A" gives
@@ -963,7 +963,7 @@ Partial Module modMain
             mpp.State = 0
             mpp.POB = intStateIDOne
             ' Parent type 1 is the father and 2 the mother, for both bride and groom.
-            mpp.Type = 1
+            mpp.Type = ParentType.Father
             lstMarriagePartyParents.Add(mpp)
 
             '*** Buil brides's mother
@@ -973,7 +973,7 @@ Partial Module modMain
             Dim strMaidenNamesOne As String = ""
             ' Resets the birthplace and state variables the father block used. Without this, a
             ' mother whose MBRMBTHPLC is null would inherit the father's POB state ID.
-            strBridesBirthPlaces = ""
+            strParentBirthPlace = ""
             strPreviousMarriageLocations = ""
 
             intStateIDOne = 0
@@ -981,8 +981,8 @@ Partial Module modMain
             strParentsFirstNames = String.Empty
             If Not IsDBNull(drSrc("MBRMMDNAME")) Then strParentsFirstNames = Trim(drSrc("MBRMMDNAME"))
             If Not IsDBNull(drSrc("MBRMBTHPLC")) Then
-                strBridesBirthPlaces = Trim(drSrc("MBRMBTHPLC"))
-                intStateIDOne = GlobalMethods.GetStateID(conDest, strBridesBirthPlaces)
+                strParentBirthPlace = Trim(drSrc("MBRMBTHPLC"))
+                intStateIDOne = GlobalMethods.GetStateID(conDest, strParentBirthPlace)
             End If
 
             If Not String.IsNullOrEmpty(strParentsFirstNames) Then
@@ -1023,7 +1023,7 @@ Partial Module modMain
             mpp.City = String.Empty
             mpp.State = 0
             mpp.POB = intStateIDOne
-            mpp.Type = 2
+            mpp.Type = ParentType.Mother
             lstMarriagePartyParents.Add(mpp)
             ' Both of the bride's parents are stored in one call. The list is recreated before
             ' the groom's parents, so the bride's parents are not stored a second time.
@@ -1400,7 +1400,7 @@ Partial Module modMain
             strFirstNamesTwo = String.Empty
             strMiddleNamesTwo = String.Empty
             strLastNamesTwo = String.Empty
-            strBridesBirthPlaces = ""
+            strParentBirthPlace = ""
             strPreviousMarriageLocations = ""
             intStateIDOne = 0
             intStateIDTwo = 0
@@ -1410,8 +1410,8 @@ Partial Module modMain
             Dim strGroomsNameSuffixOne As String = String.Empty
             If Not IsDBNull(drSrc("MGRFTITLE")) Then strGroomsNameSuffixOne = " " & Trim(drSrc("MGRFTITLE"))
             If Not IsDBNull(drSrc("MGRFBTHPLC")) Then
-                strBridesBirthPlaces = Trim(drSrc("MGRFBTHPLC"))
-                intStateIDOne = GlobalMethods.GetStateID(conDest, strBridesBirthPlaces)
+                strParentBirthPlace = Trim(drSrc("MGRFBTHPLC"))
+                intStateIDOne = GlobalMethods.GetStateID(conDest, strParentBirthPlace)
             End If
 
             If Not String.IsNullOrEmpty(strParentsFirstNames) Then
@@ -1452,7 +1452,7 @@ Partial Module modMain
             mpp.Location = String.Empty
             mpp.State = 0
             mpp.POB = intStateIDOne
-            mpp.Type = 1
+            mpp.Type = ParentType.Father
             lstMarriagePartyParents.Add(mpp)
 
             ' The same reset before the groom's mother, so a null MGRMBTHPLC gives POB 0
@@ -1461,7 +1461,7 @@ Partial Module modMain
             strFirstNamesOne = ""
             strMiddleNamesOne = ""
             strMaidenNamesOne = ""
-            strBridesBirthPlaces = ""
+            strParentBirthPlace = ""
             strPreviousMarriageLocations = ""
 
             intStateIDOne = 0
@@ -1469,8 +1469,8 @@ Partial Module modMain
             strParentsFirstNames = String.Empty
             If Not IsDBNull(drSrc("MGRMMDNAME")) Then strParentsFirstNames = Trim(drSrc("MGRMMDNAME"))
             If Not IsDBNull(drSrc("MGRMBTHPLC")) Then
-                strBridesBirthPlaces = Trim(drSrc("MGRMBTHPLC"))
-                intStateIDOne = GlobalMethods.GetStateID(conDest, strBridesBirthPlaces)
+                strParentBirthPlace = Trim(drSrc("MGRMBTHPLC"))
+                intStateIDOne = GlobalMethods.GetStateID(conDest, strParentBirthPlace)
             End If
 
             If Not String.IsNullOrEmpty(strParentsFirstNames) Then
@@ -1508,7 +1508,7 @@ Partial Module modMain
             mpp.City = String.Empty
             mpp.State = 0
             mpp.POB = intStateIDOne
-            mpp.Type = 2
+            mpp.Type = ParentType.Mother
             lstMarriagePartyParents.Add(mpp)
             DataController.MarriagePartyParent.StoreMarriagePartyParents(lstMarriagePartyParents)
 
