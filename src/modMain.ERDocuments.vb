@@ -2,7 +2,6 @@ Imports ConversionStorage.DataController
 Imports System.Data.SqlClient
 Imports System.Data.Odbc
 Imports ConversionStorage
-Imports CSA.Title
 Imports System.Math
 
 Partial Module modMain
