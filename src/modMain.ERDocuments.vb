@@ -91,8 +91,8 @@ Partial Module modMain
                     'Grab the recorddate here
                     strSrcField = "RecDate"
                     Dim newField As String = ""
-                    Dim docTime As String = "1/1/1900"
-                    Dim docDay As String = "12:00:00 AM"
+                    Dim docDay As String = "1/1/1900"
+                    Dim docTime As String = "12:00:00 AM"
                     Dim recDate As String = String.Empty
                     If Not IsDBNull(drSource(strSrcField)) Then
                         ' Years from 1754 to 9999 only, which keeps values inside SQL Server's
@@ -103,9 +103,9 @@ Partial Module modMain
                             recDate = DateValue(drSource(strSrcField)) & " " & TimeValue(CType(drSource(strSrcField), String))
                         End If
                     Else
-                        ' A null RecDate becomes 1/1/1900, taken from docTime, as current-culture
+                        ' A null RecDate becomes 1/1/1900, taken from docDay, as current-culture
                         ' date text with no time part.
-                        recDate = DateValue(docTime)
+                        recDate = DateValue(docDay)
                     End If
                     fldData = New DirtyFieldData
                     fldData.DataType = ConvertedDataType.Date
