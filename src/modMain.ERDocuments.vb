@@ -189,30 +189,30 @@ Partial Module modMain
 
                     'Grab the return state here
                     strSrcField = ""
-                    Dim strReturnTo5 As String = String.Empty
+                    Dim strReturnState As String = String.Empty
                     If Not String.IsNullOrEmpty(strSrcField) Then
                         If Not IsDBNull(drSource(strSrcField)) Then
-                            strReturnTo5 = Trim(CType(drSource(strSrcField), String))
+                            strReturnState = Trim(CType(drSource(strSrcField), String))
                         End If
                     End If
                     fldData = New DirtyFieldData
                     fldData.DataType = ConvertedDataType.String
                     fldData.FieldName = "ReturnState"
-                    fldData.SingleValue = strReturnTo5
+                    fldData.SingleValue = strReturnState
                     datalist.Add(fldData)
 
                     'Grab the return zip here
                     strSrcField = ""
-                    Dim strReturnTo6 As String = String.Empty
+                    Dim strReturnZip As String = String.Empty
                     If Not String.IsNullOrEmpty(strSrcField) Then
                         If Not IsDBNull(drSource(strSrcField)) Then
-                            strReturnTo6 = Trim(CType(drSource(strSrcField), String))
+                            strReturnZip = Trim(CType(drSource(strSrcField), String))
                         End If
                     End If
                     fldData = New DirtyFieldData
                     fldData.DataType = ConvertedDataType.String
                     fldData.FieldName = "ReturnZip"
-                    fldData.SingleValue = strReturnTo6
+                    fldData.SingleValue = strReturnZip
                     datalist.Add(fldData)
 
                     'grab the CreatedBy field here
