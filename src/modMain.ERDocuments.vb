@@ -221,7 +221,7 @@ Partial Module modMain
                     Dim intUserID As Integer
                     If Not String.IsNullOrEmpty(strSrcField) Then
                         If Not IsDBNull(drSource(strSrcField)) Then
-                            strUser = CType(drSource(strSrcField) & String.Empty, String)
+                            strUser = drSource(strSrcField) & String.Empty
                         Else
                             strUser = "docupro"
                         End If
