@@ -22,7 +22,7 @@ Partial Module modMain
         Dim tblName As String
         Dim recCount As Integer
         Dim DeptID As Integer
-        Dim strSrcSql As String
+        Dim strSQL As String
         Dim prevDocNum As String
         Dim curDocNum As String = String.Empty
 
@@ -35,8 +35,8 @@ Partial Module modMain
         DeptID = GlobalMethods.GetDepartmentID(conDest, strDeptName)
 
         ' Get all the records first
-        strSrcSql = "SELECT * FROM [" & tblName & "]"
-        cmdSrc.CommandText = strSrcSql
+        strSQL = "SELECT * FROM [" & tblName & "]"
+        cmdSrc.CommandText = strSQL
         da.SelectCommand = cmdSrc
         da.Fill(ds)
         recCount = ds.Rows.Count
@@ -375,8 +375,8 @@ Partial Module modMain
                         ' IDENT_CURRENT reports the last identity for the table from any session,
                         ' so this holds only while nothing else inserts into Receipts. A null
                         ' result becomes "" and then 0.
-                        strSrcSql = "SELECT IDENT_CURRENT('Receipts')"
-                        cmdDest.CommandText = strSrcSql
+                        strSQL = "SELECT IDENT_CURRENT('Receipts')"
+                        cmdDest.CommandText = strSQL
                         intReceiptID = CInt(Val(cmdDest.ExecuteScalar & ""))
                     End If
 
@@ -448,8 +448,8 @@ Partial Module modMain
                         Continue While
                     End Try
 
-                    strSrcSql = "SELECT IDENT_CURRENT('Documents')"
-                    cmdDest.CommandText = strSrcSql
+                    strSQL = "SELECT IDENT_CURRENT('Documents')"
+                    cmdDest.CommandText = strSQL
                     ' This ID is written to ConversionKey, both history entries,
                     ' DocumentInstrument and the fee rows.
                     Dim intDocID As Integer = CInt(cmdDest.ExecuteScalar)
@@ -457,8 +457,8 @@ Partial Module modMain
                     ' Links the new document ID back to the source InternalId. InternalId is
                     ' source text, so it goes in as a parameter. 'ER' tags the keys written by
                     ' ConvertERDocs.
-                    strSrcSql = "INSERT INTO ConversionKey ([DocID], [DocumentID], [AttachmentID]) VALUES (" & intDocID & ", @DocumentID, 'ER')"
-                    cmdDest.CommandText = strSrcSql
+                    strSQL = "INSERT INTO ConversionKey ([DocID], [DocumentID], [AttachmentID]) VALUES (" & intDocID & ", @DocumentID, 'ER')"
+                    cmdDest.CommandText = strSQL
                     ' cmdDest is reused for the IDENT_CURRENT queries, so clearing here and after
                     ' the insert keeps @DocumentID from being sent with them.
                     cmdDest.Parameters.Clear()
@@ -601,8 +601,8 @@ Partial Module modMain
                         End Try
                         ' Same precondition as the Receipts identity: this is the item just stored
                         ' only while no other session inserts into ReceiptItems.
-                        strSrcSql = "SELECT IDENT_CURRENT('ReceiptItems')"
-                        cmdDest.CommandText = strSrcSql
+                        strSQL = "SELECT IDENT_CURRENT('ReceiptItems')"
+                        cmdDest.CommandText = strSQL
                         Dim intReceiptItemID As Integer = CInt(cmdDest.ExecuteScalar)
 
                         Dim listAccountTransactions As New List(Of Domain.Transaction)
