@@ -17,7 +17,7 @@ Partial Module modMain
         Dim cmdSrcDoc As New OdbcCommand
         Dim cmdDest As New SqlCommand
         Dim da As New OdbcDataAdapter
-        Dim ds As New DataTable()
+        Dim dt As New DataTable()
         Dim drSource As OdbcDataReader
         Dim tblName As String
         Dim recCount As Integer
@@ -38,8 +38,8 @@ Partial Module modMain
         strSQL = "SELECT * FROM [" & tblName & "]"
         cmdSrc.CommandText = strSQL
         da.SelectCommand = cmdSrc
-        da.Fill(ds)
-        recCount = ds.Rows.Count
+        da.Fill(dt)
+        recCount = dt.Rows.Count
 
         drSource = cmdSrc.ExecuteReader
         prevDocNum = String.Empty
