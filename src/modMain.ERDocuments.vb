@@ -479,8 +479,7 @@ Partial Module modMain
                     impEvent.UserID = 1
                     impEvent.ItemID = intDocID
                     impEvent.WorkStation = GlobalMethods.GetMachineName
-                    Dim entryImport As Domain.EventLog = impEvent
-                    listEvents.Add(entryImport)
+                    listEvents.Add(impEvent)
 
                     ' Add entry to document created 
                     impEvent = New Domain.EventLog
@@ -491,8 +490,7 @@ Partial Module modMain
                     impEvent.ItemID = intDocID
                     impEvent.UserID = 1
                     impEvent.WorkStation = GlobalMethods.GetMachineName
-                    Dim crEntry As Domain.EventLog = impEvent
-                    listEvents.Add(crEntry)
+                    listEvents.Add(impEvent)
 
                     If modCount > 0 Then
                         impEvent = New Domain.EventLog
@@ -503,8 +501,7 @@ Partial Module modMain
                         impEvent.ItemID = intDocID
                         impEvent.UserID = 1
                         impEvent.WorkStation = String.Empty
-                        Dim modEntry As Domain.EventLog = impEvent
-                        listEvents.Add(modEntry)
+                        listEvents.Add(impEvent)
                     End If
                     DataController.EventLogProvider.StoreEventLogs(listEvents)
 
@@ -524,8 +521,7 @@ Partial Module modMain
                         dicInstData.BookTypeID = 0
                         dicInstData.Party1 = String.Empty
                         dicInstData.Party2 = String.Empty
-                        Dim InstD As Domain.Instrument = dicInstData
-                        DataController.Instruments.StoreInstrument(InstD)
+                        DataController.Instruments.StoreInstrument(dicInstData)
                         frmMain.WriteLogEntry(curDocNum & "> " & "Instrument not found. Added new instrument " & strInstName)
                         intInstID = GlobalMethods.GetInstID(conDest, strInstName)
                     End If
@@ -561,8 +557,7 @@ Partial Module modMain
                     dicDocInst.InstrumentId = intInstID
                     dicDocInst.Book = strBook
                     dicDocInst.Page = strPage
-                    Dim instru As Domain.DocumentInstrument = dicDocInst
-                    DataController.DocumentInstruments.StoreDocumentInstrument(instru)
+                    DataController.DocumentInstruments.StoreDocumentInstrument(dicDocInst)
 
                     If curServiceFees > 0 Then
                         Dim listReceiptItems As New List(Of Domain.ReceiptItem)
@@ -571,8 +566,7 @@ Partial Module modMain
                         newReceiptItem.DocID = intDocID
                         newReceiptItem.InstrumentID = intInstID
                         newReceiptItem.ChargeTotal = curServiceFees
-                        Dim ri As Domain.ReceiptItem = newReceiptItem
-                        listReceiptItems.Add(ri)
+                        listReceiptItems.Add(newReceiptItem)
                         ' A failure is logged with this document's ID and the transactions below,
                         ' which hang on the item's ID, are skipped.
                         Try
@@ -616,8 +610,7 @@ Partial Module modMain
                         ' +25.00.
                         newTrans.Amount = curServiceFees * -1D
                         newTrans.PaymentType = "Charge"
-                        Dim trns As Domain.Transaction = newTrans
-                        listAccountTransactions.Add(trns)
+                        listAccountTransactions.Add(newTrans)
 
                         ' Cash
                         newTrans = New Domain.Transaction
@@ -627,8 +620,7 @@ Partial Module modMain
                         newTrans.AccountID = 0
                         newTrans.Amount = curServiceFees
                         newTrans.PaymentType = "Cash"
-                        Dim trn2 As Domain.Transaction = newTrans
-                        listAccountTransactions.Add(trn2)
+                        listAccountTransactions.Add(newTrans)
                         Try
                             DataController.transaction.StoreTransactions(listAccountTransactions)
                         Catch ex As Exception
