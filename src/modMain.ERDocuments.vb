@@ -515,13 +515,13 @@ Partial Module modMain
                         If strInstCode.Length > 15 Then
                             strInstCode = strInstCode.Substring(0, 15)
                         End If
-                        Dim dicInstData As New Domain.Instrument
-                        dicInstData.Name = strInstName
-                        dicInstData.Code = strInstCode
-                        dicInstData.BookTypeID = 0
-                        dicInstData.Party1 = String.Empty
-                        dicInstData.Party2 = String.Empty
-                        DataController.Instruments.StoreInstrument(dicInstData)
+                        Dim newInstrument As New Domain.Instrument
+                        newInstrument.Name = strInstName
+                        newInstrument.Code = strInstCode
+                        newInstrument.BookTypeID = 0
+                        newInstrument.Party1 = String.Empty
+                        newInstrument.Party2 = String.Empty
+                        DataController.Instruments.StoreInstrument(newInstrument)
                         frmMain.WriteLogEntry(curDocNum & "> " & "Instrument not found. Added new instrument " & strInstName)
                         intInstID = GlobalMethods.GetInstID(conDest, strInstName)
                     End If
@@ -552,12 +552,12 @@ Partial Module modMain
                         strPage = String.Empty
                     End If
 
-                    Dim dicDocInst As New Domain.DocumentInstrument
-                    dicDocInst.DocumentId = intDocID
-                    dicDocInst.InstrumentId = intInstID
-                    dicDocInst.Book = strBook
-                    dicDocInst.Page = strPage
-                    DataController.DocumentInstruments.StoreDocumentInstrument(dicDocInst)
+                    Dim newDocInst As New Domain.DocumentInstrument
+                    newDocInst.DocumentId = intDocID
+                    newDocInst.InstrumentId = intInstID
+                    newDocInst.Book = strBook
+                    newDocInst.Page = strPage
+                    DataController.DocumentInstruments.StoreDocumentInstrument(newDocInst)
 
                     If curServiceFees > 0 Then
                         Dim listReceiptItems As New List(Of Domain.ReceiptItem)
