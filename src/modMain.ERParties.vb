@@ -9,7 +9,7 @@ Partial Module modMain
 
         'This procedure adds parties for ER documents
 
-        Dim cmdSrc As New Odbc.OdbcCommand, strSQL As String, cmdDest As New SqlClient.SqlCommand, daDest As New Odbc.OdbcDataAdapter, rsSrc As Odbc.OdbcDataReader
+        Dim cmdSrc As New Odbc.OdbcCommand, strSQL As String, cmdDest As New SqlClient.SqlCommand, daSrc As New Odbc.OdbcDataAdapter, rsSrc As Odbc.OdbcDataReader
         Dim dt As New DataTable, strDataFile As String
 
         Dim dblCount As Integer
@@ -32,10 +32,10 @@ Partial Module modMain
         ' The data file is queried through ODBC as if it were a table, with its name placed inside
         ' the brackets.
         cmdSrc.CommandText = strSQL
-        daDest.SelectCommand = cmdSrc
+        daSrc.SelectCommand = cmdSrc
         ' The filled table is used only to count rows. The reader below runs the same query again
         ' to do the actual work.
-        daDest.Fill(dt)
+        daSrc.Fill(dt)
         dblCount = dt.Rows.Count
 
         rsSrc = cmdSrc.ExecuteReader()
@@ -148,8 +148,8 @@ Partial Module modMain
 
         strSQL = "SELECT [InternalId], [Doc#], [Grantee] FROM [" & strDataFile & "] ORDER BY [InternalId]"
         cmdSrc.CommandText = strSQL
-        daDest.SelectCommand = cmdSrc
-        daDest.Fill(dt)
+        daSrc.SelectCommand = cmdSrc
+        daSrc.Fill(dt)
 
         rsSrc = cmdSrc.ExecuteReader()
         strLastFileNo = String.Empty
@@ -258,7 +258,7 @@ Partial Module modMain
 
     Public Sub ConvertFromFile(ByVal conSrc As Odbc.OdbcConnection, ByVal conDest As SqlClient.SqlConnection)
 
-        Dim cmdSrc As New Odbc.OdbcCommand, strSQL As String, cmdDest As New SqlClient.SqlCommand, daDest As New Odbc.OdbcDataAdapter, rsSrc As Odbc.OdbcDataReader
+        Dim cmdSrc As New Odbc.OdbcCommand, strSQL As String, cmdDest As New SqlClient.SqlCommand, daSrc As New Odbc.OdbcDataAdapter, rsSrc As Odbc.OdbcDataReader
         Dim dt As New DataTable
 
 
@@ -268,8 +268,8 @@ Partial Module modMain
         Dim dblCount As Integer
         strSQL = "SELECT * FROM [JalleMex1996-2011.txt]"
         cmdSrc.CommandText = strSQL
-        daDest.SelectCommand = cmdSrc
-        daDest.Fill(dt)
+        daSrc.SelectCommand = cmdSrc
+        daSrc.Fill(dt)
         dblCount = dt.Rows.Count
 
         rsSrc = cmdSrc.ExecuteReader()
