@@ -12,7 +12,7 @@ Partial Module modMain
         Dim cmdSrc As New Odbc.OdbcCommand, strSQL As String, cmdDest As New SqlClient.SqlCommand, daSrc As New Odbc.OdbcDataAdapter, rsSrc As Odbc.OdbcDataReader
         Dim dt As New DataTable, strDataFile As String
 
-        Dim dblCount As Integer
+        Dim intCount As Integer
 
         Dim strDocNumber As String, iDocID As Integer
         Dim strGrantor As String, iSortOrder As Integer
@@ -36,7 +36,7 @@ Partial Module modMain
         ' The filled table is used only to count rows. The reader below runs the same query again
         ' to do the actual work.
         daSrc.Fill(dt)
-        dblCount = dt.Rows.Count
+        intCount = dt.Rows.Count
 
         rsSrc = cmdSrc.ExecuteReader()
         strLastFileNo = String.Empty
@@ -265,12 +265,12 @@ Partial Module modMain
         cmdSrc.Connection = conSrc
         cmdDest.Connection = conDest
 
-        Dim dblCount As Integer
+        Dim intCount As Integer
         strSQL = "SELECT * FROM [JalleMex1996-2011.txt]"
         cmdSrc.CommandText = strSQL
         daSrc.SelectCommand = cmdSrc
         daSrc.Fill(dt)
-        dblCount = dt.Rows.Count
+        intCount = dt.Rows.Count
 
         rsSrc = cmdSrc.ExecuteReader()
 
