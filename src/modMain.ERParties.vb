@@ -60,8 +60,7 @@ Partial Module modMain
 
             'Trap for grantors that exceed field length
             If strGrantor.Length > 70 Then
-                Dim str As String = strGrantor
-                strGrantor = str.Substring(0, 70)
+                strGrantor = strGrantor.Substring(0, 70)
 
                 log = New ConversionStorage.Domain.ConversionLog
                 With log
@@ -169,8 +168,7 @@ Partial Module modMain
 
             'Trap for grantees that exceed field length
             If strGrantee.Length > 70 Then
-                Dim str As String = strGrantee
-                strGrantee = str.Substring(0, 70)
+                strGrantee = strGrantee.Substring(0, 70)
 
                 log = New ConversionStorage.Domain.ConversionLog
                 With log
