@@ -98,7 +98,7 @@ Partial Module modMain
                     With p
                         .DocumentID = iDocID
                         .PartyName = strGrantor
-                        .PartyType = 1 'grantor
+                        .PartyType = ConversionStorage.Domain.PartyTypes.Grantor
                         .SortOrder = iSortOrder
                     End With
 
@@ -202,7 +202,7 @@ Partial Module modMain
                     With p
                         .DocumentID = iDocID
                         .PartyName = strGrantee
-                        .PartyType = 2 'grantee
+                        .PartyType = ConversionStorage.Domain.PartyTypes.Grantee
                         .SortOrder = iSortOrder
                     End With
 
