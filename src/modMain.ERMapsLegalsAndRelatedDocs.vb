@@ -150,44 +150,44 @@ Partial Module modMain
             End If
 
 
-            Dim docNote As Document
+            Dim doc As Document
             Dim dtCreated As Date = Now.Date() + Now.TimeOfDay
             Dim dtModified As Date = Now.Date() + Now.TimeOfDay
 
-            docNote = New Document()
-            docNote.DocNum = strMapID
-            docNote.DocDate = Nothing
-            docNote.RecDateTime = recDate
-            docNote.DeptID = 1
-            docNote.Consideration = Decimal.Zero
-            docNote.Notes = strNotes
-            docNote.CreatorID = 1
-            docNote.DateCreated = dtCreated
-            docNote.DateModified = dtModified
-            docNote.DateReturned = Nothing
-            docNote.DateValidated = Nothing
-            docNote.Pages = pages
-            docNote.CustID = 0
-            docNote.UCCDesc = String.Empty
-            docNote.ReturnTo = String.Empty
-            docNote.ReturnAddress1 = String.Empty
-            docNote.ReturnAddress2 = String.Empty
-            docNote.ReturnCity = String.Empty
-            docNote.ReturnState = String.Empty
-            docNote.ReturnZip = String.Empty
-            docNote.FileNumber = String.Empty
-            docNote.OldDocNumber = String.Empty
-            docNote.Paid = Decimal.Zero
-            docNote.eVendorID = 0
-            docNote.ReceivedFrom = String.Empty
-            docNote.TitleNumber = String.Empty
-            docNote.ReleasedBy = String.Empty
-            docNote.ReceiptID = 0
+            doc = New Document()
+            doc.DocNum = strMapID
+            doc.DocDate = Nothing
+            doc.RecDateTime = recDate
+            doc.DeptID = 1
+            doc.Consideration = Decimal.Zero
+            doc.Notes = strNotes
+            doc.CreatorID = 1
+            doc.DateCreated = dtCreated
+            doc.DateModified = dtModified
+            doc.DateReturned = Nothing
+            doc.DateValidated = Nothing
+            doc.Pages = pages
+            doc.CustID = 0
+            doc.UCCDesc = String.Empty
+            doc.ReturnTo = String.Empty
+            doc.ReturnAddress1 = String.Empty
+            doc.ReturnAddress2 = String.Empty
+            doc.ReturnCity = String.Empty
+            doc.ReturnState = String.Empty
+            doc.ReturnZip = String.Empty
+            doc.FileNumber = String.Empty
+            doc.OldDocNumber = String.Empty
+            doc.Paid = Decimal.Zero
+            doc.eVendorID = 0
+            doc.ReceivedFrom = String.Empty
+            doc.TitleNumber = String.Empty
+            doc.ReleasedBy = String.Empty
+            doc.ReceiptID = 0
 
             ' A failed store is logged with DocID 0, and the rest of this row is skipped: no key,
             ' event logs or instrument are written for it.
             Try
-                DataController.Documents.StoreDocument(docNote)
+                DataController.Documents.StoreDocument(doc)
             Catch ex As Exception
                 Dim NewValue As String = String.Empty
                 Dim OrigValue As String = String.Empty
