@@ -235,9 +235,9 @@ Partial Module modMain
             sqlCmd.Parameters.Clear()
 
             Dim colLogs As New List(Of EventLog)
-            Dim LogT As New EventLog
+            Dim impEvent As New EventLog
 
-            With LogT
+            With impEvent
                 .Title = "Converted"
                 .Details = "Document " & strMapID & " was converted into Document Pro."
                 .ItemType = ItemType.Documents
@@ -250,11 +250,11 @@ Partial Module modMain
             End With
 
             'Create the 'Converted' event log
-            colLogs.Add(LogT)
+            colLogs.Add(impEvent)
 
-            LogT = New EventLog
+            impEvent = New EventLog
 
-            With LogT
+            With impEvent
                 .Title = "Created"
                 .Details = "Document " & strMapID & " created."
                 .ItemType = ItemType.Documents
@@ -266,7 +266,7 @@ Partial Module modMain
             End With
 
             'Create the 'Created' event log
-            colLogs.Add(LogT)
+            colLogs.Add(impEvent)
 
             DataController.EventLogProvider.StoreEventLogs(colLogs)
 
