@@ -2,7 +2,6 @@ Imports ConversionStorage.DataController
 Imports System.Data.SqlClient
 Imports System.Data.Odbc
 Imports ConversionStorage
-Imports CSA.Title
 Imports System.Math
 
 Partial Module modMain
@@ -18,12 +17,12 @@ Partial Module modMain
         Dim cmdSrcDoc As New OdbcCommand
         Dim cmdDest As New SqlCommand
         Dim da As New OdbcDataAdapter
-        Dim ds As New DataTable()
+        Dim dt As New DataTable()
         Dim drSource As OdbcDataReader
         Dim tblName As String
         Dim recCount As Integer
         Dim DeptID As Integer
-        Dim strSrcSql As String
+        Dim strSQL As String
         Dim prevDocNum As String
         Dim curDocNum As String = String.Empty
 
@@ -36,11 +35,11 @@ Partial Module modMain
         DeptID = GlobalMethods.GetDepartmentID(conDest, strDeptName)
 
         ' Get all the records first
-        strSrcSql = "SELECT * FROM [" & tblName & "]"
-        cmdSrc.CommandText = strSrcSql
+        strSQL = "SELECT * FROM [" & tblName & "]"
+        cmdSrc.CommandText = strSQL
         da.SelectCommand = cmdSrc
-        da.Fill(ds)
-        recCount = ds.Rows.Count
+        da.Fill(dt)
+        recCount = dt.Rows.Count
 
         drSource = cmdSrc.ExecuteReader
         prevDocNum = String.Empty
@@ -92,8 +91,8 @@ Partial Module modMain
                     'Grab the recorddate here
                     strSrcField = "RecDate"
                     Dim newField As String = ""
-                    Dim docTime As String = "1/1/1900"
-                    Dim docDay As String = "12:00:00 AM"
+                    Dim docDay As String = "1/1/1900"
+                    Dim docTime As String = "12:00:00 AM"
                     Dim recDate As String = String.Empty
                     If Not IsDBNull(drSource(strSrcField)) Then
                         ' Years from 1754 to 9999 only, which keeps values inside SQL Server's
@@ -104,9 +103,9 @@ Partial Module modMain
                             recDate = DateValue(drSource(strSrcField)) & " " & TimeValue(CType(drSource(strSrcField), String))
                         End If
                     Else
-                        ' A null RecDate becomes 1/1/1900, taken from docTime, as current-culture
+                        ' A null RecDate becomes 1/1/1900, taken from docDay, as current-culture
                         ' date text with no time part.
-                        recDate = DateValue(docTime)
+                        recDate = DateValue(docDay)
                     End If
                     fldData = New DirtyFieldData
                     fldData.DataType = ConvertedDataType.Date
@@ -190,30 +189,30 @@ Partial Module modMain
 
                     'Grab the return state here
                     strSrcField = ""
-                    Dim strReturnTo5 As String = String.Empty
+                    Dim strReturnState As String = String.Empty
                     If Not String.IsNullOrEmpty(strSrcField) Then
                         If Not IsDBNull(drSource(strSrcField)) Then
-                            strReturnTo5 = Trim(CType(drSource(strSrcField), String))
+                            strReturnState = Trim(CType(drSource(strSrcField), String))
                         End If
                     End If
                     fldData = New DirtyFieldData
                     fldData.DataType = ConvertedDataType.String
                     fldData.FieldName = "ReturnState"
-                    fldData.SingleValue = strReturnTo5
+                    fldData.SingleValue = strReturnState
                     datalist.Add(fldData)
 
                     'Grab the return zip here
                     strSrcField = ""
-                    Dim strReturnTo6 As String = String.Empty
+                    Dim strReturnZip As String = String.Empty
                     If Not String.IsNullOrEmpty(strSrcField) Then
                         If Not IsDBNull(drSource(strSrcField)) Then
-                            strReturnTo6 = Trim(CType(drSource(strSrcField), String))
+                            strReturnZip = Trim(CType(drSource(strSrcField), String))
                         End If
                     End If
                     fldData = New DirtyFieldData
                     fldData.DataType = ConvertedDataType.String
                     fldData.FieldName = "ReturnZip"
-                    fldData.SingleValue = strReturnTo6
+                    fldData.SingleValue = strReturnZip
                     datalist.Add(fldData)
 
                     'grab the CreatedBy field here
@@ -222,7 +221,7 @@ Partial Module modMain
                     Dim intUserID As Integer
                     If Not String.IsNullOrEmpty(strSrcField) Then
                         If Not IsDBNull(drSource(strSrcField)) Then
-                            strUser = CType(drSource(strSrcField) & String.Empty, String)
+                            strUser = drSource(strSrcField) & String.Empty
                         Else
                             strUser = "docupro"
                         End If
@@ -376,8 +375,8 @@ Partial Module modMain
                         ' IDENT_CURRENT reports the last identity for the table from any session,
                         ' so this holds only while nothing else inserts into Receipts. A null
                         ' result becomes "" and then 0.
-                        strSrcSql = "SELECT IDENT_CURRENT('Receipts')"
-                        cmdDest.CommandText = strSrcSql
+                        strSQL = "SELECT IDENT_CURRENT('Receipts')"
+                        cmdDest.CommandText = strSQL
                         intReceiptID = CInt(Val(cmdDest.ExecuteScalar & ""))
                     End If
 
@@ -449,8 +448,8 @@ Partial Module modMain
                         Continue While
                     End Try
 
-                    strSrcSql = "SELECT IDENT_CURRENT('Documents')"
-                    cmdDest.CommandText = strSrcSql
+                    strSQL = "SELECT IDENT_CURRENT('Documents')"
+                    cmdDest.CommandText = strSQL
                     ' This ID is written to ConversionKey, both history entries,
                     ' DocumentInstrument and the fee rows.
                     Dim intDocID As Integer = CInt(cmdDest.ExecuteScalar)
@@ -458,8 +457,8 @@ Partial Module modMain
                     ' Links the new document ID back to the source InternalId. InternalId is
                     ' source text, so it goes in as a parameter. 'ER' tags the keys written by
                     ' ConvertERDocs.
-                    strSrcSql = "INSERT INTO ConversionKey ([DocID], [DocumentID], [AttachmentID]) VALUES (" & intDocID & ", @DocumentID, 'ER')"
-                    cmdDest.CommandText = strSrcSql
+                    strSQL = "INSERT INTO ConversionKey ([DocID], [DocumentID], [AttachmentID]) VALUES (" & intDocID & ", @DocumentID, 'ER')"
+                    cmdDest.CommandText = strSQL
                     ' cmdDest is reused for the IDENT_CURRENT queries, so clearing here and after
                     ' the insert keeps @DocumentID from being sent with them.
                     cmdDest.Parameters.Clear()
@@ -480,8 +479,7 @@ Partial Module modMain
                     impEvent.UserID = 1
                     impEvent.ItemID = intDocID
                     impEvent.WorkStation = GlobalMethods.GetMachineName
-                    Dim entryImport As Domain.EventLog = impEvent
-                    listEvents.Add(entryImport)
+                    listEvents.Add(impEvent)
 
                     ' Add entry to document created 
                     impEvent = New Domain.EventLog
@@ -492,8 +490,7 @@ Partial Module modMain
                     impEvent.ItemID = intDocID
                     impEvent.UserID = 1
                     impEvent.WorkStation = GlobalMethods.GetMachineName
-                    Dim crEntry As Domain.EventLog = impEvent
-                    listEvents.Add(crEntry)
+                    listEvents.Add(impEvent)
 
                     If modCount > 0 Then
                         impEvent = New Domain.EventLog
@@ -504,8 +501,7 @@ Partial Module modMain
                         impEvent.ItemID = intDocID
                         impEvent.UserID = 1
                         impEvent.WorkStation = String.Empty
-                        Dim modEntry As Domain.EventLog = impEvent
-                        listEvents.Add(modEntry)
+                        listEvents.Add(impEvent)
                     End If
                     DataController.EventLogProvider.StoreEventLogs(listEvents)
 
@@ -519,14 +515,13 @@ Partial Module modMain
                         If strInstCode.Length > 15 Then
                             strInstCode = strInstCode.Substring(0, 15)
                         End If
-                        Dim dicInstData As New Domain.Instrument
-                        dicInstData.Name = strInstName
-                        dicInstData.Code = strInstCode
-                        dicInstData.BookTypeID = 0
-                        dicInstData.Party1 = String.Empty
-                        dicInstData.Party2 = String.Empty
-                        Dim InstD As Domain.Instrument = dicInstData
-                        DataController.Instruments.StoreInstrument(InstD)
+                        Dim newInstrument As New Domain.Instrument
+                        newInstrument.Name = strInstName
+                        newInstrument.Code = strInstCode
+                        newInstrument.BookTypeID = 0
+                        newInstrument.Party1 = String.Empty
+                        newInstrument.Party2 = String.Empty
+                        DataController.Instruments.StoreInstrument(newInstrument)
                         frmMain.WriteLogEntry(curDocNum & "> " & "Instrument not found. Added new instrument " & strInstName)
                         intInstID = GlobalMethods.GetInstID(conDest, strInstName)
                     End If
@@ -557,13 +552,12 @@ Partial Module modMain
                         strPage = String.Empty
                     End If
 
-                    Dim dicDocInst As New Domain.DocumentInstrument
-                    dicDocInst.DocumentId = intDocID
-                    dicDocInst.InstrumentId = intInstID
-                    dicDocInst.Book = strBook
-                    dicDocInst.Page = strPage
-                    Dim instru As Domain.DocumentInstrument = dicDocInst
-                    DataController.DocumentInstruments.StoreDocumentInstrument(instru)
+                    Dim newDocInst As New Domain.DocumentInstrument
+                    newDocInst.DocumentId = intDocID
+                    newDocInst.InstrumentId = intInstID
+                    newDocInst.Book = strBook
+                    newDocInst.Page = strPage
+                    DataController.DocumentInstruments.StoreDocumentInstrument(newDocInst)
 
                     If curServiceFees > 0 Then
                         Dim listReceiptItems As New List(Of Domain.ReceiptItem)
@@ -572,8 +566,7 @@ Partial Module modMain
                         newReceiptItem.DocID = intDocID
                         newReceiptItem.InstrumentID = intInstID
                         newReceiptItem.ChargeTotal = curServiceFees
-                        Dim ri As Domain.ReceiptItem = newReceiptItem
-                        listReceiptItems.Add(ri)
+                        listReceiptItems.Add(newReceiptItem)
                         ' A failure is logged with this document's ID and the transactions below,
                         ' which hang on the item's ID, are skipped.
                         Try
@@ -602,8 +595,8 @@ Partial Module modMain
                         End Try
                         ' Same precondition as the Receipts identity: this is the item just stored
                         ' only while no other session inserts into ReceiptItems.
-                        strSrcSql = "SELECT IDENT_CURRENT('ReceiptItems')"
-                        cmdDest.CommandText = strSrcSql
+                        strSQL = "SELECT IDENT_CURRENT('ReceiptItems')"
+                        cmdDest.CommandText = strSQL
                         Dim intReceiptItemID As Integer = CInt(cmdDest.ExecuteScalar)
 
                         Dim listAccountTransactions As New List(Of Domain.Transaction)
@@ -617,8 +610,7 @@ Partial Module modMain
                         ' +25.00.
                         newTrans.Amount = curServiceFees * -1D
                         newTrans.PaymentType = "Charge"
-                        Dim trns As Domain.Transaction = newTrans
-                        listAccountTransactions.Add(trns)
+                        listAccountTransactions.Add(newTrans)
 
                         ' Cash
                         newTrans = New Domain.Transaction
@@ -628,8 +620,7 @@ Partial Module modMain
                         newTrans.AccountID = 0
                         newTrans.Amount = curServiceFees
                         newTrans.PaymentType = "Cash"
-                        Dim trn2 As Domain.Transaction = newTrans
-                        listAccountTransactions.Add(trn2)
+                        listAccountTransactions.Add(newTrans)
                         Try
                             DataController.transaction.StoreTransactions(listAccountTransactions)
                         Catch ex As Exception

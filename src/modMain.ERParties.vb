@@ -9,10 +9,10 @@ Partial Module modMain
 
         'This procedure adds parties for ER documents
 
-        Dim cmdSrc As New Odbc.OdbcCommand, strSQL As String, cmdDest As New SqlClient.SqlCommand, daDest As New Odbc.OdbcDataAdapter, rsSrc As Odbc.OdbcDataReader
+        Dim cmdSrc As New Odbc.OdbcCommand, strSQL As String, cmdDest As New SqlClient.SqlCommand, daSrc As New Odbc.OdbcDataAdapter, rsSrc As Odbc.OdbcDataReader
         Dim dt As New DataTable, strDataFile As String
 
-        Dim dblCount As Integer
+        Dim intCount As Integer
 
         Dim strDocNumber As String, iDocID As Integer
         Dim strGrantor As String, iSortOrder As Integer
@@ -32,11 +32,11 @@ Partial Module modMain
         ' The data file is queried through ODBC as if it were a table, with its name placed inside
         ' the brackets.
         cmdSrc.CommandText = strSQL
-        daDest.SelectCommand = cmdSrc
+        daSrc.SelectCommand = cmdSrc
         ' The filled table is used only to count rows. The reader below runs the same query again
         ' to do the actual work.
-        daDest.Fill(dt)
-        dblCount = dt.Rows.Count
+        daSrc.Fill(dt)
+        intCount = dt.Rows.Count
 
         rsSrc = cmdSrc.ExecuteReader()
         strLastFileNo = String.Empty
@@ -60,8 +60,7 @@ Partial Module modMain
 
             'Trap for grantors that exceed field length
             If strGrantor.Length > 70 Then
-                Dim str As String = strGrantor
-                strGrantor = str.Substring(0, 70)
+                strGrantor = strGrantor.Substring(0, 70)
 
                 log = New ConversionStorage.Domain.ConversionLog
                 With log
@@ -99,7 +98,7 @@ Partial Module modMain
                     With p
                         .DocumentID = iDocID
                         .PartyName = strGrantor
-                        .PartyType = 1 'grantor
+                        .PartyType = ConversionStorage.Domain.PartyTypes.Grantor
                         .SortOrder = iSortOrder
                     End With
 
@@ -148,8 +147,8 @@ Partial Module modMain
 
         strSQL = "SELECT [InternalId], [Doc#], [Grantee] FROM [" & strDataFile & "] ORDER BY [InternalId]"
         cmdSrc.CommandText = strSQL
-        daDest.SelectCommand = cmdSrc
-        daDest.Fill(dt)
+        daSrc.SelectCommand = cmdSrc
+        daSrc.Fill(dt)
 
         rsSrc = cmdSrc.ExecuteReader()
         strLastFileNo = String.Empty
@@ -169,8 +168,7 @@ Partial Module modMain
 
             'Trap for grantees that exceed field length
             If strGrantee.Length > 70 Then
-                Dim str As String = strGrantee
-                strGrantee = str.Substring(0, 70)
+                strGrantee = strGrantee.Substring(0, 70)
 
                 log = New ConversionStorage.Domain.ConversionLog
                 With log
@@ -204,7 +202,7 @@ Partial Module modMain
                     With p
                         .DocumentID = iDocID
                         .PartyName = strGrantee
-                        .PartyType = 2 'grantee
+                        .PartyType = ConversionStorage.Domain.PartyTypes.Grantee
                         .SortOrder = iSortOrder
                     End With
 
@@ -258,19 +256,19 @@ Partial Module modMain
 
     Public Sub ConvertFromFile(ByVal conSrc As Odbc.OdbcConnection, ByVal conDest As SqlClient.SqlConnection)
 
-        Dim cmdSrc As New Odbc.OdbcCommand, strSQL As String, cmdDest As New SqlClient.SqlCommand, daDest As New Odbc.OdbcDataAdapter, rsSrc As Odbc.OdbcDataReader
+        Dim cmdSrc As New Odbc.OdbcCommand, strSQL As String, cmdDest As New SqlClient.SqlCommand, daSrc As New Odbc.OdbcDataAdapter, rsSrc As Odbc.OdbcDataReader
         Dim dt As New DataTable
 
 
         cmdSrc.Connection = conSrc
         cmdDest.Connection = conDest
 
-        Dim dblCount As Integer
+        Dim intCount As Integer
         strSQL = "SELECT * FROM [JalleMex1996-2011.txt]"
         cmdSrc.CommandText = strSQL
-        daDest.SelectCommand = cmdSrc
-        daDest.Fill(dt)
-        dblCount = dt.Rows.Count
+        daSrc.SelectCommand = cmdSrc
+        daSrc.Fill(dt)
+        intCount = dt.Rows.Count
 
         rsSrc = cmdSrc.ExecuteReader()
 
