@@ -13,9 +13,7 @@ Partial Module modMain
         Dim srcAdapter As New OleDb.OleDbDataAdapter
         Dim destDR As OleDb.OleDbDataReader
         Dim myDataTable As New DataTable
-        Dim srcDataTable As DataTable
-        Dim lastDataTable As DataTable
-        Dim recCount, intCurrRow, intUserID As Integer
+        Dim recCount, intUserID As Integer
         Dim strSQL, srcConnStr, srcServer, srcDatabase As String
 
         srcServer = frmMain.txtSrcServer.Text
@@ -128,9 +126,7 @@ Partial Module modMain
         Dim srcAdapter As New OleDb.OleDbDataAdapter
         Dim destDR As OdbcDataReader
         Dim myDataTable As New DataTable
-        Dim srcDataTable As DataTable
-        Dim lastDataTable As DataTable
-        Dim recCount, intCurrRow, intUserID As Integer
+        Dim recCount, intUserID As Integer
         Dim strSQL, srcConnStr, srcServer, srcDatabase As String
 
         srcServer = frmMain.txtSrcServer.Text
@@ -252,9 +248,7 @@ Partial Module modMain
         Dim srcAdapter As New OleDb.OleDbDataAdapter
         Dim destDR As OleDb.OleDbDataReader
         Dim myDataTable As New DataTable
-        Dim srcDataTable As DataTable
-        Dim lastDataTable As DataTable
-        Dim recCount, q, r, intCurrRow, intUserID As Integer
+        Dim recCount, q, r, intUserID As Integer
         Dim strSQL, srcConnStr, srcServer, srcDatabase As String
 
         srcServer = frmMain.txtSrcServer.Text

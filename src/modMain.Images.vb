@@ -16,8 +16,8 @@ Partial Module modMain
         Dim adpt As New OdbcDataAdapter
         Dim rdrSrc As OdbcDataReader
         Dim dtData, dtRedactions As New DataTable
-        Dim lngTotRecs, lngKeyID As Integer
-        Dim strSQL, strImagePath, strFilePath As String
+        Dim lngTotRecs As Integer
+        Dim strSQL, strImagePath As String
         Dim strSrcFile As String = frmMain.txtDataFile.Text
         Dim strTiffPath As String
         Dim strLastImageName As String = String.Empty
@@ -46,8 +46,6 @@ Partial Module modMain
 
         lngTotRecs = dtData.Rows.Count
         strLastImageName = String.Empty
-        Dim strLine As String
-        Dim aryLine() As String
         Dim strDocNumber As String = String.Empty
         Dim lngDocID As Integer
         Dim strImageName As String
@@ -56,7 +54,6 @@ Partial Module modMain
         rdrSrc = cmdSrc.ExecuteReader
 
         Do While rdrSrc.Read
-            Dim strRelPath As String
             strDocNumber = Trim(rdrSrc("InternalId"))
             intXPos = Val(rdrSrc("Xpos") & "")
             intYPos = Val(rdrSrc("YPos") & "")
@@ -140,13 +137,13 @@ Partial Module modMain
         lngTotRecs = dtData.Rows.Count
         Dim strLine As String
         Dim aryLine() As String
-        Dim strDocNumber, strImage, strFileType As String
+        Dim strDocNumber, strImage As String
         ' The query runs a second time here; rows are processed from this reader, and dtData only
         ' supplies the count.
         rdrSrc = cmdSrc.ExecuteReader
 
         Do While rdrSrc.Read
-            Dim strRelPath, strFilePath, strFileName, strDeptName, strDeptNumber As String
+            Dim strRelPath, strFilePath, strFileName, strDeptName As String
             Dim intDeptID As Integer
             strImage = frmMain.txtSrcImages.Text
             strDocNumber = rdrSrc("ImageID") & String.Empty
@@ -164,7 +161,6 @@ Partial Module modMain
             strDeptName = GetDeptName(conDest, intDeptID)
 
             strFileName = GetDocNumber(conDest, lngKeyID, intDeptID)
-            Dim i As Integer
             ' A key of 0 or less skips every path in the row without a log entry.
             If lngKeyID > 0 Then
                 For Each strFilePath In aryLine
@@ -269,8 +265,7 @@ Partial Module modMain
 
         Dim strDoc As String
         Dim strWhere As String = String.Empty
-        Dim strLine As String
-        Dim strDocNumber, strFilePath, strImageName, strFileName, strTiffPath, strTiffName As String
+        Dim strDocNumber, strFilePath, strImageName As String
 
         strDoc = frmMain.txtStartDoc.Text
         If Not String.IsNullOrEmpty(strDoc) Then
@@ -348,8 +343,7 @@ Partial Module modMain
 
         Dim strDoc As String
         Dim strWhere As String = String.Empty
-        Dim strLine As String
-        Dim strDocNumber, strFilePath, strImageName, strFileName, strTiffName, strDeptName, strDeptNumber As String
+        Dim strDocNumber, strFilePath, strImageName, strFileName, strDeptName As String
         Dim strImageType As String
 
         cmdSrc.Connection = conSrc
@@ -549,9 +543,8 @@ Partial Module modMain
         Dim lngTotRecs, lngDepID As Integer
         Dim strTempTiffPath, strImagePath As String
         Dim strImage As String = frmMain.txtSrcImages.Text & "\"
-        Dim strSQL, strRelPath, strTiffPath As String
+        Dim strSQL, strTiffPath As String
         Dim tiff As New ZENRATORImaging.TIFFUtility
-        Dim strFile As String
         Dim strSuppFile As String
 
         adpt = New Odbc.OdbcDataAdapter
@@ -559,8 +552,7 @@ Partial Module modMain
 
         Dim strDoc As String
         Dim strWhere As String = String.Empty
-        Dim strLine As String
-        Dim strDocNumber, strFilePath, strImageName, strFileName, strTiffName, strDeptName, strDeptNumber As String
+        Dim strDocNumber, strImageName, strDeptName As String
         Dim strImageType As String
 
         cmdSrc.Connection = conSrc

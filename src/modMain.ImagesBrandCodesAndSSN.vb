@@ -33,10 +33,8 @@ Partial Module modMain
         Dim intImageType As Integer
         Dim intTotalDocs As Integer
 
-        Dim strDeptName As String
         Dim strDepFolder As String
         Dim strDest As String
-        Dim strDestFile As String
         Dim strDocNumber As String
         Dim strFileName As String
         Dim strImageFolder As String
@@ -432,7 +430,6 @@ Partial Module modMain
         Dim ImportAdapter As New OleDbDataAdapter
         Dim SplitReader As OdbcDataReader
         Dim SplitTable As New DataTable
-        Dim UccTable, TitleTable As DataTable
         Dim intDeptID, intRows As Integer
         Dim strTitleNum As String
         Dim strBrandAlpha As String
@@ -573,7 +570,6 @@ Partial Module modMain
         Dim ImportAdapter As New OleDbDataAdapter
         Dim ImportReader As OleDbDataReader
         Dim SplitTable As New DataTable
-        Dim UccTable, TitleTable As DataTable
         Dim intRows As Integer
         Dim strSelect As String
 
