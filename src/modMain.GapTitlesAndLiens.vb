@@ -13,7 +13,7 @@ Partial Module modMain
         Dim srcAdapter As New OleDb.OleDbDataAdapter
         Dim destDR As OleDb.OleDbDataReader
         Dim myDataTable As New DataTable
-        Dim recCount, intUserID As Integer
+        Dim recCount, intUCCDeptID As Integer
         Dim strSQL, srcConnStr, srcServer, srcDatabase As String
 
         srcServer = frmMain.txtSrcServer.Text
@@ -37,7 +37,7 @@ Partial Module modMain
         strSQL = "SELECT DeptID FROM Departments WHERE DeptName = 'UCC'"
         cmdDest.CommandText = strSQL
         ' Val of the scalar concatenated with "" turns a missing row into 0 instead of throwing.
-        intUserID = Val(cmdDest.ExecuteScalar & "")
+        intUCCDeptID = Val(cmdDest.ExecuteScalar & "")
 
         Dim strDocs As String = String.Empty
         Dim strLastDocNumber As String
@@ -126,7 +126,7 @@ Partial Module modMain
         Dim srcAdapter As New OleDb.OleDbDataAdapter
         Dim destDR As OdbcDataReader
         Dim myDataTable As New DataTable
-        Dim recCount, intUserID As Integer
+        Dim recCount, intUCCDeptID As Integer
         Dim strSQL, srcConnStr, srcServer, srcDatabase As String
 
         srcServer = frmMain.txtSrcServer.Text
@@ -149,7 +149,7 @@ Partial Module modMain
 
         strSQL = "SELECT DeptID FROM Departments WHERE DeptName = 'UCC'"
         cmdDest.CommandText = strSQL
-        intUserID = Val(cmdDest.ExecuteScalar & "")
+        intUCCDeptID = Val(cmdDest.ExecuteScalar & "")
 
         Dim strDocs As String = String.Empty
         Dim strLastDocNumber As String
@@ -248,7 +248,7 @@ Partial Module modMain
         Dim srcAdapter As New OleDb.OleDbDataAdapter
         Dim destDR As OleDb.OleDbDataReader
         Dim myDataTable As New DataTable
-        Dim recCount, q, r, intUserID As Integer
+        Dim recCount, q, r, intUCCDeptID As Integer
         Dim strSQL, srcConnStr, srcServer, srcDatabase As String
 
         srcServer = frmMain.txtSrcServer.Text
@@ -271,7 +271,7 @@ Partial Module modMain
 
         strSQL = "SELECT DeptID FROM Departments WHERE DeptName = 'UCC'"
         cmdDest.CommandText = strSQL
-        intUserID = Val(cmdDest.ExecuteScalar & "")
+        intUCCDeptID = Val(cmdDest.ExecuteScalar & "")
 
         Dim strDocs As String = String.Empty
 

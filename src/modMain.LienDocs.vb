@@ -52,7 +52,7 @@ Partial Module modMain
         Dim date1 As System.Nullable(Of DateTime)
         Dim date2 As System.Nullable(Of DateTime)
         Dim iCount As Integer
-        Dim iUCCInstrType As Integer
+        Dim iUCCDeptID As Integer
         Dim numAmount As System.Nullable(Of Decimal)
         Dim sFilteredAmt As String
 		Dim sFilteredNCEffDate As String
@@ -83,7 +83,7 @@ Partial Module modMain
 
 		' Appending "" turns a Nothing or DBNull result into an empty string, so Val yields 0 when
 		' there is no UCC department.
-		iUCCInstrType = Val(cmdDest.ExecuteScalar() & "")
+		iUCCDeptID = Val(cmdDest.ExecuteScalar() & "")
 
 		Dim sFilter As String = String.Empty
 
