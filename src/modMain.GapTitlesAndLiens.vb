@@ -66,9 +66,9 @@ Partial Module modMain
             End If
             Dim intLienID As Integer = Val(destDR("ID") & "")
 
-            Dim strLine1 As String = String.Empty
+            Dim strInstrumentName As String = String.Empty
             If Not IsDBNull(destDR("Line3")) Then
-                strLine1 = Trim(destDR("Line3"))
+                strInstrumentName = Trim(destDR("Line3"))
             End If
 
             Dim titleID As Integer = 0
@@ -78,13 +78,13 @@ Partial Module modMain
                 titleNum = GlobalMethods.GetTitleNumber(conDest, titleID)
             End If
 
-            If Not String.IsNullOrEmpty(strLienDoc) AndAlso Not String.IsNullOrEmpty(strLine1) Then
+            If Not String.IsNullOrEmpty(strLienDoc) AndAlso Not String.IsNullOrEmpty(strInstrumentName) Then
                 Dim intDocID As Integer
                 ' Line3 holds the instrument name, as ProcessLienUpdates fills it. Lien numbers
                 ' shorter than 9 characters need the file number, title number and instrument name
                 ' together to find the document. Longer numbers go straight to GetDocID.
                 If strLienDoc.Length < 9 Then
-                    strSQL = "SELECT Documents.DocID FROM Documents INNER JOIN DocInstruments ON Documents.DocID = DocInstruments.DocID WHERE FileNumber = '" & GlobalMethods.SqlSafe(strLienDoc) & "' AND TitleNumber = '" & GlobalMethods.SqlSafe(titleNum) & "' AND Instrumentid = (SELECT InstrumentID FROM Instruments WHERE [Name] = '" & GlobalMethods.SqlSafe(strLine1) & "')"
+                    strSQL = "SELECT Documents.DocID FROM Documents INNER JOIN DocInstruments ON Documents.DocID = DocInstruments.DocID WHERE FileNumber = '" & GlobalMethods.SqlSafe(strLienDoc) & "' AND TitleNumber = '" & GlobalMethods.SqlSafe(titleNum) & "' AND Instrumentid = (SELECT InstrumentID FROM Instruments WHERE [Name] = '" & GlobalMethods.SqlSafe(strInstrumentName) & "')"
                     cmdDest.CommandText = strSQL
                     intDocID = Val(cmdDest.ExecuteScalar & "")
                 Else
