@@ -115,13 +115,13 @@ Partial Module modMain
             Dim sNCDocNbr As String
             Dim dtLienDoc As DataTable
             Dim sUCCDocNbr As String
-			Dim lngNewinstrID As Integer
+			Dim iTitleID As Integer
 			sTitleNbr = Trim(drSrc("TTL_TITLE_NBR"))
 			' Source title numbers carry a zero after the "02-" prefix that the destination omits,
 			' so "02-01318938" is looked up as "02-1318938". Both updates key on the title ID
 			' found from this form.
 			sTitleNumber2 = sTitleNbr.Replace("02-0", "02-")
-			lngNewinstrID = GetTitleID(conDest, sTitleNumber2)
+			iTitleID = GetTitleID(conDest, sTitleNumber2)
             dtLienNC = New DataTable
 
             cmdLienNC = New OdbcCommand
@@ -224,7 +224,7 @@ Partial Module modMain
                 ' Only the lien whose Number is this file number is updated, with NULL rather than
                 ' DocID 0 for a missing match. This runs before the UCC pass, so liens whose Number
                 ' matches a UCC instrument end with the DocID set there.
-                sQuery = "UPDATE TitleLiens SET DocID = " & If(iDocumentID <= 0, "NULL", iDocumentID) & " WHERE TitleID = " & lngNewinstrID & " AND Number = @Number"
+                sQuery = "UPDATE TitleLiens SET DocID = " & If(iDocumentID <= 0, "NULL", iDocumentID) & " WHERE TitleID = " & iTitleID & " AND Number = @Number"
                 cmdDest.CommandText = sQuery
                 cmdDest.Parameters.AddWithValue("@Number", sFileNbr)
                 cmdDest.ExecuteNonQuery()
@@ -272,7 +272,7 @@ Partial Module modMain
                 UpdateStatus("Updating lien document for title " & sTitleNumber2, False)
                 ' This narrows the update to the lien whose Number equals the UCC instrument
                 ' number, with NULL when no document was found.
-                sQuery = "UPDATE TitleLiens SET DocID = " & If(iLienDocID <= 0, "NULL", iLienDocID) & " WHERE TitleID = " & lngNewinstrID & " AND Number = @Number"
+                sQuery = "UPDATE TitleLiens SET DocID = " & If(iLienDocID <= 0, "NULL", iLienDocID) & " WHERE TitleID = " & iTitleID & " AND Number = @Number"
                 cmdDest.CommandText = sQuery
                 cmdDest.Parameters.AddWithValue("@Number", sInstrumentNumber)
                 cmdDest.ExecuteNonQuery()
