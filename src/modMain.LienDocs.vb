@@ -114,7 +114,7 @@ Partial Module modMain
             Dim sLienFileNbr As String
             Dim sNCDocNbr As String
             Dim dtLienDoc As DataTable
-            Dim sUCCDocNbr As String
+            Dim sUCCVIN As String
 			Dim iTitleID As Integer
 			sTitleNbr = Trim(drSrc("TTL_TITLE_NBR"))
 			' Source title numbers carry a zero after the "02-" prefix that the destination omits,
@@ -261,8 +261,8 @@ Partial Module modMain
                 End If
                 sInstrumentNumber = String.Empty
                 If Not IsDBNull(drLienDoc("UCMINS")) Then sInstrumentNumber = Trim(drLienDoc("UCMINS"))
-				sUCCDocNbr = String.Empty
-				If Not IsDBNull(drLienDoc("UCMVIN")) Then sUCCDocNbr = Trim(drLienDoc("UCMVIN"))
+				sUCCVIN = String.Empty
+				If Not IsDBNull(drLienDoc("UCMVIN")) Then sUCCVIN = Trim(drLienDoc("UCMVIN"))
 				If Not IsDBNull(drLienDoc("UCMNBR")) Then sLienFileNbr = Trim(drLienDoc("UCMNBR"))
                 iLienDocID = 0
 
