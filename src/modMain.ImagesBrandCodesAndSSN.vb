@@ -432,7 +432,7 @@ Partial Module modMain
         Dim SplitTable As New DataTable
         Dim intDeptID, intRows As Integer
         Dim strTitleNum As String
-        Dim strBrandAlpha As String
+        Dim strTitleKey As String
         Dim strSelect As String
 
         Dim intBrandCode As Integer
@@ -488,12 +488,12 @@ Partial Module modMain
         Dim strBrand As String
         Do While SplitReader.Read
             strTitleNum = SplitReader("TTL_TITLE_NBR")
-            strBrandAlpha = String.Empty
+            strTitleKey = String.Empty
             ' An 11-character title number drops its fourth character, so "ABC-1234567" becomes
             ' "ABC1234567". A title number of any other length gives no key, and its row is passed
             ' over.
             If strTitleNum.Length = 11 Then
-                strBrandAlpha = strTitleNum.Substring(0, 3) & strTitleNum.Substring(4, 7)
+                strTitleKey = strTitleNum.Substring(0, 3) & strTitleNum.Substring(4, 7)
             Else
                 Continue Do
             End If
@@ -540,10 +540,9 @@ Partial Module modMain
                 Case Else
                     intBrandCode = 0
             End Select
-            UpdateStatus("Updating Brand data for title " & strBrandAlpha, False)
-            ' BrandAlpha receives the damage letter. strBrandAlpha, despite its name, holds the
-            ' title number used as the key.
-            strSelect = "UPDATE Titles SET BrandAlpha = '" & SqlSafe(strBrand) & "', BrandCode = " & intBrandCode & " WHERE Number = '" & SqlSafe(strBrandAlpha) & "'"
+            UpdateStatus("Updating Brand data for title " & strTitleKey, False)
+            ' BrandAlpha receives the damage letter; strTitleKey is the title number used as the key.
+            strSelect = "UPDATE Titles SET BrandAlpha = '" & SqlSafe(strBrand) & "', BrandCode = " & intBrandCode & " WHERE Number = '" & SqlSafe(strTitleKey) & "'"
 
             BCmd.CommandText = strSelect
             BCmd.ExecuteNonQuery()
