@@ -145,7 +145,7 @@ Partial Module modMain
 
                 Dim curDir = New DirectoryInfo(strSrc)
                 Dim intFileCount As Integer = 0
-                Dim dirPages As Integer = 0
+                Dim intPgNum As Integer = 0
                 Dim strPageTemp As String
                 If Directory.Exists(strSrc) Then
                     For Each strFile As FileInfo In curDir.GetFiles("*.*", SearchOption.TopDirectoryOnly)
@@ -158,7 +158,7 @@ Partial Module modMain
                         strPageTemp = strFileName.Substring(strFileName.IndexOf("-") + 1, 4)
                         ' Val reads only leading digits, so a non-numeric page part becomes page
                         ' 0.
-                        dirPages = Val(strPageTemp & "")
+                        intPgNum = Val(strPageTemp & "")
                         intFileCount = intFileCount + 1
                         ' MARAPP pages are stored as image type 2. All others keep type 1.
                         If strImageType = "MARAPP" Then
@@ -199,7 +199,7 @@ Partial Module modMain
                         End If
 
                         'check for duplicates
-                        strSelect = "SELECT ImageID FROM Images WHERE DocID = " & intDocID & " AND PageNumber = " & dirPages
+                        strSelect = "SELECT ImageID FROM Images WHERE DocID = " & intDocID & " AND PageNumber = " & intPgNum
                         BCmd.CommandText = strSelect
                         ' ExecuteScalar returns Nothing when no row exists. Nothing & "" gives "",
                         ' and Val gives 0, so 0 means no record yet. Reruns therefore don't add a
@@ -214,7 +214,7 @@ Partial Module modMain
                                 .DocID = intDocID
                                 .RelativePath = strPath
                                 .FileName = strFileName
-                                .PageNumber = dirPages
+                                .PageNumber = intPgNum
                                 .ImageTypeID = intImageType
                             End With
 
