@@ -248,7 +248,7 @@ Partial Module modMain
         Dim srcAdapter As New OleDb.OleDbDataAdapter
         Dim destDR As OleDb.OleDbDataReader
         Dim myDataTable As New DataTable
-        Dim recCount, q, r, intUCCDeptID As Integer
+        Dim recCount, twoLienRecCount, oneLienRecCount, intUCCDeptID As Integer
         Dim strSQL, srcConnStr, srcServer, srcDatabase As String
 
         srcServer = frmMain.txtSrcServer.Text
@@ -310,8 +310,8 @@ Partial Module modMain
         End While
 
         destDR.Close()
-        ' Fill appends to rows already in the table. Clearing here keeps q, and later r, to the
-        ' row count of a single pass.
+        ' Fill appends to rows already in the table. Clearing here keeps twoLienRecCount, and later
+        ' oneLienRecCount, to the row count of a single pass.
         myDataTable.Clear()
 
         'NOW HANDLE THE TWO LIEN TITLES
@@ -326,7 +326,7 @@ Partial Module modMain
         srcAdapter.SelectCommand = srcCommand
         srcAdapter.Fill(myDataTable)
 
-        q = myDataTable.Rows.Count
+        twoLienRecCount = myDataTable.Rows.Count
 
         destDR = srcCommand.ExecuteReader
         While destDR.Read()
@@ -348,7 +348,7 @@ Partial Module modMain
         srcAdapter.SelectCommand = srcCommand
         srcAdapter.Fill(myDataTable)
 
-        r = myDataTable.Rows.Count
+        oneLienRecCount = myDataTable.Rows.Count
 
         destDR = srcCommand.ExecuteReader
         While destDR.Read()
