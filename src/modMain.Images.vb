@@ -46,7 +46,7 @@ Partial Module modMain
 
         lngTotRecs = dtData.Rows.Count
         strLastImageName = String.Empty
-        Dim strDocNumber As String = String.Empty
+        Dim strInternalId As String = String.Empty
         Dim lngDocID As Integer
         Dim strImageName As String
         Dim lngPgNum, intXPos, intYPos, intWidth, intHeight, intX2, intY2 As Integer
@@ -54,7 +54,7 @@ Partial Module modMain
         rdrSrc = cmdSrc.ExecuteReader
 
         Do While rdrSrc.Read
-            strDocNumber = Trim(rdrSrc("InternalId"))
+            strInternalId = Trim(rdrSrc("InternalId"))
             intXPos = Val(rdrSrc("Xpos") & "")
             intYPos = Val(rdrSrc("YPos") & "")
             intWidth = Val(rdrSrc("Width") & "")
@@ -65,7 +65,7 @@ Partial Module modMain
             intY2 = intYPos + intHeight
 
             'no need to create image directories, they exist
-            lngDocID = GetKeyId(conDest, strDocNumber)
+            lngDocID = GetKeyId(conDest, strInternalId)
             lngPgNum = Val(rdrSrc("Page") & "")
             Dim strSubFolder As String = String.Empty
             strSQL = "SELECT RelativePath FROM Images WHERE DocID = " & lngDocID & " AND PageNumber = " & lngPgNum
@@ -135,9 +135,9 @@ Partial Module modMain
         adpt.Fill(dtData)
 
         lngTotRecs = dtData.Rows.Count
-        Dim strLine As String
+        Dim strInternalId As String
         Dim aryLine() As String
-        Dim strDocNumber, strImage As String
+        Dim strImageList, strImage As String
         ' The query runs a second time here; rows are processed from this reader, and dtData only
         ' supplies the count.
         rdrSrc = cmdSrc.ExecuteReader
@@ -146,14 +146,14 @@ Partial Module modMain
             Dim strRelPath, strFilePath, strFileName, strDeptName As String
             Dim intDeptID As Integer
             strImage = frmMain.txtSrcImages.Text
-            strDocNumber = rdrSrc("ImageID") & String.Empty
+            strImageList = rdrSrc("ImageID") & String.Empty
             ' ImageID holds a semicolon-separated list of page file paths, each becoming one page.
             ' The WHERE clause keeps nulls out of this Split.
             aryLine = rdrSrc("ImageID").Split(";")
 
             'create image files
-            strLine = rdrSrc("InternalId")
-            lngKeyID = GetKeyId(conDest, strLine)
+            strInternalId = rdrSrc("InternalId")
+            lngKeyID = GetKeyId(conDest, strInternalId)
             intDeptID = 0
             strSQL = "SELECT DepartmentID FROM Documents WHERE DocID = " & lngKeyID
             cmdDest.CommandText = strSQL
@@ -221,7 +221,7 @@ Partial Module modMain
                                 End Try
                             End If
                         Else
-                            frmMain.WriteLogEntry(strFileName & "> File not found: " & strDocNumber)
+                            frmMain.WriteLogEntry(strFileName & "> File not found: " & strImageList)
                         End If
 
                         ' The record is stored even when the source file was missing or the copy
