@@ -9,7 +9,7 @@ Partial Module modMain
     Sub LinkLienDocs(ByVal conSrc As OdbcConnection, ByVal conDest As SqlClient.SqlConnection)
         Dim cmdSrc As New OdbcCommand
         Dim cmdDest As New SqlClient.SqlCommand
-        Dim DestAdapter As New OdbcDataAdapter
+        Dim odbcAdapter As New OdbcDataAdapter
         Dim srcAdapter As New OleDb.OleDbDataAdapter
         Dim destDR As OleDb.OleDbDataReader
         Dim myDataTable As New DataTable
@@ -122,7 +122,7 @@ Partial Module modMain
     Sub CancelGapTitles(ByVal conSrc As OdbcConnection, ByVal conDest As SqlClient.SqlConnection)
         Dim cmdSrc As New OdbcCommand
         Dim cmdDest As New SqlClient.SqlCommand
-        Dim DestAdapter As New OdbcDataAdapter
+        Dim odbcAdapter As New OdbcDataAdapter
         Dim srcAdapter As New OleDb.OleDbDataAdapter
         Dim destDR As OdbcDataReader
         Dim myDataTable As New DataTable
@@ -164,8 +164,8 @@ Partial Module modMain
         ' per row, so the latest cancellation date and code are the ones that remain.
         strSQL = "SELECT TTL_TITLE_NBR, TTL_INACTIVE_DATE, TTL_TRAN_CD FROM TTLRTITLE.csv where TTL_INACTIVE_DATE BETWEEN 20140101 AND 20141013 AND TTL_TRAN_CD IN ('CA', 'RA', 'IC', 'DT', 'LS', 'RP', 'RT', 'TA', 'TR') ORDER BY TTL_INACTIVE_DATE"
         cmdSrc.CommandText = strSQL
-        DestAdapter.SelectCommand = cmdSrc
-        DestAdapter.Fill(myDataTable)
+        odbcAdapter.SelectCommand = cmdSrc
+        odbcAdapter.Fill(myDataTable)
 
         recCount = myDataTable.Rows.Count
 
@@ -244,7 +244,7 @@ Partial Module modMain
     Sub UpdateGapLiens(ByVal conSrc As OdbcConnection, ByVal conDest As SqlClient.SqlConnection)
         Dim cmdSrc As New OdbcCommand
         Dim cmdDest As New SqlClient.SqlCommand
-        Dim DestAdapter As New OdbcDataAdapter
+        Dim odbcAdapter As New OdbcDataAdapter
         Dim srcAdapter As New OleDb.OleDbDataAdapter
         Dim destDR As OleDb.OleDbDataReader
         Dim myDataTable As New DataTable
