@@ -11,7 +11,7 @@ Partial Module modMain
         Dim cmdDest As New SqlClient.SqlCommand
         Dim odbcAdapter As New OdbcDataAdapter
         Dim srcAdapter As New OleDb.OleDbDataAdapter
-        Dim destDR As OleDb.OleDbDataReader
+        Dim srcReader As OleDb.OleDbDataReader
         Dim myDataTable As New DataTable
         Dim recCount, intUCCDeptID As Integer
         Dim strSQL, srcConnStr, srcServer, srcDatabase As String
@@ -57,24 +57,24 @@ Partial Module modMain
 
         ' The reader runs the query again on its own OLE DB connection. This leaves conDest free
         ' for the updates inside the loop.
-        destDR = srcCommand.ExecuteReader
+        srcReader = srcCommand.ExecuteReader
 
-        While destDR.Read
+        While srcReader.Read
             Dim strLienDoc As String = String.Empty
-            If Not IsDBNull(destDR("Number")) Then
-                strLienDoc = Trim(destDR("Number"))
+            If Not IsDBNull(srcReader("Number")) Then
+                strLienDoc = Trim(srcReader("Number"))
             End If
-            Dim intLienID As Integer = Val(destDR("ID") & "")
+            Dim intLienID As Integer = Val(srcReader("ID") & "")
 
             Dim strInstrumentName As String = String.Empty
-            If Not IsDBNull(destDR("Line3")) Then
-                strInstrumentName = Trim(destDR("Line3"))
+            If Not IsDBNull(srcReader("Line3")) Then
+                strInstrumentName = Trim(srcReader("Line3"))
             End If
 
             Dim titleID As Integer = 0
             Dim titleNum As String = String.Empty
-            If Not IsDBNull(destDR("TitleID")) Then
-                titleID = Val(destDR("TitleID") & "")
+            If Not IsDBNull(srcReader("TitleID")) Then
+                titleID = Val(srcReader("TitleID") & "")
                 titleNum = GlobalMethods.GetTitleNumber(conDest, titleID)
             End If
 
@@ -107,7 +107,7 @@ Partial Module modMain
             End If
         End While
 
-        destDR.Close()
+        srcReader.Close()
         cmdSrc.Dispose()
         cmdDest.Dispose()
         srcCommand.Dispose()
@@ -124,7 +124,7 @@ Partial Module modMain
         Dim cmdDest As New SqlClient.SqlCommand
         Dim odbcAdapter As New OdbcDataAdapter
         Dim srcAdapter As New OleDb.OleDbDataAdapter
-        Dim destDR As OdbcDataReader
+        Dim srcReader As OdbcDataReader
         Dim myDataTable As New DataTable
         Dim recCount, intUCCDeptID As Integer
         Dim strSQL, srcConnStr, srcServer, srcDatabase As String
@@ -169,24 +169,24 @@ Partial Module modMain
 
         recCount = myDataTable.Rows.Count
 
-        destDR = cmdSrc.ExecuteReader
+        srcReader = cmdSrc.ExecuteReader
 
-        While destDR.Read
+        While srcReader.Read
             Dim strTitleNum As String = String.Empty
-            If Not IsDBNull(destDR("TTL_TITLE_NBR")) Then
-                strTitleNum = Trim(destDR("TTL_TITLE_NBR"))
+            If Not IsDBNull(srcReader("TTL_TITLE_NBR")) Then
+                strTitleNum = Trim(srcReader("TTL_TITLE_NBR"))
                 ' This is the same normalisation as in ProcessLienUpdates, so "02-0123" is looked
                 ' up as "02-123".
                 strTitleNum = strTitleNum.Replace("-0", "-")
-                Dim strCancelDate As String = Trim(destDR("TTL_INACTIVE_DATE"))
+                Dim strCancelDate As String = Trim(srcReader("TTL_INACTIVE_DATE"))
                 Dim dteCancelDate As Date? = Nothing
                 ' TTL_INACTIVE_DATE must be exactly yyyyMMdd. Any other value throws, and that
                 ' ends the whole loop.
                 dteCancelDate = DateTime.ParseExact(strCancelDate, "yyyyMMdd", System.Globalization.CultureInfo.InvariantCulture)
 
                 Dim strCanceled As String = String.Empty
-                If Not IsDBNull(destDR("TTL_TRAN_CD")) Then
-                    strCanceled = Trim(destDR("TTL_TRAN_CD")) & ""
+                If Not IsDBNull(srcReader("TTL_TRAN_CD")) Then
+                    strCanceled = Trim(srcReader("TTL_TRAN_CD")) & ""
                 End If
 
                 GlobalMethods.UpdateStatus("Updating canceled fields for title " & strTitleNum, False)
@@ -230,7 +230,7 @@ Partial Module modMain
 
             End If
         End While
-        destDR.Close()
+        srcReader.Close()
         cmdSrc.Dispose()
         cmdDest.Dispose()
         srcCommand.Dispose()
@@ -246,7 +246,7 @@ Partial Module modMain
         Dim cmdDest As New SqlClient.SqlCommand
         Dim odbcAdapter As New OdbcDataAdapter
         Dim srcAdapter As New OleDb.OleDbDataAdapter
-        Dim destDR As OleDb.OleDbDataReader
+        Dim srcReader As OleDb.OleDbDataReader
         Dim myDataTable As New DataTable
         Dim recCount, twoLienRecCount, oneLienRecCount, intUCCDeptID As Integer
         Dim strSQL, srcConnStr, srcServer, srcDatabase As String
@@ -301,15 +301,15 @@ Partial Module modMain
 
         recCount = myDataTable.Rows.Count
 
-        destDR = srcCommand.ExecuteReader
+        srcReader = srcCommand.ExecuteReader
         Dim strLastTitle As String = String.Empty
 
-        While destDR.Read()
+        While srcReader.Read()
             ' ProcessLienUpdates reads only the current row and must not advance the reader.
-            ProcessLienUpdates(destDR, conDest)
+            ProcessLienUpdates(srcReader, conDest)
         End While
 
-        destDR.Close()
+        srcReader.Close()
         ' Fill appends to rows already in the table. Clearing here keeps twoLienRecCount, and later
         ' oneLienRecCount, to the row count of a single pass.
         myDataTable.Clear()
@@ -328,12 +328,12 @@ Partial Module modMain
 
         twoLienRecCount = myDataTable.Rows.Count
 
-        destDR = srcCommand.ExecuteReader
-        While destDR.Read()
-            ProcessLienUpdates(destDR, conDest)
+        srcReader = srcCommand.ExecuteReader
+        While srcReader.Read()
+            ProcessLienUpdates(srcReader, conDest)
         End While
 
-        destDR.Close()
+        srcReader.Close()
         myDataTable.Clear()
 
         'NOW HANDLE THE ONE LIEN TITLES
@@ -350,12 +350,12 @@ Partial Module modMain
 
         oneLienRecCount = myDataTable.Rows.Count
 
-        destDR = srcCommand.ExecuteReader
-        While destDR.Read()
-            ProcessLienUpdates(destDR, conDest)
+        srcReader = srcCommand.ExecuteReader
+        While srcReader.Read()
+            ProcessLienUpdates(srcReader, conDest)
         End While
 
-        destDR.Close()
+        srcReader.Close()
         cmdDest.Dispose()
         cmdSrc.Dispose()
         srcCommand.Dispose()
