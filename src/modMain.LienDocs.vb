@@ -43,7 +43,7 @@ Partial Module modMain
     Public Sub CorrectLienDocs(ByVal conSrc As OdbcConnection, ByVal conDest As SqlClient.SqlConnection)
         Dim cmdSrc As New OdbcCommand
         Dim cmdDest As New SqlClient.SqlCommand
-        Dim cmdDestNC As OleDbCommand
+        Dim cmdSrcNC As OleDbCommand
         Dim daSrc As New OdbcDataAdapter
         Dim daLienDoc As New OleDbDataAdapter
         Dim dtSrc As New DataTable
@@ -71,8 +71,8 @@ Partial Module modMain
 		Dim connSrc As New OleDb.OleDbConnection()
 		connSrc.ConnectionString = sConnectionStringSrc
 		connSrc.Open()
-		cmdDestNC = New System.Data.OleDb.OleDbCommand
-		cmdDestNC.Connection = connSrc
+		cmdSrcNC = New System.Data.OleDb.OleDbCommand
+		cmdSrcNC.Connection = connSrc
 		UpdateStatus("Clearing Title and Lien Data...", True)
 		cmdSrc.Connection = conSrc
 		cmdDest.Connection = conDest
@@ -126,12 +126,12 @@ Partial Module modMain
 
             cmdLienNC = New OdbcCommand
             cmdLienNC.Connection = conSrc
-			cmdDestNC = New OleDbCommand
-			cmdDestNC.Connection = connSrc
+			cmdSrcNC = New OleDbCommand
+			cmdSrcNC.Connection = connSrc
 			sQuery = "SELECT * FROM TTLLIEN WHERE TLN_TITLE_NBR = ?"
-			cmdDestNC.CommandText = sQuery
-			cmdDestNC.Parameters.AddWithValue("@TitleNbr", sTitleNbr)
-			daLienDoc.SelectCommand = cmdDestNC
+			cmdSrcNC.CommandText = sQuery
+			cmdSrcNC.Parameters.AddWithValue("@TitleNbr", sTitleNbr)
+			daLienDoc.SelectCommand = cmdSrcNC
 			daLienDoc.Fill(dtLienNC)
             For Each drLienNC As DataRow In dtLienNC.Rows
                 Dim sFileNbr As String
@@ -238,12 +238,12 @@ Partial Module modMain
 			sQuery = "SELECT [UCCMST].*,UCSPNM, UCSPA1, UCSPA2, UCSPCT, UCSPZP FROM UCCMST LEFT JOIN UCCSCP ON UCCMST.UCMINS = UCCSCP.UCSPIN  " &
 				"WHERE UCMTTL = ? AND UCMTYP IN('1', '5', '6') AND UCCSCP.UCSPSQ = '1'"
 
-			cmdDestNC.CommandText = sQuery
+			cmdSrcNC.CommandText = sQuery
 			' OleDb binds ? markers by position, so the parameter left over from the lien query is
 			' removed before the title number is bound again.
-			cmdDestNC.Parameters.Clear()
-			cmdDestNC.Parameters.AddWithValue("@TitleNbr", sTitleNbr)
-			daLienDoc.SelectCommand = cmdDestNC
+			cmdSrcNC.Parameters.Clear()
+			cmdSrcNC.Parameters.AddWithValue("@TitleNbr", sTitleNbr)
+			daLienDoc.SelectCommand = cmdSrcNC
 			daLienDoc.Fill(dtLienDoc)
 			For Each drLienDoc In dtLienDoc.Rows
                 Dim sCode As String = String.Empty
@@ -293,7 +293,7 @@ Partial Module modMain
 		drSrc.Close()
 		cmdSrc.Dispose()
 		cmdDest.Dispose()
-		cmdDestNC.Dispose()
+		cmdSrcNC.Dispose()
 		connSrc.Close()
 	End Sub
 
