@@ -152,7 +152,7 @@ Partial Module modMain
 
                 sFilteredNCEffDate = String.Empty
                 If Not IsDBNull(drLienNC.Item("TLN_REL_DATE")) Then
-                    sFilteredNCEffDate = Trim(drLienNC("TLN_REL_DATE")).ToString
+                    sFilteredNCEffDate = Trim(drLienNC("TLN_REL_DATE"))
 
                     ' Both values are treated as having no release date and leave
                     ' sFilteredNCEffDate empty.
@@ -178,8 +178,7 @@ Partial Module modMain
                     ' A filed date of 0, or other text that is no date, leaves both empty.
                     If IsDate(sFilteredNCFilingDate) Then
                         date1 = sFilteredNCFilingDate
-                        Dim tDate1 = DateValue(date1)
-                        sFilteredNCFilingDate = tDate1.ToShortDateString
+                        sFilteredNCFilingDate = DateValue(date1).ToShortDateString
                     Else
                         date1 = Nothing
                         sFilteredNCFilingDate = String.Empty
