@@ -49,8 +49,8 @@ Partial Module modMain
         Dim dtSrc As New DataTable
         Dim dtLienNC As DataTable
         Dim drSrc As OdbcDataReader
-        Dim date1 As System.Nullable(Of DateTime)
-        Dim date2 As System.Nullable(Of DateTime)
+        Dim dateFiled As System.Nullable(Of DateTime)
+        Dim dateReleased As System.Nullable(Of DateTime)
         Dim iCount As Integer
         Dim iUCCDeptID As Integer
         Dim numAmount As System.Nullable(Of Decimal)
@@ -157,19 +157,19 @@ Partial Module modMain
                     ' Both values are treated as having no release date and leave
                     ' sFilteredNCEffDate empty.
                     If sFilteredNCEffDate = "0" OrElse sFilteredNCEffDate = "99999999" Then
-                        date2 = Nothing
+                        dateReleased = Nothing
                         sFilteredNCEffDate = String.Empty
                     Else
-                        ' Text that is no date (00000000) gives date2 no value; a Nullable without
-                        ' a value prints as an empty string, which IsDate rejects.
-                        If IsDate(FormatDateString(sFilteredNCEffDate)) Then date2 = FormatDateString(sFilteredNCEffDate) Else date2 = Nothing
-                        If Not IsDate(date2.ToString) Then
-                            date2 = Nothing
+                        ' Text that is no date (00000000) gives dateReleased no value; a Nullable
+                        ' without a value prints as an empty string, which IsDate rejects.
+                        If IsDate(FormatDateString(sFilteredNCEffDate)) Then dateReleased = FormatDateString(sFilteredNCEffDate) Else dateReleased = Nothing
+                        If Not IsDate(dateReleased.ToString) Then
+                            dateReleased = Nothing
                             sFilteredNCEffDate = String.Empty
                         End If
                     End If
                 Else
-                    date2 = Nothing
+                    dateReleased = Nothing
                 End If
                 Dim bEffDate As Boolean = If(String.IsNullOrEmpty(sFilteredNCEffDate), False, True)
                 sFilteredNCFilingDate = String.Empty
@@ -177,15 +177,15 @@ Partial Module modMain
                     sFilteredNCFilingDate = FormatDateString(Trim(drLienNC("TLN_FILED_DATE")))
                     ' A filed date of 0, or other text that is no date, leaves both empty.
                     If IsDate(sFilteredNCFilingDate) Then
-                        date1 = sFilteredNCFilingDate
-                        sFilteredNCFilingDate = DateValue(date1).ToShortDateString
+                        dateFiled = sFilteredNCFilingDate
+                        sFilteredNCFilingDate = DateValue(dateFiled).ToShortDateString
                     Else
-                        date1 = Nothing
+                        dateFiled = Nothing
                         sFilteredNCFilingDate = String.Empty
                     End If
 
                 Else
-                    date1 = Nothing
+                    dateFiled = Nothing
                 End If
 
 				If Not IsDBNull(drLienNC.Item("TLN_LIEN_AMT")) Then
