@@ -424,7 +424,7 @@ Partial Module modMain
     Public Sub CorrectBrandCodes(ByVal conSrc As OdbcConnection, ByVal conDest As SqlConnection)
         Dim SplitCmd As New OdbcCommand
         Dim BCmd As New SqlCommand
-        Dim BCmd2 As OleDbCommand
+        Dim cmdImport As OleDbCommand
         Dim cnImport As OleDbConnection
         Dim SplitAdapter As New OdbcDataAdapter
         Dim ImportAdapter As New OleDbDataAdapter
@@ -455,8 +455,8 @@ Partial Module modMain
         cnImport = New OleDbConnection
         cnImport.ConnectionString = strImportConnection
         cnImport.Open()
-        BCmd2 = New OleDbCommand
-        BCmd2.Connection = cnImport
+        cmdImport = New OleDbCommand
+        cmdImport.Connection = cnImport
 
         UpdateStatus("Clearing Title and Lien Data...", True)
         SplitCmd.Connection = conSrc
@@ -552,7 +552,7 @@ Partial Module modMain
 
         SplitCmd.Dispose()
         BCmd.Dispose()
-        BCmd2.Dispose()
+        cmdImport.Dispose()
         cnImport.Close()
 
     End Sub
@@ -563,7 +563,7 @@ Partial Module modMain
     Public Sub EncryptMarriageSSN(ByVal conSrc As OdbcConnection, ByVal conDest As SqlConnection)
         Dim SplitCmd As New OdbcCommand
         Dim BCmd As New SqlCommand
-        Dim BCmd2 As OleDbCommand
+        Dim cmdImport As OleDbCommand
         Dim cnImport As OleDbConnection
         Dim SplitAdapter As New OdbcDataAdapter
         Dim ImportAdapter As New OleDbDataAdapter
@@ -588,20 +588,20 @@ Partial Module modMain
         cnImport = New OleDbConnection
         cnImport.ConnectionString = strImportConnection
         cnImport.Open()
-        BCmd2 = New OleDbCommand
-        BCmd2.Connection = cnImport
+        cmdImport = New OleDbCommand
+        cmdImport.Connection = cnImport
 
         BCmd.Connection = conDest
 
         ' NULL SSNs are excluded too, because NULL <> '0' is not true. That lets the direct string
         ' assignment below avoid DBNull.
         strSelect = "SELECT * FROM MarriageParties WHERE LicenseID IN (SELECT LicenseID From MarriageLicenses WHERE ApplicationDate < '10/13/2014') and SSN <> '0'"
-        BCmd2.CommandText = strSelect
-        ImportAdapter.SelectCommand = BCmd2
+        cmdImport.CommandText = strSelect
+        ImportAdapter.SelectCommand = cmdImport
         ImportAdapter.Fill(SplitTable)
 
         intRows = SplitTable.Rows.Count
-        ImportReader = BCmd2.ExecuteReader
+        ImportReader = cmdImport.ExecuteReader
         Dim PartyId As Integer
         Dim ssn As String
         Dim encryptedSSN As String
@@ -629,7 +629,7 @@ Partial Module modMain
 
         BCmd.Dispose()
         SplitCmd.Dispose()
-        BCmd2.Dispose()
+        cmdImport.Dispose()
 
     End Sub
 
