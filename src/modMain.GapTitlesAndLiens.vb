@@ -9,13 +9,11 @@ Partial Module modMain
     Sub LinkLienDocs(ByVal conSrc As OdbcConnection, ByVal conDest As SqlClient.SqlConnection)
         Dim cmdSrc As New OdbcCommand
         Dim cmdDest As New SqlClient.SqlCommand
-        Dim DestAdapter As New OdbcDataAdapter
+        Dim odbcAdapter As New OdbcDataAdapter
         Dim srcAdapter As New OleDb.OleDbDataAdapter
-        Dim destDR As OleDb.OleDbDataReader
+        Dim srcReader As OleDb.OleDbDataReader
         Dim myDataTable As New DataTable
-        Dim srcDataTable As DataTable
-        Dim lastDataTable As DataTable
-        Dim recCount, intCurrRow, intUserID As Integer
+        Dim recCount, intUCCDeptID As Integer
         Dim strSQL, srcConnStr, srcServer, srcDatabase As String
 
         srcServer = frmMain.txtSrcServer.Text
@@ -39,7 +37,7 @@ Partial Module modMain
         strSQL = "SELECT DeptID FROM Departments WHERE DeptName = 'UCC'"
         cmdDest.CommandText = strSQL
         ' Val of the scalar concatenated with "" turns a missing row into 0 instead of throwing.
-        intUserID = Val(cmdDest.ExecuteScalar & "")
+        intUCCDeptID = Val(cmdDest.ExecuteScalar & "")
 
         Dim strDocs As String = String.Empty
         Dim strLastDocNumber As String
@@ -59,34 +57,34 @@ Partial Module modMain
 
         ' The reader runs the query again on its own OLE DB connection. This leaves conDest free
         ' for the updates inside the loop.
-        destDR = srcCommand.ExecuteReader
+        srcReader = srcCommand.ExecuteReader
 
-        While destDR.Read
+        While srcReader.Read
             Dim strLienDoc As String = String.Empty
-            If Not IsDBNull(destDR("Number")) Then
-                strLienDoc = Trim(destDR("Number"))
+            If Not IsDBNull(srcReader("Number")) Then
+                strLienDoc = Trim(srcReader("Number"))
             End If
-            Dim intLienID As Integer = Val(destDR("ID") & "")
+            Dim intLienID As Integer = Val(srcReader("ID") & "")
 
-            Dim strLine1 As String = String.Empty
-            If Not IsDBNull(destDR("Line3")) Then
-                strLine1 = Trim(destDR("Line3"))
+            Dim strInstrumentName As String = String.Empty
+            If Not IsDBNull(srcReader("Line3")) Then
+                strInstrumentName = Trim(srcReader("Line3"))
             End If
 
             Dim titleID As Integer = 0
             Dim titleNum As String = String.Empty
-            If Not IsDBNull(destDR("TitleID")) Then
-                titleID = Val(destDR("TitleID") & "")
+            If Not IsDBNull(srcReader("TitleID")) Then
+                titleID = Val(srcReader("TitleID") & "")
                 titleNum = GlobalMethods.GetTitleNumber(conDest, titleID)
             End If
 
-            If Not String.IsNullOrEmpty(strLienDoc) AndAlso Not String.IsNullOrEmpty(strLine1) Then
+            If Not String.IsNullOrEmpty(strLienDoc) AndAlso Not String.IsNullOrEmpty(strInstrumentName) Then
                 Dim intDocID As Integer
                 ' Line3 holds the instrument name, as ProcessLienUpdates fills it. Lien numbers
                 ' shorter than 9 characters need the file number, title number and instrument name
                 ' together to find the document. Longer numbers go straight to GetDocID.
                 If strLienDoc.Length < 9 Then
-                    strSQL = "SELECT Documents.DocID FROM Documents INNER JOIN DocInstruments ON Documents.DocID = DocInstruments.DocID WHERE FileNumber = '" & GlobalMethods.SqlSafe(strLienDoc) & "' AND TitleNumber = '" & GlobalMethods.SqlSafe(titleNum) & "' AND Instrumentid = (SELECT InstrumentID FROM Instruments WHERE [Name] = '" & GlobalMethods.SqlSafe(strLine1) & "')"
+                    strSQL = "SELECT Documents.DocID FROM Documents INNER JOIN DocInstruments ON Documents.DocID = DocInstruments.DocID WHERE FileNumber = '" & GlobalMethods.SqlSafe(strLienDoc) & "' AND TitleNumber = '" & GlobalMethods.SqlSafe(titleNum) & "' AND Instrumentid = (SELECT InstrumentID FROM Instruments WHERE [Name] = '" & GlobalMethods.SqlSafe(strInstrumentName) & "')"
                     cmdDest.CommandText = strSQL
                     intDocID = Val(cmdDest.ExecuteScalar & "")
                 Else
@@ -109,7 +107,7 @@ Partial Module modMain
             End If
         End While
 
-        destDR.Close()
+        srcReader.Close()
         cmdSrc.Dispose()
         cmdDest.Dispose()
         srcCommand.Dispose()
@@ -124,13 +122,11 @@ Partial Module modMain
     Sub CancelGapTitles(ByVal conSrc As OdbcConnection, ByVal conDest As SqlClient.SqlConnection)
         Dim cmdSrc As New OdbcCommand
         Dim cmdDest As New SqlClient.SqlCommand
-        Dim DestAdapter As New OdbcDataAdapter
+        Dim odbcAdapter As New OdbcDataAdapter
         Dim srcAdapter As New OleDb.OleDbDataAdapter
-        Dim destDR As OdbcDataReader
+        Dim srcReader As OdbcDataReader
         Dim myDataTable As New DataTable
-        Dim srcDataTable As DataTable
-        Dim lastDataTable As DataTable
-        Dim recCount, intCurrRow, intUserID As Integer
+        Dim recCount, intUCCDeptID As Integer
         Dim strSQL, srcConnStr, srcServer, srcDatabase As String
 
         srcServer = frmMain.txtSrcServer.Text
@@ -153,7 +149,7 @@ Partial Module modMain
 
         strSQL = "SELECT DeptID FROM Departments WHERE DeptName = 'UCC'"
         cmdDest.CommandText = strSQL
-        intUserID = Val(cmdDest.ExecuteScalar & "")
+        intUCCDeptID = Val(cmdDest.ExecuteScalar & "")
 
         Dim strDocs As String = String.Empty
         Dim strLastDocNumber As String
@@ -168,29 +164,29 @@ Partial Module modMain
         ' per row, so the latest cancellation date and code are the ones that remain.
         strSQL = "SELECT TTL_TITLE_NBR, TTL_INACTIVE_DATE, TTL_TRAN_CD FROM TTLRTITLE.csv where TTL_INACTIVE_DATE BETWEEN 20140101 AND 20141013 AND TTL_TRAN_CD IN ('CA', 'RA', 'IC', 'DT', 'LS', 'RP', 'RT', 'TA', 'TR') ORDER BY TTL_INACTIVE_DATE"
         cmdSrc.CommandText = strSQL
-        DestAdapter.SelectCommand = cmdSrc
-        DestAdapter.Fill(myDataTable)
+        odbcAdapter.SelectCommand = cmdSrc
+        odbcAdapter.Fill(myDataTable)
 
         recCount = myDataTable.Rows.Count
 
-        destDR = cmdSrc.ExecuteReader
+        srcReader = cmdSrc.ExecuteReader
 
-        While destDR.Read
+        While srcReader.Read
             Dim strTitleNum As String = String.Empty
-            If Not IsDBNull(destDR("TTL_TITLE_NBR")) Then
-                strTitleNum = Trim(destDR("TTL_TITLE_NBR"))
+            If Not IsDBNull(srcReader("TTL_TITLE_NBR")) Then
+                strTitleNum = Trim(srcReader("TTL_TITLE_NBR"))
                 ' This is the same normalisation as in ProcessLienUpdates, so "02-0123" is looked
                 ' up as "02-123".
                 strTitleNum = strTitleNum.Replace("-0", "-")
-                Dim strCancelDate As String = Trim(destDR("TTL_INACTIVE_DATE"))
+                Dim strCancelDate As String = Trim(srcReader("TTL_INACTIVE_DATE"))
                 Dim dteCancelDate As Date? = Nothing
                 ' TTL_INACTIVE_DATE must be exactly yyyyMMdd. Any other value throws, and that
                 ' ends the whole loop.
                 dteCancelDate = DateTime.ParseExact(strCancelDate, "yyyyMMdd", System.Globalization.CultureInfo.InvariantCulture)
 
                 Dim strCanceled As String = String.Empty
-                If Not IsDBNull(destDR("TTL_TRAN_CD")) Then
-                    strCanceled = Trim(destDR("TTL_TRAN_CD")) & ""
+                If Not IsDBNull(srcReader("TTL_TRAN_CD")) Then
+                    strCanceled = Trim(srcReader("TTL_TRAN_CD")) & ""
                 End If
 
                 GlobalMethods.UpdateStatus("Updating canceled fields for title " & strTitleNum, False)
@@ -234,7 +230,7 @@ Partial Module modMain
 
             End If
         End While
-        destDR.Close()
+        srcReader.Close()
         cmdSrc.Dispose()
         cmdDest.Dispose()
         srcCommand.Dispose()
@@ -248,13 +244,11 @@ Partial Module modMain
     Sub UpdateGapLiens(ByVal conSrc As OdbcConnection, ByVal conDest As SqlClient.SqlConnection)
         Dim cmdSrc As New OdbcCommand
         Dim cmdDest As New SqlClient.SqlCommand
-        Dim DestAdapter As New OdbcDataAdapter
+        Dim odbcAdapter As New OdbcDataAdapter
         Dim srcAdapter As New OleDb.OleDbDataAdapter
-        Dim destDR As OleDb.OleDbDataReader
+        Dim srcReader As OleDb.OleDbDataReader
         Dim myDataTable As New DataTable
-        Dim srcDataTable As DataTable
-        Dim lastDataTable As DataTable
-        Dim recCount, q, r, intCurrRow, intUserID As Integer
+        Dim recCount, twoLienRecCount, oneLienRecCount, intUCCDeptID As Integer
         Dim strSQL, srcConnStr, srcServer, srcDatabase As String
 
         srcServer = frmMain.txtSrcServer.Text
@@ -277,7 +271,7 @@ Partial Module modMain
 
         strSQL = "SELECT DeptID FROM Departments WHERE DeptName = 'UCC'"
         cmdDest.CommandText = strSQL
-        intUserID = Val(cmdDest.ExecuteScalar & "")
+        intUCCDeptID = Val(cmdDest.ExecuteScalar & "")
 
         Dim strDocs As String = String.Empty
 
@@ -307,17 +301,17 @@ Partial Module modMain
 
         recCount = myDataTable.Rows.Count
 
-        destDR = srcCommand.ExecuteReader
+        srcReader = srcCommand.ExecuteReader
         Dim strLastTitle As String = String.Empty
 
-        While destDR.Read()
+        While srcReader.Read()
             ' ProcessLienUpdates reads only the current row and must not advance the reader.
-            ProcessLienUpdates(destDR, conDest)
+            ProcessLienUpdates(srcReader, conDest)
         End While
 
-        destDR.Close()
-        ' Fill appends to rows already in the table. Clearing here keeps q, and later r, to the
-        ' row count of a single pass.
+        srcReader.Close()
+        ' Fill appends to rows already in the table. Clearing here keeps twoLienRecCount, and later
+        ' oneLienRecCount, to the row count of a single pass.
         myDataTable.Clear()
 
         'NOW HANDLE THE TWO LIEN TITLES
@@ -332,14 +326,14 @@ Partial Module modMain
         srcAdapter.SelectCommand = srcCommand
         srcAdapter.Fill(myDataTable)
 
-        q = myDataTable.Rows.Count
+        twoLienRecCount = myDataTable.Rows.Count
 
-        destDR = srcCommand.ExecuteReader
-        While destDR.Read()
-            ProcessLienUpdates(destDR, conDest)
+        srcReader = srcCommand.ExecuteReader
+        While srcReader.Read()
+            ProcessLienUpdates(srcReader, conDest)
         End While
 
-        destDR.Close()
+        srcReader.Close()
         myDataTable.Clear()
 
         'NOW HANDLE THE ONE LIEN TITLES
@@ -354,14 +348,14 @@ Partial Module modMain
         srcAdapter.SelectCommand = srcCommand
         srcAdapter.Fill(myDataTable)
 
-        r = myDataTable.Rows.Count
+        oneLienRecCount = myDataTable.Rows.Count
 
-        destDR = srcCommand.ExecuteReader
-        While destDR.Read()
-            ProcessLienUpdates(destDR, conDest)
+        srcReader = srcCommand.ExecuteReader
+        While srcReader.Read()
+            ProcessLienUpdates(srcReader, conDest)
         End While
 
-        destDR.Close()
+        srcReader.Close()
         cmdDest.Dispose()
         cmdSrc.Dispose()
         srcCommand.Dispose()

@@ -16,8 +16,8 @@ Partial Module modMain
         Dim adpt As New OdbcDataAdapter
         Dim rdrSrc As OdbcDataReader
         Dim dtData, dtRedactions As New DataTable
-        Dim lngTotRecs, lngKeyID As Integer
-        Dim strSQL, strImagePath, strFilePath As String
+        Dim lngTotRecs As Integer
+        Dim strSQL, strImagePath As String
         Dim strSrcFile As String = frmMain.txtDataFile.Text
         Dim strTiffPath As String
         Dim strLastImageName As String = String.Empty
@@ -46,9 +46,7 @@ Partial Module modMain
 
         lngTotRecs = dtData.Rows.Count
         strLastImageName = String.Empty
-        Dim strLine As String
-        Dim aryLine() As String
-        Dim strDocNumber As String = String.Empty
+        Dim strInternalId As String = String.Empty
         Dim lngDocID As Integer
         Dim strImageName As String
         Dim lngPgNum, intXPos, intYPos, intWidth, intHeight, intX2, intY2 As Integer
@@ -56,8 +54,7 @@ Partial Module modMain
         rdrSrc = cmdSrc.ExecuteReader
 
         Do While rdrSrc.Read
-            Dim strRelPath As String
-            strDocNumber = Trim(rdrSrc("InternalId"))
+            strInternalId = Trim(rdrSrc("InternalId"))
             intXPos = Val(rdrSrc("Xpos") & "")
             intYPos = Val(rdrSrc("YPos") & "")
             intWidth = Val(rdrSrc("Width") & "")
@@ -68,7 +65,7 @@ Partial Module modMain
             intY2 = intYPos + intHeight
 
             'no need to create image directories, they exist
-            lngDocID = GetKeyId(conDest, strDocNumber)
+            lngDocID = GetKeyId(conDest, strInternalId)
             lngPgNum = Val(rdrSrc("Page") & "")
             Dim strSubFolder As String = String.Empty
             strSQL = "SELECT RelativePath FROM Images WHERE DocID = " & lngDocID & " AND PageNumber = " & lngPgNum
@@ -138,25 +135,25 @@ Partial Module modMain
         adpt.Fill(dtData)
 
         lngTotRecs = dtData.Rows.Count
-        Dim strLine As String
+        Dim strInternalId As String
         Dim aryLine() As String
-        Dim strDocNumber, strImage, strFileType As String
+        Dim strImageList, strImage As String
         ' The query runs a second time here; rows are processed from this reader, and dtData only
         ' supplies the count.
         rdrSrc = cmdSrc.ExecuteReader
 
         Do While rdrSrc.Read
-            Dim strRelPath, strFilePath, strFileName, strDeptName, strDeptNumber As String
+            Dim strRelPath, strFilePath, strFileName, strDeptName As String
             Dim intDeptID As Integer
             strImage = frmMain.txtSrcImages.Text
-            strDocNumber = rdrSrc("ImageID") & String.Empty
+            strImageList = rdrSrc("ImageID") & String.Empty
             ' ImageID holds a semicolon-separated list of page file paths, each becoming one page.
             ' The WHERE clause keeps nulls out of this Split.
             aryLine = rdrSrc("ImageID").Split(";")
 
             'create image files
-            strLine = rdrSrc("InternalId")
-            lngKeyID = GetKeyId(conDest, strLine)
+            strInternalId = rdrSrc("InternalId")
+            lngKeyID = GetKeyId(conDest, strInternalId)
             intDeptID = 0
             strSQL = "SELECT DepartmentID FROM Documents WHERE DocID = " & lngKeyID
             cmdDest.CommandText = strSQL
@@ -164,7 +161,6 @@ Partial Module modMain
             strDeptName = GetDeptName(conDest, intDeptID)
 
             strFileName = GetDocNumber(conDest, lngKeyID, intDeptID)
-            Dim i As Integer
             ' A key of 0 or less skips every path in the row without a log entry.
             If lngKeyID > 0 Then
                 For Each strFilePath In aryLine
@@ -225,7 +221,7 @@ Partial Module modMain
                                 End Try
                             End If
                         Else
-                            frmMain.WriteLogEntry(strFileName & "> File not found: " & strDocNumber)
+                            frmMain.WriteLogEntry(strFileName & "> File not found: " & strImageList)
                         End If
 
                         ' The record is stored even when the source file was missing or the copy
@@ -269,8 +265,7 @@ Partial Module modMain
 
         Dim strDoc As String
         Dim strWhere As String = String.Empty
-        Dim strLine As String
-        Dim strDocNumber, strFilePath, strImageName, strFileName, strTiffPath, strTiffName As String
+        Dim strDocNumber, strFilePath, strImageName As String
 
         strDoc = frmMain.txtStartDoc.Text
         If Not String.IsNullOrEmpty(strDoc) Then
@@ -348,8 +343,7 @@ Partial Module modMain
 
         Dim strDoc As String
         Dim strWhere As String = String.Empty
-        Dim strLine As String
-        Dim strDocNumber, strFilePath, strImageName, strFileName, strTiffName, strDeptName, strDeptNumber As String
+        Dim strDocNumber, strFilePath, strImageName, strFileName, strDeptName As String
         Dim strImageType As String
 
         cmdSrc.Connection = conSrc
@@ -549,9 +543,8 @@ Partial Module modMain
         Dim lngTotRecs, lngDepID As Integer
         Dim strTempTiffPath, strImagePath As String
         Dim strImage As String = frmMain.txtSrcImages.Text & "\"
-        Dim strSQL, strRelPath, strTiffPath As String
+        Dim strSQL, strTiffPath As String
         Dim tiff As New ZENRATORImaging.TIFFUtility
-        Dim strFile As String
         Dim strSuppFile As String
 
         adpt = New Odbc.OdbcDataAdapter
@@ -559,8 +552,7 @@ Partial Module modMain
 
         Dim strDoc As String
         Dim strWhere As String = String.Empty
-        Dim strLine As String
-        Dim strDocNumber, strFilePath, strImageName, strFileName, strTiffName, strDeptName, strDeptNumber As String
+        Dim strDocNumber, strImageName, strDeptName As String
         Dim strImageType As String
 
         cmdSrc.Connection = conSrc

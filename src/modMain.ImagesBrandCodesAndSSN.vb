@@ -33,10 +33,8 @@ Partial Module modMain
         Dim intImageType As Integer
         Dim intTotalDocs As Integer
 
-        Dim strDeptName As String
         Dim strDepFolder As String
         Dim strDest As String
-        Dim strDestFile As String
         Dim strDocNumber As String
         Dim strFileName As String
         Dim strImageFolder As String
@@ -147,7 +145,7 @@ Partial Module modMain
 
                 Dim curDir = New DirectoryInfo(strSrc)
                 Dim intFileCount As Integer = 0
-                Dim dirPages As Integer = 0
+                Dim intPgNum As Integer = 0
                 Dim strPageTemp As String
                 If Directory.Exists(strSrc) Then
                     For Each strFile As FileInfo In curDir.GetFiles("*.*", SearchOption.TopDirectoryOnly)
@@ -160,7 +158,7 @@ Partial Module modMain
                         strPageTemp = strFileName.Substring(strFileName.IndexOf("-") + 1, 4)
                         ' Val reads only leading digits, so a non-numeric page part becomes page
                         ' 0.
-                        dirPages = Val(strPageTemp & "")
+                        intPgNum = Val(strPageTemp & "")
                         intFileCount = intFileCount + 1
                         ' MARAPP pages are stored as image type 2. All others keep type 1.
                         If strImageType = "MARAPP" Then
@@ -201,7 +199,7 @@ Partial Module modMain
                         End If
 
                         'check for duplicates
-                        strSelect = "SELECT ImageID FROM Images WHERE DocID = " & intDocID & " AND PageNumber = " & dirPages
+                        strSelect = "SELECT ImageID FROM Images WHERE DocID = " & intDocID & " AND PageNumber = " & intPgNum
                         BCmd.CommandText = strSelect
                         ' ExecuteScalar returns Nothing when no row exists. Nothing & "" gives "",
                         ' and Val gives 0, so 0 means no record yet. Reruns therefore don't add a
@@ -216,7 +214,7 @@ Partial Module modMain
                                 .DocID = intDocID
                                 .RelativePath = strPath
                                 .FileName = strFileName
-                                .PageNumber = dirPages
+                                .PageNumber = intPgNum
                                 .ImageTypeID = intImageType
                             End With
 
@@ -426,16 +424,15 @@ Partial Module modMain
     Public Sub CorrectBrandCodes(ByVal conSrc As OdbcConnection, ByVal conDest As SqlConnection)
         Dim SplitCmd As New OdbcCommand
         Dim BCmd As New SqlCommand
-        Dim BCmd2 As OleDbCommand
+        Dim cmdImport As OleDbCommand
         Dim cnImport As OleDbConnection
         Dim SplitAdapter As New OdbcDataAdapter
         Dim ImportAdapter As New OleDbDataAdapter
         Dim SplitReader As OdbcDataReader
         Dim SplitTable As New DataTable
-        Dim UccTable, TitleTable As DataTable
         Dim intDeptID, intRows As Integer
         Dim strTitleNum As String
-        Dim strBrandAlpha As String
+        Dim strTitleKey As String
         Dim strSelect As String
 
         Dim intBrandCode As Integer
@@ -458,8 +455,8 @@ Partial Module modMain
         cnImport = New OleDbConnection
         cnImport.ConnectionString = strImportConnection
         cnImport.Open()
-        BCmd2 = New OleDbCommand
-        BCmd2.Connection = cnImport
+        cmdImport = New OleDbCommand
+        cmdImport.Connection = cnImport
 
         UpdateStatus("Clearing Title and Lien Data...", True)
         SplitCmd.Connection = conSrc
@@ -491,12 +488,12 @@ Partial Module modMain
         Dim strBrand As String
         Do While SplitReader.Read
             strTitleNum = SplitReader("TTL_TITLE_NBR")
-            strBrandAlpha = String.Empty
+            strTitleKey = String.Empty
             ' An 11-character title number drops its fourth character, so "ABC-1234567" becomes
             ' "ABC1234567". A title number of any other length gives no key, and its row is passed
             ' over.
             If strTitleNum.Length = 11 Then
-                strBrandAlpha = strTitleNum.Substring(0, 3) & strTitleNum.Substring(4, 7)
+                strTitleKey = strTitleNum.Substring(0, 3) & strTitleNum.Substring(4, 7)
             Else
                 Continue Do
             End If
@@ -543,10 +540,9 @@ Partial Module modMain
                 Case Else
                     intBrandCode = 0
             End Select
-            UpdateStatus("Updating Brand data for title " & strBrandAlpha, False)
-            ' BrandAlpha receives the damage letter. strBrandAlpha, despite its name, holds the
-            ' title number used as the key.
-            strSelect = "UPDATE Titles SET BrandAlpha = '" & SqlSafe(strBrand) & "', BrandCode = " & intBrandCode & " WHERE Number = '" & SqlSafe(strBrandAlpha) & "'"
+            UpdateStatus("Updating Brand data for title " & strTitleKey, False)
+            ' BrandAlpha receives the damage letter; strTitleKey is the title number used as the key.
+            strSelect = "UPDATE Titles SET BrandAlpha = '" & SqlSafe(strBrand) & "', BrandCode = " & intBrandCode & " WHERE Number = '" & SqlSafe(strTitleKey) & "'"
 
             BCmd.CommandText = strSelect
             BCmd.ExecuteNonQuery()
@@ -556,7 +552,7 @@ Partial Module modMain
 
         SplitCmd.Dispose()
         BCmd.Dispose()
-        BCmd2.Dispose()
+        cmdImport.Dispose()
         cnImport.Close()
 
     End Sub
@@ -567,13 +563,12 @@ Partial Module modMain
     Public Sub EncryptMarriageSSN(ByVal conSrc As OdbcConnection, ByVal conDest As SqlConnection)
         Dim SplitCmd As New OdbcCommand
         Dim BCmd As New SqlCommand
-        Dim BCmd2 As OleDbCommand
+        Dim cmdImport As OleDbCommand
         Dim cnImport As OleDbConnection
         Dim SplitAdapter As New OdbcDataAdapter
         Dim ImportAdapter As New OleDbDataAdapter
         Dim ImportReader As OleDbDataReader
         Dim SplitTable As New DataTable
-        Dim UccTable, TitleTable As DataTable
         Dim intRows As Integer
         Dim strSelect As String
 
@@ -593,20 +588,20 @@ Partial Module modMain
         cnImport = New OleDbConnection
         cnImport.ConnectionString = strImportConnection
         cnImport.Open()
-        BCmd2 = New OleDbCommand
-        BCmd2.Connection = cnImport
+        cmdImport = New OleDbCommand
+        cmdImport.Connection = cnImport
 
         BCmd.Connection = conDest
 
         ' NULL SSNs are excluded too, because NULL <> '0' is not true. That lets the direct string
         ' assignment below avoid DBNull.
         strSelect = "SELECT * FROM MarriageParties WHERE LicenseID IN (SELECT LicenseID From MarriageLicenses WHERE ApplicationDate < '10/13/2014') and SSN <> '0'"
-        BCmd2.CommandText = strSelect
-        ImportAdapter.SelectCommand = BCmd2
+        cmdImport.CommandText = strSelect
+        ImportAdapter.SelectCommand = cmdImport
         ImportAdapter.Fill(SplitTable)
 
         intRows = SplitTable.Rows.Count
-        ImportReader = BCmd2.ExecuteReader
+        ImportReader = cmdImport.ExecuteReader
         Dim PartyId As Integer
         Dim ssn As String
         Dim encryptedSSN As String
@@ -634,7 +629,7 @@ Partial Module modMain
 
         BCmd.Dispose()
         SplitCmd.Dispose()
-        BCmd2.Dispose()
+        cmdImport.Dispose()
 
     End Sub
 

@@ -43,16 +43,16 @@ Partial Module modMain
     Public Sub CorrectLienDocs(ByVal conSrc As OdbcConnection, ByVal conDest As SqlClient.SqlConnection)
         Dim cmdSrc As New OdbcCommand
         Dim cmdDest As New SqlClient.SqlCommand
-        Dim cmdDestNC As OleDbCommand
+        Dim cmdSrcNC As OleDbCommand
         Dim daSrc As New OdbcDataAdapter
         Dim daLienDoc As New OleDbDataAdapter
         Dim dtSrc As New DataTable
         Dim dtLienNC As DataTable
         Dim drSrc As OdbcDataReader
-        Dim date1 As System.Nullable(Of DateTime)
-        Dim date2 As System.Nullable(Of DateTime)
+        Dim dateFiled As System.Nullable(Of DateTime)
+        Dim dateReleased As System.Nullable(Of DateTime)
         Dim iCount As Integer
-        Dim iUCCInstrType As Integer
+        Dim iUCCDeptID As Integer
         Dim numAmount As System.Nullable(Of Decimal)
         Dim sFilteredAmt As String
 		Dim sFilteredNCEffDate As String
@@ -71,8 +71,8 @@ Partial Module modMain
 		Dim connSrc As New OleDb.OleDbConnection()
 		connSrc.ConnectionString = sConnectionStringSrc
 		connSrc.Open()
-		cmdDestNC = New System.Data.OleDb.OleDbCommand
-		cmdDestNC.Connection = connSrc
+		cmdSrcNC = New System.Data.OleDb.OleDbCommand
+		cmdSrcNC.Connection = connSrc
 		UpdateStatus("Clearing Title and Lien Data...", True)
 		cmdSrc.Connection = conSrc
 		cmdDest.Connection = conDest
@@ -83,7 +83,7 @@ Partial Module modMain
 
 		' Appending "" turns a Nothing or DBNull result into an empty string, so Val yields 0 when
 		' there is no UCC department.
-		iUCCInstrType = Val(cmdDest.ExecuteScalar() & "")
+		iUCCDeptID = Val(cmdDest.ExecuteScalar() & "")
 
 		Dim sFilter As String = String.Empty
 
@@ -114,24 +114,24 @@ Partial Module modMain
             Dim sLienFileNbr As String
             Dim sNCDocNbr As String
             Dim dtLienDoc As DataTable
-            Dim sUCCDocNbr As String
-			Dim lngNewinstrID As Integer
+            Dim sUCCVIN As String
+			Dim iTitleID As Integer
 			sTitleNbr = Trim(drSrc("TTL_TITLE_NBR"))
 			' Source title numbers carry a zero after the "02-" prefix that the destination omits,
 			' so "02-01318938" is looked up as "02-1318938". Both updates key on the title ID
 			' found from this form.
 			sTitleNumber2 = sTitleNbr.Replace("02-0", "02-")
-			lngNewinstrID = GetTitleID(conDest, sTitleNumber2)
+			iTitleID = GetTitleID(conDest, sTitleNumber2)
             dtLienNC = New DataTable
 
             cmdLienNC = New OdbcCommand
             cmdLienNC.Connection = conSrc
-			cmdDestNC = New OleDbCommand
-			cmdDestNC.Connection = connSrc
+			cmdSrcNC = New OleDbCommand
+			cmdSrcNC.Connection = connSrc
 			sQuery = "SELECT * FROM TTLLIEN WHERE TLN_TITLE_NBR = ?"
-			cmdDestNC.CommandText = sQuery
-			cmdDestNC.Parameters.AddWithValue("@TitleNbr", sTitleNbr)
-			daLienDoc.SelectCommand = cmdDestNC
+			cmdSrcNC.CommandText = sQuery
+			cmdSrcNC.Parameters.AddWithValue("@TitleNbr", sTitleNbr)
+			daLienDoc.SelectCommand = cmdSrcNC
 			daLienDoc.Fill(dtLienNC)
             For Each drLienNC As DataRow In dtLienNC.Rows
                 Dim sFileNbr As String
@@ -152,24 +152,24 @@ Partial Module modMain
 
                 sFilteredNCEffDate = String.Empty
                 If Not IsDBNull(drLienNC.Item("TLN_REL_DATE")) Then
-                    sFilteredNCEffDate = Trim(drLienNC("TLN_REL_DATE")).ToString
+                    sFilteredNCEffDate = Trim(drLienNC("TLN_REL_DATE"))
 
                     ' Both values are treated as having no release date and leave
                     ' sFilteredNCEffDate empty.
                     If sFilteredNCEffDate = "0" OrElse sFilteredNCEffDate = "99999999" Then
-                        date2 = Nothing
+                        dateReleased = Nothing
                         sFilteredNCEffDate = String.Empty
                     Else
-                        ' Text that is no date (00000000) gives date2 no value; a Nullable without
-                        ' a value prints as an empty string, which IsDate rejects.
-                        If IsDate(FormatDateString(sFilteredNCEffDate)) Then date2 = FormatDateString(sFilteredNCEffDate) Else date2 = Nothing
-                        If Not IsDate(date2.ToString) Then
-                            date2 = Nothing
+                        ' Text that is no date (00000000) gives dateReleased no value; a Nullable
+                        ' without a value prints as an empty string, which IsDate rejects.
+                        If IsDate(FormatDateString(sFilteredNCEffDate)) Then dateReleased = FormatDateString(sFilteredNCEffDate) Else dateReleased = Nothing
+                        If Not IsDate(dateReleased.ToString) Then
+                            dateReleased = Nothing
                             sFilteredNCEffDate = String.Empty
                         End If
                     End If
                 Else
-                    date2 = Nothing
+                    dateReleased = Nothing
                 End If
                 Dim bEffDate As Boolean = If(String.IsNullOrEmpty(sFilteredNCEffDate), False, True)
                 sFilteredNCFilingDate = String.Empty
@@ -177,16 +177,15 @@ Partial Module modMain
                     sFilteredNCFilingDate = FormatDateString(Trim(drLienNC("TLN_FILED_DATE")))
                     ' A filed date of 0, or other text that is no date, leaves both empty.
                     If IsDate(sFilteredNCFilingDate) Then
-                        date1 = sFilteredNCFilingDate
-                        Dim tDate1 = DateValue(date1)
-                        sFilteredNCFilingDate = tDate1.ToShortDateString
+                        dateFiled = sFilteredNCFilingDate
+                        sFilteredNCFilingDate = DateValue(dateFiled).ToShortDateString
                     Else
-                        date1 = Nothing
+                        dateFiled = Nothing
                         sFilteredNCFilingDate = String.Empty
                     End If
 
                 Else
-                    date1 = Nothing
+                    dateFiled = Nothing
                 End If
 
 				If Not IsDBNull(drLienNC.Item("TLN_LIEN_AMT")) Then
@@ -224,7 +223,7 @@ Partial Module modMain
                 ' Only the lien whose Number is this file number is updated, with NULL rather than
                 ' DocID 0 for a missing match. This runs before the UCC pass, so liens whose Number
                 ' matches a UCC instrument end with the DocID set there.
-                sQuery = "UPDATE TitleLiens SET DocID = " & If(iDocumentID <= 0, "NULL", iDocumentID) & " WHERE TitleID = " & lngNewinstrID & " AND Number = @Number"
+                sQuery = "UPDATE TitleLiens SET DocID = " & If(iDocumentID <= 0, "NULL", iDocumentID) & " WHERE TitleID = " & iTitleID & " AND Number = @Number"
                 cmdDest.CommandText = sQuery
                 cmdDest.Parameters.AddWithValue("@Number", sFileNbr)
                 cmdDest.ExecuteNonQuery()
@@ -238,12 +237,12 @@ Partial Module modMain
 			sQuery = "SELECT [UCCMST].*,UCSPNM, UCSPA1, UCSPA2, UCSPCT, UCSPZP FROM UCCMST LEFT JOIN UCCSCP ON UCCMST.UCMINS = UCCSCP.UCSPIN  " &
 				"WHERE UCMTTL = ? AND UCMTYP IN('1', '5', '6') AND UCCSCP.UCSPSQ = '1'"
 
-			cmdDestNC.CommandText = sQuery
+			cmdSrcNC.CommandText = sQuery
 			' OleDb binds ? markers by position, so the parameter left over from the lien query is
 			' removed before the title number is bound again.
-			cmdDestNC.Parameters.Clear()
-			cmdDestNC.Parameters.AddWithValue("@TitleNbr", sTitleNbr)
-			daLienDoc.SelectCommand = cmdDestNC
+			cmdSrcNC.Parameters.Clear()
+			cmdSrcNC.Parameters.AddWithValue("@TitleNbr", sTitleNbr)
+			daLienDoc.SelectCommand = cmdSrcNC
 			daLienDoc.Fill(dtLienDoc)
 			For Each drLienDoc In dtLienDoc.Rows
                 Dim sCode As String = String.Empty
@@ -261,8 +260,8 @@ Partial Module modMain
                 End If
                 sInstrumentNumber = String.Empty
                 If Not IsDBNull(drLienDoc("UCMINS")) Then sInstrumentNumber = Trim(drLienDoc("UCMINS"))
-				sUCCDocNbr = String.Empty
-				If Not IsDBNull(drLienDoc("UCMVIN")) Then sUCCDocNbr = Trim(drLienDoc("UCMVIN"))
+				sUCCVIN = String.Empty
+				If Not IsDBNull(drLienDoc("UCMVIN")) Then sUCCVIN = Trim(drLienDoc("UCMVIN"))
 				If Not IsDBNull(drLienDoc("UCMNBR")) Then sLienFileNbr = Trim(drLienDoc("UCMNBR"))
                 iLienDocID = 0
 
@@ -272,7 +271,7 @@ Partial Module modMain
                 UpdateStatus("Updating lien document for title " & sTitleNumber2, False)
                 ' This narrows the update to the lien whose Number equals the UCC instrument
                 ' number, with NULL when no document was found.
-                sQuery = "UPDATE TitleLiens SET DocID = " & If(iLienDocID <= 0, "NULL", iLienDocID) & " WHERE TitleID = " & lngNewinstrID & " AND Number = @Number"
+                sQuery = "UPDATE TitleLiens SET DocID = " & If(iLienDocID <= 0, "NULL", iLienDocID) & " WHERE TitleID = " & iTitleID & " AND Number = @Number"
                 cmdDest.CommandText = sQuery
                 cmdDest.Parameters.AddWithValue("@Number", sInstrumentNumber)
                 cmdDest.ExecuteNonQuery()
@@ -293,7 +292,7 @@ Partial Module modMain
 		drSrc.Close()
 		cmdSrc.Dispose()
 		cmdDest.Dispose()
-		cmdDestNC.Dispose()
+		cmdSrcNC.Dispose()
 		connSrc.Close()
 	End Sub
 
